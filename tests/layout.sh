@@ -1,0 +1,23 @@
+#!/bin/bash
+# Builds the start layout (DESIGN.md): ROOT/SSSM.exe, ROOT/wrich.config (DISK=DiskA),
+# ROOT/ydsale.mdb (empty: SQLite opens it as an empty database), ROOT/diska/wrich.exe (the
+# stand-in stubs/WRICH) and the built libraries in ROOT/diska.
+# ROOT must be a lower-case path: the launcher lower-cases the path it starts.
+# Usage: bash layout.sh ROOT BINDIR   (BINDIR holds SSSM.exe, WRICH.exe and the libraries)
+set -e
+root=$1; bin=$2
+mkdir -p "$root/diska"
+cp "$bin/SSSM.exe" "$root/SSSM.exe"
+cp "$bin/WRICH.exe" "$root/diska/wrich.exe"
+for f in "$bin"/*.dll; do
+  case "$(basename "$f")" in xunit*|Tests.dll) ;; *) cp "$f" "$root/diska/" ;; esac
+done
+cat > "$root/wrich.config" <<'XML'
+<?xml version="1.0" encoding="utf-8"?>
+<configuration>
+  <appSettings>
+    <add key="DISK" value="DiskA" />
+  </appSettings>
+</configuration>
+XML
+[ -e "$root/ydsale.mdb" ] || : > "$root/ydsale.mdb"
