@@ -370,6 +370,39 @@ Partial Public Class clsTBizSpxx
 
     Public Function bizSpxxImportSpxxFromXls(ByVal strFileName As String, ByRef dsDataIn As DataSet) As Integer
 
+        Try
+            Dim xlaPceAppication As New Microsoft.Office.Interop.Excel.ApplicationClass
+            Dim xlwPceWorksheet As Microsoft.Office.Interop.Excel.Worksheet
+            xlwPceWorksheet = xlaPceAppication.Workbooks.Open(strFileName).Worksheets.Item(1)
+            Dim iRows As Integer = xlwPceWorksheet.UsedRange.Rows.Count
+            Dim iCols As Integer = xlwPceWorksheet.UsedRange.Columns.Count
+            '第一行是各列的标题
+            dsDataIn.Clear()
+            If dsDataIn.Tables.Count = 0 Then dsDataIn.Tables.Add("SPXX")
+            dsDataIn.Tables(0).Columns.Clear()
+            For J As Integer = 1 To iCols
+                dsDataIn.Tables(0).Columns.Add(New DataColumn(CStr(xlwPceWorksheet.Cells(1, J).value)))
+            Next
+            '分析第二行到第N行
+            For I As Integer = 2 To iRows
+                Dim strNewRowTemp As DataRow = dsDataIn.Tables(0).NewRow
+                For J As Integer = 1 To iCols
+                    strNewRowTemp(J - 1) = xlwPceWorksheet.Cells(I, J).value
+                Next
+                dsDataIn.Tables(0).Rows.Add(strNewRowTemp)
+            Next
+            xlaPceAppication.ActiveWorkbook.Close()
+
+            If sSpxxMod.sSpxx.IsNotRowNull(dsDataIn) Then
+                Return 1
+            Else
+                Return 0
+            End If
+        Catch ex As Exception
+            clsTTrace.TraceError(ex)
+            Return -1
+        End Try
+
     End Function
 
     ''' <summary>

@@ -539,7 +539,7 @@ Partial Public Class clsTBizSpxx
 
                 Dim strCzdm As String
 
-                strCzdm = dsSpxxIn.商品信息.Rows.Item(0).操作ID
+                strCzdm = dsSpxxIn.商品信息(0).操作ID
 
                 ' A stocktake-adjust stock entry with zero quantities is written whenever the
                 ' current stock reads 0, before the count is saved.

@@ -129,7 +129,7 @@ Partial Public Class clsTBizSpxx
                 rng.GetBytes(bytRandom)
                 iRandom = 100000 + CInt(BitConverter.ToUInt32(bytRandom, 0) Mod 899999UI)
             End Using
-            strPasswordNormal = Str(iRandom)
+            strPasswordNormal = CStr(iRandom)
             dr.VV_PWD = Me.sSafe.EnCrypt(strPasswordNormal)
             dr.VV_MOBILE = strMobile
             dr.VV_MAIL = strEmail

@@ -106,7 +106,7 @@ Public Class clsTResult
         Dim iTalkCount As Integer
 
         Dim strLocalAppPath As String
-        Dim strUpdateJalderixCAB As String
+        Dim strUpdateWrichCAB As String
 
         Dim strDisk As String
 
