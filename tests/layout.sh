@@ -9,6 +9,7 @@ root=$1; bin=$2
 mkdir -p "$root/diska"
 cp "$bin/SSSM.exe" "$root/SSSM.exe"
 cp "$bin/WRICH.exe" "$root/diska/wrich.exe"
+[ ! -f "$bin/example.exe" ] || cp "$bin/example.exe" "$root/diska/"
 for f in "$bin"/*.dll; do
   case "$(basename "$f")" in xunit*|Tests.dll) ;; *) cp "$f" "$root/diska/" ;; esac
 done

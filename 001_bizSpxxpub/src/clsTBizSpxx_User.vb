@@ -184,7 +184,7 @@ Partial Public Class clsTBizSpxx
             Try
                 If strEmail.Length > 0 Then
                     ds = New dsVVUser
-                    ds = Me.sUserMod.sVVUser.GetUserProp(ds, Me.sUserMod.gVvUserInfo.VV_ID.ToString)
+                    ds = Me.sUserMod.sVVUser.GetUserProp(ds, result.strVVID)
                     strUsersRows = "注册信息:" & vbCrLf & "VV号:" & result.strVVID & vbCrLf & "用户名:" & dr.VV_NAME & vbCrLf _
                         & "用户密码" & strPasswordNormal & vbCrLf & "邮箱:" & dr.VV_MAIL & vbCrLf _
                         & "手机:" & dr.VV_MOBILE & vbCrLf & "联系:" & dr.CONT & vbCrLf

@@ -31,8 +31,10 @@ Public Class dsVVUser
             MyBase.New(rb)
         End Sub
 
+        '未登陆的用户为0
         Public Property VV_ID() As Decimal
             Get
+                If IsNull("VV_ID") Then Return 0
                 Return CType(Me("VV_ID"), Decimal)
             End Get
             Set(ByVal value As Decimal)
