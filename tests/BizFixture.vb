@@ -60,7 +60,56 @@ Public Module BizFixture
         biz.bizDbDataCreateDb()
         Return biz
     End Function
+
+    '测试自己在VV服务器上建的用户 (密码123456), 返回VV号
+    Public Function NewVVUser(Optional ByVal iGolds As Integer = 0, Optional ByVal strMail As String = "", Optional ByVal strMobile As String = "") As String
+        Dim db As clsTSql = VVServer()
+        Dim strCzid As String = New clsTComm().GetCZID("TST")
+        db.ExecuteSql("insert into VVUSERS (CZ_ID, VV_NAME, VV_PWD, VV_MAIL, VV_MOBILE, GOLDS) values (@p0, @p0, @p1, @p2, @p3, @p4)", strCzid, New clsTSafe().EnCrypt("123456"), strMail, strMobile, iGolds)
+        Return CStr(db.ExecuteScalar("select VV_ID from VVUSERS where CZ_ID=@p0", strCzid))
+    End Function
+
+    '如登陆窗口: 后台普通登陆
+    Public Function SignIn(ByVal sBiz As clsTBizSpxx, ByVal strVVId As String, Optional ByVal strPwd As String = "123456") As Windows.Forms.DialogResult
+        sBiz.IsDbReady = sBiz.sUserMod.sVVUser.isDbConnected()
+        Return sBiz.bizUserIsPwdChkPassed(Nothing, Nothing, strVVId, strVVId, strPwd, False, False, True, False, 0, "1.0.0.0")
+    End Function
 End Module
+
+''' <summary>
+''' An SMTP server (Debian's python3-aiosmtpd) on port 25 of shopnet.example for one test; the
+''' mails it receives are the files of a maildir. Tests that use it join the collection "biz".
+''' </summary>
+Public Class SmtpServer
+    Implements IDisposable
+    Private ReadOnly mDir As String = Path.Combine(Path.GetTempPath(), "smtp-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly mProcess As Process
+
+    Public Sub New()
+        mProcess = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -u -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox " & mDir) With {.UseShellExecute = False})
+        For i As Integer = 1 To 50
+            Try
+                Using c As New Net.Sockets.TcpClient("127.0.0.1", 25)
+                    Return
+                End Using
+            Catch
+                Threading.Thread.Sleep(200)
+            End Try
+        Next
+    End Sub
+
+    '收到的邮件原文
+    Public Function Mails() As String()
+        Dim strNew As String = Path.Combine(mDir, "new")
+        If Not Directory.Exists(strNew) Then Return New String() {}
+        Return Directory.GetFiles(strNew).Select(Function(f) File.ReadAllText(f)).ToArray()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not mProcess.HasExited Then mProcess.Kill()
+        mProcess.WaitForExit()
+    End Sub
+End Class
 
 <CollectionDefinition("biz", DisableParallelization:=True)>
 Public Class BizCollection

@@ -18,7 +18,7 @@ End Class
 
 'libUser.clsTVVReg against the VV server's replacement (stubs/vvserver.sql), and clsTUpdate (the
 'FTP server on port 21: collection "ftp")
-<Collection("ftp")>
+<Collection("biz")>
 Public Class LibUserTests
     Private Shared ReadOnly sVVReg As clsTVVReg = NewVVReg()
     Private Const PWD As String = "ENC-PWD"

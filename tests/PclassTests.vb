@@ -78,7 +78,7 @@ Public Class PclassTests
 End Class
 
 'SMTP tests share the collection "smtp" so that no test's mail server listens on port 25 meanwhile
-<Collection("smtp")>
+<Collection("biz")>
 Public Class MailTests
     <Fact>
     Public Sub SendMailFailureText()
