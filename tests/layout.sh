@@ -1,7 +1,8 @@
 #!/bin/bash
 # Builds the start layout (DESIGN.md): ROOT/SSSM.exe, ROOT/wrich.config (DISK=DiskA),
 # ROOT/ydsale.mdb (empty: SQLite opens it as an empty database), ROOT/diska/wrich.exe (the
-# stand-in stubs/WRICH) and the built libraries in ROOT/diska.
+# stand-in stubs/WRICH) and the built libraries in ROOT/diska; ROOT/expand.exe (stubs/expand) when
+# BINDIR has it.
 # ROOT must be a lower-case path: the launcher lower-cases the path it starts.
 # Usage: bash layout.sh ROOT BINDIR   (BINDIR holds SSSM.exe, WRICH.exe and the libraries)
 set -e
@@ -10,6 +11,8 @@ mkdir -p "$root/diska"
 cp "$bin/SSSM.exe" "$root/SSSM.exe"
 cp "$bin/WRICH.exe" "$root/diska/wrich.exe"
 [ ! -f "$bin/example.exe" ] || cp "$bin/example.exe" "$root/diska/"
+# the self-update starts expand.exe from the working folder: Mono finds it there when executable
+[ ! -f "$bin/expand.exe" ] || install -m 755 "$bin/expand.exe" "$root/expand.exe"
 for f in "$bin"/*.dll; do
   case "$(basename "$f")" in xunit*|Tests.dll) ;; *) cp "$f" "$root/diska/" ;; esac
 done

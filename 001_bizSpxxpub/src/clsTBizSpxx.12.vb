@@ -526,7 +526,7 @@ Partial Public Class clsTBizSpxx
         Try
 
             '检查是否已经打开窗体,如果已打开了,就切换过窗体
-            If tcMainForm.TabPages.IndexOfKey(frmIn.text) > 0 Then
+            If tcMainForm.TabPages.IndexOfKey(frmIn.text) >= 0 Then
 
                 tcMainForm.SelectTab(frmIn.text)
 

@@ -511,9 +511,9 @@ Partial Public Class clsTBizSpxx
                 strOldDisk = "DiskB"
                 strNewDisk = "DiskA"
             End If
-            strAppPath = strAppPath.Replace("\diska", "")
-            strAppPath = strAppPath.Replace("\diskb", "")
-            strUpdatePath = strAppPath & "\" & strNewDisk
+            strAppPath = strAppPath.Replace(IO.Path.DirectorySeparatorChar & "diska", "")
+            strAppPath = strAppPath.Replace(IO.Path.DirectorySeparatorChar & "diskb", "")
+            strUpdatePath = strAppPath & "\" & strNewDisk.ToLower()
             PCLASS_B001.pub.clsTTrace.TraceInformation("更新的路径为:" & strUpdatePath)
             If Not Directory.Exists(strUpdatePath) Then Directory.CreateDirectory(strUpdatePath)
             If Not String.IsNullOrEmpty(strCabFile) Then

@@ -387,7 +387,7 @@ Partial Public Class clsTBizSpxx
             For I As Integer = 2 To iRows
                 Dim strNewRowTemp As DataRow = dsDataIn.Tables(0).NewRow
                 For J As Integer = 1 To iCols
-                    strNewRowTemp(J - 1) = xlwPceWorksheet.Cells(I, J).value
+                    strNewRowTemp(J - 1) = Convert.ToString(xlwPceWorksheet.Cells(I, J).value)
                 Next
                 dsDataIn.Tables(0).Rows.Add(strNewRowTemp)
             Next

@@ -434,7 +434,7 @@ Partial Public Class clsTBizSpxx
                 sUserMod.gVvUserInfo = sUserMod.sVVUser.GetUserPropRow(strUserInfo, sUserMod.gVvUserInfo)
                 If sSafe.EnCrypt(strPassword) = sUserMod.gVvUserInfo.VV_PWD Then
                     UIResult = DialogResult.OK
-                Else
+                ElseIf Not IsDbReady Then '服务器可用时由下面的远程检查计数
                     If iRetryCount > 4 Then
                         UIResult = DialogResult.Abort
                     Else

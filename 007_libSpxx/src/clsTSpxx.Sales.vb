@@ -1,7 +1,7 @@
 ''' <summary>
 ''' 销售(POS销售单/POS销售商品, 出库入库记入库存)、利润分析、会员和积分、本地联系人(VVINFO)、权限(VVRIGHT)、
 ''' 城市和行业字典、发往VV服务器的排队SQL(DBSQL)。
-''' 销售查询的别名: a = POS销售单, b = POS销售商品, c = 商品信息。
+''' 销售查询的别名: a = POS销售商品, b = POS销售单, c = 商品信息 (getSearchSpxsSql按b.操作ID即单号查找)。
 ''' </summary>
 Partial Public Class clsTSpxx
 
@@ -13,7 +13,7 @@ Partial Public Class clsTSpxx
         Public dCgJhDCount As Decimal   '期间的采购进货单数
     End Structure
 
-    Private Const SPXS_FROM As String = " from POS销售单 a inner join POS销售商品 b on b.销售操作ID = a.操作ID left join 商品信息 c on c.操作ID = b.商品操作ID "
+    Private Const SPXS_FROM As String = " from POS销售商品 a inner join POS销售单 b on b.操作ID = a.销售操作ID left join 商品信息 c on c.操作ID = a.商品操作ID "
 
 #Region "共用"
     Private Shared ReadOnly XsdCols() As String = ColsOf(dsSpxs.POS销售单DataTable.Define)
@@ -34,9 +34,9 @@ Partial Public Class clsTSpxx
         Return FillTable(ds, strTable, strSql, args)
     End Function
 
-    '销售查询的where: 调用者的条件, 不显示全部时只要当前用户的销售单(参数见SpxsArgs)
-    Private Function SpxsWhere(ByVal strWhere As String, ByVal bShowAll As Boolean) As String
-        Return " where " & WhereOf(strWhere) & If(bShowAll, "", " and a.VV_ID = @p0 ")
+    '销售查询的where: 调用者的条件, 不显示全部时只要当前用户的销售单(单头的别名strXsd, 参数见SpxsArgs)
+    Private Function SpxsWhere(ByVal strWhere As String, ByVal bShowAll As Boolean, Optional ByVal strXsd As String = "b") As String
+        Return " where " & WhereOf(strWhere) & If(bShowAll, "", " and " & strXsd & ".VV_ID = @p0 ")
     End Function
 
     Private Function SpxsArgs(ByVal bShowAll As Boolean) As Object()
@@ -97,8 +97,8 @@ Partial Public Class clsTSpxx
     Public Function GetQryPosSpxs(ByVal ds As DataSet, ByVal strWhere As String, ByVal bShowAll As Boolean) As DataSet
         Try
             Return FillDefined(ds, "POS销售商品", "商品条码:String,商品名称:String,商品数量:Double,商品金额:Decimal", _
-                "select max(c.商品条码) as 商品条码, max(b.商品名称) as 商品名称, sum(b.销售数量) as 商品数量, sum(b.销售总金额) as 商品金额" & _
-                SPXS_FROM & SpxsWhere(strWhere, bShowAll) & " group by b.商品操作ID order by max(c.商品条码)", SpxsArgs(bShowAll))
+                "select max(c.商品条码) as 商品条码, max(a.商品名称) as 商品名称, sum(a.销售数量) as 商品数量, sum(a.销售总金额) as 商品金额" & _
+                SPXS_FROM & SpxsWhere(strWhere, bShowAll) & " group by a.商品操作ID order by max(c.商品条码)", SpxsArgs(bShowAll))
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return ds
@@ -109,9 +109,9 @@ Partial Public Class clsTSpxx
     Public Function GetQrySpxs(ByVal ds As DataSet, ByVal strWhere As String, ByVal bShowAll As Boolean) As DataSet
         Try
             Return FillDefined(ds, "POS销售商品", "商品条码:String,销售单价:Decimal,销售数量:Double,打折率:Decimal,销售总金额:Decimal,折后单价:Decimal", _
-                "select b.操作ID as 操作ID, b.商品名称 as 商品名称, c.商品单位 as 商品单位, c.商品条码 as 商品条码, b.操作员 as 操作员, b.销售单价 as 销售单价, " & _
-                "b.销售数量 as 销售数量, b.打折率 as 打折率, b.折后金额 as 折后单价, b.销售总金额 as 销售总金额" & _
-                SPXS_FROM & SpxsWhere(strWhere, bShowAll) & " order by a.操作时间, b.操作ID", SpxsArgs(bShowAll))
+                "select a.操作ID as 操作ID, a.商品名称 as 商品名称, c.商品单位 as 商品单位, c.商品条码 as 商品条码, a.操作员 as 操作员, a.销售单价 as 销售单价, " & _
+                "a.销售数量 as 销售数量, a.打折率 as 打折率, a.折后金额 as 折后单价, a.销售总金额 as 销售总金额" & _
+                SPXS_FROM & SpxsWhere(strWhere, bShowAll) & " order by a.操作时间, a.操作ID", SpxsArgs(bShowAll))
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return ds
@@ -122,7 +122,7 @@ Partial Public Class clsTSpxx
     Public Function GetQrySpxsd(ByVal ds As DataSet, ByVal strWhere As String, ByVal strOrder As String, ByVal bShowAll As Boolean) As DataSet
         Try
             If ds Is Nothing Then ds = New DataSet
-            Dim strSql As String = "select a.* from POS销售单 a" & SpxsWhere(strWhere, bShowAll)
+            Dim strSql As String = "select a.* from POS销售单 a" & SpxsWhere(strWhere, bShowAll, "a")
             If Not String.IsNullOrEmpty(strOrder) Then strSql &= " order by " & strOrder
             Return FillTable(ds, "POS销售单", strSql, SpxsArgs(bShowAll))
         Catch ex As Exception
@@ -135,8 +135,8 @@ Partial Public Class clsTSpxx
     Public Function GetQryTjSpxs(ByVal ds As DataSet, ByVal strWhere As String) As DataSet
         Try
             Return FillDefined(ds, "POS销售商品", "销售数量:Double,销售总金额:Decimal", _
-                "select max(c.商品条码) as 商品条码, max(b.商品名称) as 商品名称, sum(b.销售数量) as 销售数量, sum(b.销售总金额) as 销售总金额" & _
-                SPXS_FROM & SpxsWhere(strWhere, True) & " group by b.商品操作ID order by sum(b.销售总金额) desc")
+                "select max(c.商品条码) as 商品条码, max(a.商品名称) as 商品名称, sum(a.销售数量) as 销售数量, sum(a.销售总金额) as 销售总金额" & _
+                SPXS_FROM & SpxsWhere(strWhere, True) & " group by a.商品操作ID order by sum(a.销售总金额) desc")
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return ds
@@ -147,8 +147,8 @@ Partial Public Class clsTSpxx
     Public Function GetQryTjSpxsByVvId(ByVal ds As DataSet, ByVal strWhere As String) As DataSet
         Try
             Return FillDefined(ds, "POS销售单", "销售单数:Int32,销售数量:Double,销售总金额:Decimal", _
-                "select a.VV_ID as VV_ID, count(distinct a.操作ID) as 销售单数, sum(b.销售数量) as 销售数量, sum(b.销售总金额) as 销售总金额" & _
-                SPXS_FROM & SpxsWhere(strWhere, True) & " group by a.VV_ID order by a.VV_ID")
+                "select b.VV_ID as VV_ID, count(distinct b.操作ID) as 销售单数, sum(a.销售数量) as 销售数量, sum(a.销售总金额) as 销售总金额" & _
+                SPXS_FROM & SpxsWhere(strWhere, True) & " group by b.VV_ID order by b.VV_ID")
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return ds
@@ -175,7 +175,7 @@ Partial Public Class clsTSpxx
             If Not strEndDate.Contains(":") Then strEndDate &= " 23:59:59"
             Dim dtStart As Date = Date.Parse(strStartDate)
             Dim dtEnd As Date = Date.Parse(strEndDate)
-            Dim dt As DataTable = sData.GetDataTable("select sum(b.销售总金额) as 销售金额, sum(b.销售数量 * c.预设进价) as 销售成本" & SPXS_FROM & _
+            Dim dt As DataTable = sData.GetDataTable("select sum(a.销售总金额) as 销售金额, sum(a.销售数量 * c.预设进价) as 销售成本" & SPXS_FROM & _
                                                      "where a.操作时间 between @p0 and @p1", dtStart, dtEnd)
             If dt.Rows.Count > 0 Then
                 If Not dt.Rows(0).IsNull(0) Then rlt.dXsje = CDec(dt.Rows(0)(0))
