@@ -12,18 +12,6 @@ Namespace pub
         Protected ReadOnly mLock As New Object
         Protected mConnString As String = ""
 
-        Public ReadOnly Property ConnString() As String
-            Get
-                Return mConnString
-            End Get
-        End Property
-
-        Public ReadOnly Property IsConnected() As Boolean
-            Get
-                Return mConnString.Length > 0
-            End Get
-        End Property
-
         '本地Access文件(SQLite)为True, SQL Server(MariaDB)为False
         Public MustOverride ReadOnly Property IsMdb() As Boolean
         Public MustOverride Function AdaptSql(ByVal strSql As String) As String

@@ -493,10 +493,6 @@ Public Class dsDmail
         Public Sub New()
             MyBase.New("DMAIL", "CZID,FROMVV:Decimal,TOVV:Decimal,DTYPE:Int32,MEMO,CRDATE:DateTime")
         End Sub
-
-        Public Function NewDMAILRow() As DMAILRow
-            Return CType(NewRow(), DMAILRow)
-        End Function
     End Class
 
     Public Class DMAILRow
