@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports bizSpxx.pub
 Imports PCLASS_B001.pub
 
@@ -31,11 +32,46 @@ Public Module BizFixture
         End Get
     End Property
 
+    '按数据库类型(EnumDbType的值1, 2, 3)取业务层
+    Public Function Biz(ByVal iKind As Integer) As clsTBizSpxx
+        Select Case CType(iKind, EnumDbType)
+            Case EnumDbType.DbTypeAccess
+                Return BizAccess
+            Case EnumDbType.DbTypeSqlServer
+                Return BizSqlServer
+            Case Else
+                Return BizInternet
+        End Select
+    End Function
+
+    '业务层的本地数据库: Access的ydsale.mdb, 或SQL Server类型的MariaDB库ssm
+    Public Function LocalDb(Optional ByVal iKind As Integer = EnumDbType.DbTypeAccess) As clsTDb
+        If iKind = EnumDbType.DbTypeSqlServer Then
+            Dim sql As New clsTSql
+            sql.ConnToSQLServer(MariaDbConnString("ssm"))
+            Return sql
+        End If
+        Dim mdb As New clsTMdb
+        mdb.ConnToAccess(Path.Combine(BinDir, "ydsale.mdb"), "", "")
+        Return mdb
+    End Function
+
     'VV服务器的替代库 (tests/run.sh 载入 stubs/vvserver.sql)
     Public Function VVServer() As clsTSql
         Dim db As New clsTSql
         db.ConnToSQLServer(MariaDbConnString("vvserver"))
         Return db
+    End Function
+
+    'VV服务器上的全局定义: 名称, 值, 名称, 值 …
+    Public Sub Define(ByVal ParamArray strNameValues() As String)
+        For i As Integer = 0 To strNameValues.Length - 1 Step 2
+            VVServer().ExecuteSql("replace into GLOBALDEFINE (NAME, VALUE) values (@p0, @p1)", strNameValues(i), strNameValues(i + 1))
+        Next
+    End Sub
+
+    Public Function Golds(ByVal strVVId As String) As Integer
+        Return CInt(VVServer().ExecuteScalar("select GOLDS from VVUSERS where VV_ID=@p0", strVVId))
     End Function
 
     Public Sub SetVVConnection()
@@ -69,10 +105,30 @@ Public Module BizFixture
         Return CStr(db.ExecuteScalar("select VV_ID from VVUSERS where CZ_ID=@p0", strCzid))
     End Function
 
+    '新的VV用户登陆, 返回VV号
+    Public Function SignedIn(ByVal sBiz As clsTBizSpxx, Optional ByVal iGolds As Integer = 0) As String
+        Dim strVVId As String = NewVVUser(iGolds)
+        Assert.Equal(DialogResult.OK, SignIn(sBiz, strVVId))
+        Return strVVId
+    End Function
+
     '如登陆窗口: 后台普通登陆
-    Public Function SignIn(ByVal sBiz As clsTBizSpxx, ByVal strVVId As String, Optional ByVal strPwd As String = "123456") As Windows.Forms.DialogResult
+    Public Function SignIn(ByVal sBiz As clsTBizSpxx, ByVal strVVId As String, Optional ByVal strPwd As String = "123456") As DialogResult
         sBiz.IsDbReady = sBiz.sUserMod.sVVUser.isDbConnected()
         Return sBiz.bizUserIsPwdChkPassed(Nothing, Nothing, strVVId, strVVId, strPwd, False, False, True, False, 0, "1.0.0.0")
+    End Function
+
+    '窗体上绑定的表格 (勾选列colSelect, 选中的行)
+    Public Function GridOf(ByVal dt As DataTable, Optional ByVal bCheck As Boolean = False, Optional ByVal iSelect As Integer = -1) As DataGridView
+        Dim f As New Form
+        Dim grid As New DataGridView With {.SelectionMode = DataGridViewSelectionMode.FullRowSelect, .AllowUserToAddRows = False}
+        f.Controls.Add(grid)
+        If bCheck Then grid.Columns.Add(New DataGridViewCheckBoxColumn With {.Name = "colSelect"})
+        grid.DataSource = dt
+        f.Show()
+        grid.ClearSelection()
+        If iSelect >= 0 Then grid.Rows(iSelect).Selected = True
+        Return grid
     End Function
 End Module
 
@@ -83,20 +139,7 @@ End Module
 Public Class SmtpServer
     Implements IDisposable
     Private ReadOnly mDir As String = Path.Combine(Path.GetTempPath(), "smtp-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly mProcess As Process
-
-    Public Sub New()
-        mProcess = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -u -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox " & mDir) With {.UseShellExecute = False})
-        For i As Integer = 1 To 50
-            Try
-                Using c As New Net.Sockets.TcpClient("127.0.0.1", 25)
-                    Return
-                End Using
-            Catch
-                Threading.Thread.Sleep(200)
-            End Try
-        Next
-    End Sub
+    Private ReadOnly mProcess As Process = StartServer("-m aiosmtpd -n -u -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox " & mDir, 25)
 
     '收到的邮件原文
     Public Function Mails() As String()

@@ -5,17 +5,6 @@ Imports PCLASS_B001.pub
 <Collection("biz")>
 Public Class BizStartTests
 
-    Private Shared Function Biz(ByVal iKind As Integer) As clsTBizSpxx
-        Select Case CType(iKind, EnumDbType)
-            Case EnumDbType.DbTypeAccess
-                Return BizAccess
-            Case EnumDbType.DbTypeSqlServer
-                Return BizSqlServer
-            Case Else
-                Return BizInternet
-        End Select
-    End Function
-
     <Theory>
     <InlineData(1)>
     <InlineData(2)>
@@ -24,7 +13,7 @@ Public Class BizStartTests
         Dim sBiz As clsTBizSpxx = Biz(iKind)
         Assert.True(sBiz.bizIsDbConnectReady())
         Assert.True(sBiz.bizInitLocalCsbAndDb() Is sBiz.sSpxxMod.sCsb)
-        '数据库已由bizDbDataCreateDb建好, 设置可以写入并读回
+        '数据库已由bizDbDataCreateDb建好, 它写入的设置可以读回
         Assert.Equal("20120606", sBiz.sSpxxMod.sCsb.GetGlobalParaMemo("DBDATETIME"))
         Assert.True(sBiz.sUserMod.sVVUser.IsDbReadyCount > 0)
     End Sub
@@ -34,9 +23,7 @@ Public Class BizStartTests
         Dim sBiz As clsTBizSpxx = BizAccess
         Assert.Equal(0, sBiz.bizDbDataCreateDb())
         Assert.Equal(1, sBiz.bizDbDataCheckDbIsRight())
-        Dim db As New clsTMdb
-        db.ConnToAccess(Path.Combine(BinDir, "ydsale.mdb"), "", "")
-        db.ExecuteSql("drop table HYJF")
+        LocalDb().ExecuteSql("drop table HYJF")
         Assert.Equal(0, sBiz.bizDbDataCheckDbIsRight())
         Assert.Equal(1, sBiz.bizDbDataReRepairDb())
         Assert.Equal(1, sBiz.bizDbDataCheckDbIsRight())

@@ -9,32 +9,11 @@ Imports libUser
 <Collection("biz")>
 Public Class JobsContactTests
 
-    '窗体上绑定的表格 (勾选列colSelect, 选中的行)
-    Private Shared Function GridOf(ByVal dt As DataTable, Optional ByVal bCheck As Boolean = False, Optional ByVal iSelect As Integer = -1) As DataGridView
-        Dim f As New Form
-        Dim grid As New DataGridView With {.SelectionMode = DataGridViewSelectionMode.FullRowSelect, .AllowUserToAddRows = False}
-        f.Controls.Add(grid)
-        If bCheck Then grid.Columns.Add(New DataGridViewCheckBoxColumn With {.Name = "colSelect"})
-        grid.DataSource = dt
-        f.Show()
-        grid.ClearSelection()
-        If iSelect >= 0 Then grid.Rows(iSelect).Selected = True
-        Return grid
-    End Function
-
-    Private Shared Function Golds(ByVal strVVId As String) As Integer
-        Return CInt(VVServer().ExecuteScalar("select GOLDS from VVUSERS where VV_ID=@p0", strVVId))
-    End Function
-
     '手工输入的联系人
     Private Shared Function Manual(ByVal sBiz As clsTBizSpxx, ByVal strName As String, ByVal strMobile As String) As dsVVInfo
         Dim ds As New dsVVInfo
         ds.VVINFO.Rows.Add(sBiz.sSpxxMod.sSpxx.GetVVInfoNewVVID, strName, "", strMobile, "", "", "")
         Return ds
-    End Function
-
-    Private Shared Function Biz(ByVal iKind As Integer) As clsTBizSpxx
-        Return If(iKind = EnumDbType.DbTypeAccess, BizAccess, BizSqlServer)
     End Function
 
     <Theory>
@@ -94,7 +73,7 @@ Public Class JobsContactTests
         db.ExecuteSql("insert into VVCOINFO (VV_ID, CO_NAME, CO_BUSI, IS_SUPPLIER) values (@p0, @p1, 'w', 1)", strCo, strCoName)
         db.ExecuteSql("insert into VVUSERINFO (VV_ID, VV_PROTECT) values (@p0, 0)", strCo)
         db.ExecuteSql("insert into VVCOINFO (VV_ID, CO_NAME) values (@p0, @p1)", strFriend, "J24shop" & strFriend)
-        Assert.Equal(DialogResult.OK, SignIn(sBiz, NewVVUser()))
+        SignedIn(sBiz)
 
         '从搜索结果的表格加入, 从服务器加入 (再加被拒绝), 手工加入 (同名被拒绝)
         Dim dsCo As New DataSet, dsUser As New DataSet
@@ -132,7 +111,7 @@ Public Class JobsContactTests
     <Fact>
     Public Sub J25_ContactsExportTemplateAndImportWithMapping()
         Dim sBiz As clsTBizSpxx = BizAccess
-        Assert.Equal(DialogResult.OK, SignIn(sBiz, NewVVUser()))
+        SignedIn(sBiz)
         Dim strTag As String = New clsTComm().GetCZID("CSV")
         Dim dsVVInfo As dsVVInfo = Manual(sBiz, "A" & strTag, "13900000009")
         Assert.Equal(1, sBiz.bizFriendAddVVCoManual(dsVVInfo))
@@ -167,7 +146,7 @@ Public Class JobsContactTests
     Public Sub J27_SupportMailsAndQueuedMailsAndSms()
         Dim sBiz As clsTBizSpxx = BizAccess
         Dim db As clsTSql = VVServer()
-        db.ExecuteSql("replace into GLOBALDEFINE (NAME, VALUE) values ('MAILSRV', @p0), ('MAILTO', 'help@shop.example')", New PCLASS_C001.pub.clsTCryptStr().EncryptString("x;user;pass;False"))
+        Define("MAILSRV", New PCLASS_C001.pub.clsTCryptStr().EncryptString("x;user;pass;False"), "MAILTO", "help@shop.example")
         Dim strVV As String = NewVVUser(0, "me@shop.example", "13600000001")
         Assert.Equal(DialogResult.OK, SignIn(sBiz, strVV))
         sBiz.bizBackDealData(0)

@@ -7,22 +7,6 @@ Imports libSpxx
 <Collection("biz")>
 Public Class JobsPosTests
 
-    Private Shared Function Biz(ByVal iKind As Integer) As clsTBizSpxx
-        Return If(iKind = 1, BizAccess, BizSqlServer)
-    End Function
-
-    '该业务层的本地数据库
-    Private Shared Function LocalDb(ByVal iKind As Integer) As clsTDb
-        Dim mdb As New clsTMdb, sql As New clsTSql
-        If iKind = 2 Then sql.ConnToSQLServer(MariaDbConnString("ssm")) : Return sql
-        mdb.ConnToAccess(Path.Combine(BinDir, "ydsale.mdb"), "", "")
-        Return mdb
-    End Function
-
-    Private Shared Function NewCode() As String
-        Return New clsTComm().GetCZID("").Substring(5)
-    End Function
-
     '如商品维护窗口新增一个商品, 返回操作ID
     Private Shared Function NewProduct(ByVal sBiz As clsTBizSpxx, ByVal strSplb As String, ByVal strPrice As String, ByRef strSptm As String) As String
         strSptm = NewCode()
@@ -40,7 +24,7 @@ Public Class JobsPosTests
     <InlineData(2)>
     Public Sub J15_PurchaseLinesBookAndReverseStock(ByVal iKind As Integer)
         Dim sBiz As clsTBizSpxx = Biz(iKind)
-        SignIn(sBiz, NewVVUser())
+        SignedIn(sBiz)
         Dim strSplb As String = "类" & NewCode()
         Dim strSptm As String = ""
         Dim strCzid As String = NewProduct(sBiz, strSplb, "8", strSptm)
@@ -88,8 +72,7 @@ Public Class JobsPosTests
     <InlineData(2)>
     Public Sub J16_SaleCheckoutAndRefund(ByVal iKind As Integer)
         Dim sBiz As clsTBizSpxx = Biz(iKind)
-        Dim strVVId As String = NewVVUser(5)
-        SignIn(sBiz, strVVId)
+        Dim strVVId As String = SignedIn(sBiz, 5)
         Dim strSptmA As String = "", strSptmB As String = ""
         Dim strA As String = NewProduct(sBiz, "饮料", "12.50", strSptmA)
         Dim strB As String = NewProduct(sBiz, "饮料", "", strSptmB)
@@ -156,7 +139,7 @@ Public Class JobsPosTests
     <Fact>
     Public Sub J17_ParkTwoSalesAndRecallOne()
         Dim sBiz As clsTBizSpxx = BizAccess
-        SignIn(sBiz, NewVVUser())
+        SignedIn(sBiz)
         If File.Exists("dsGdd.xml") Then File.Delete("dsGdd.xml")
         Dim strXsd(1) As String
         For i As Integer = 0 To 1
@@ -186,41 +169,23 @@ Public Class JobsPosTests
     <Fact>
     Public Sub J18_CustomerDisplayShowsOnlineZeroThenAmount()
         Dim sBiz As clsTBizSpxx = BizAccess
-        SignIn(sBiz, NewVVUser())
+        SignedIn(sBiz)
         Dim strSptm As String = ""
         NewProduct(sBiz, "饮料", "12.50", strSptm)
         sBiz.bizCfgSetConfigValueByCheckBox(New CheckBox With {.Name = "cbkShowLED", .Checked = True}, clsTCsb.EffectRange.Common)
         sBiz.bizCfgSetConfigValueByRadioButton(New RadioButton With {.Name = "rdbCOM1", .Checked = True}, clsTCsb.EffectRange.Common)
-        Dim sConfig As New clsTConfig
-        Using p As Process = Process.Start(New ProcessStartInfo("socat", "-d -d pty,raw,echo=0 pty,raw,echo=0") With {.UseShellExecute = False, .RedirectStandardError = True})
+        Using pty As New PtyPair
             Try
-                Dim lstPty As New List(Of String)
-                While lstPty.Count < 2
-                    Dim strLine As String = p.StandardError.ReadLine()
-                    If strLine.Contains("PTY is ") Then lstPty.Add(strLine.Substring(strLine.IndexOf("PTY is ") + 7).Trim())
-                End While
-                sConfig.SetConfigValue("COM1", lstPty(0))
-                Using fsFar As New FileStream(lstPty(1), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                    Assert.Equal(1, sBiz.bizSpPosInitLedShow())
-                    Dim ds As New dsSpxs
-                    sBiz.bizSpPosAddNewXsxx(ds, "XSDLED")
-                    Assert.Equal(1, sBiz.bizSpPosGetSpxx(New dsSpxx, ds, strSptm, "1", "XSDLED", 0, 0D, "12.50").iReturn)
-                    '初始化, 在线灯, 0.00, 加入商品后的金额
-                    Dim strExpect As String = Chr(27) & "@" & Chr(27) & "s2" & Chr(27) & "QA0.00" & vbCr & Chr(27) & "QA12.50" & vbCr
-                    Dim strGot As String = ""
-                    Dim buf(255) As Byte
-                    While strGot.Length < strExpect.Length
-                        Dim readTask = fsFar.ReadAsync(buf, 0, buf.Length)
-                        Assert.True(readTask.Wait(5000) AndAlso readTask.Result > 0, "display got: " & strGot)
-                        strGot &= Text.Encoding.ASCII.GetString(buf, 0, readTask.Result)
-                    End While
-                    Assert.Equal(strExpect, strGot)
-                End Using
+                Assert.Equal(1, sBiz.bizSpPosInitLedShow())
+                Dim ds As New dsSpxs
+                sBiz.bizSpPosAddNewXsxx(ds, "XSDLED")
+                Assert.Equal(1, sBiz.bizSpPosGetSpxx(New dsSpxx, ds, strSptm, "1", "XSDLED", 0, 0D, "12.50").iReturn)
+                '初始化, 在线灯, 0.00, 加入商品后的金额
+                Dim strExpect As String = Chr(27) & "@" & Chr(27) & "s2" & Chr(27) & "QA0.00" & vbCr & Chr(27) & "QA12.50" & vbCr
+                Assert.Equal(strExpect, pty.Received(Function(s) s.Length >= strExpect.Length))
             Finally
                 sBiz.sSpxxMod.sLedShow.bEnable = False
                 sBiz.bizCfgSetConfigValueByCheckBox(New CheckBox With {.Name = "cbkShowLED", .Checked = False}, clsTCsb.EffectRange.Common)
-                sConfig.SetConfigValue("COM1", "")
-                p.Kill()
             End Try
         End Using
     End Sub

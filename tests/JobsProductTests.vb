@@ -6,24 +6,7 @@ Imports libSpxx
 'J10 maintain products, J11 find products, J12 download from the online catalogue, J13 templates and import
 <Collection("biz")>
 Public Class JobsProductTests
-    Private Shared iSeq As Long = Date.Now.Ticks Mod 10000000000L
-
-    Private Shared Function Biz(ByVal iKind As Integer) As clsTBizSpxx
-        Return If(iKind = EnumDbType.DbTypeSqlServer, BizSqlServer, BizAccess)
-    End Function
-
-    '新的VV用户登录, 返回VV号
-    Private Shared Function SignedIn(ByVal sBiz As clsTBizSpxx, Optional ByVal iGolds As Integer = 0) As String
-        Dim strVV As String = NewVVUser(iGolds)
-        Assert.Equal(DialogResult.OK, SignIn(sBiz, strVV))
-        Return strVV
-    End Function
-
-    '13位的新条码; 类别等名称加上随机的后缀
-    Private Shared Function NewSptm() As String
-        Return "69" & Threading.Interlocked.Increment(iSeq).ToString("D11")
-    End Function
-
+    '类别等名称加上随机的后缀
     Private Shared Function NewName(ByVal strPrefix As String) As String
         Return strPrefix & Guid.NewGuid().ToString("N").Substring(0, 6)
     End Function
@@ -41,7 +24,7 @@ Public Class JobsProductTests
         Dim sBiz As clsTBizSpxx = Biz(iKind)
         SignedIn(sBiz)
         Dim strLb As String = NewName("J10")
-        Dim strTm1 As String = NewSptm(), strTm2 As String = NewSptm()
+        Dim strTm1 As String = NewCode(), strTm2 As String = NewCode()
         Dim rowIns As dsSpxx.商品信息Row = Nothing
         Assert.Equal(1, sBiz.bizSpxxAddSpxxToLocal(Nothing, rowIns, strTm1, "可口可乐", strLb, "KKKL", "500ml", "瓶", "3.5", "", "", False, "").iReturn)
         Assert.Equal(1, sBiz.bizSpxxAddSpxxToLocal(Nothing, rowIns, strTm2, "雪碧", strLb, "XB", "", "瓶", "3", "", "", False, "").iReturn)
@@ -54,14 +37,8 @@ Public Class JobsProductTests
         Assert.Equal(strCzid, rowIns.操作ID)
 
         '删除绑定的DataGridView中选中的行
-        Using f As New Form
-            Dim grid As New DataGridView With {.DataSource = ds.商品信息, .SelectionMode = DataGridViewSelectionMode.FullRowSelect}
-            f.Controls.Add(grid)
-            f.Show()
-            grid.ClearSelection()
-            grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("商品条码").Value) = strTm2).Selected = True
-            Assert.Equal(1, sBiz.bizSpxxDeleteSpxxRows(grid, ds))
-        End Using
+        Dim grid As DataGridView = GridOf(ds.商品信息, False, ds.商品信息.Rows.IndexOf(ds.商品信息.First(Function(r) r.商品条码 = strTm2)))
+        Assert.Equal(1, sBiz.bizSpxxDeleteSpxxRows(grid, ds))
         Assert.Equal(1, ds.商品信息.Count)
         ds = LocalRows(sBiz, strLb)
         Assert.Equal(strCzid, ds.商品信息.Single().操作ID)
@@ -87,7 +64,7 @@ Public Class JobsProductTests
         SignedIn(sBiz)
         Dim strLb As String = NewName("J11")
         Dim strJm As String = NewName("Q")
-        Dim strTm As String = NewSptm()
+        Dim strTm As String = NewCode()
         Dim rowIns As dsSpxx.商品信息Row = Nothing
         sBiz.bizSpxxAddSpxxToLocal(Nothing, rowIns, strTm, "农夫山泉矿泉水", strLb, strJm, "", "瓶", "2", "", "", False, "")
         '短条码(10位以内)的商品不计入CheckedListBox的类别合计
@@ -114,7 +91,7 @@ Public Class JobsProductTests
 
     '网上商品库中的新商品, 返回条码
     Private Shared Function NewRemoteSpxx(ByVal strSplb As String, ByVal strSpmc As String) As String
-        Dim strTm As String = NewSptm()
+        Dim strTm As String = NewCode()
         VVServer().ExecuteSql("insert into SPXX (操作ID, 所属类别, 商品条码, 商品名称, 预设售价, 生产厂商) values (@p0, @p1, @p2, @p3, 2.5, @p4)",
                               New clsTComm().GetCZID("311"), strSplb, strTm, strSpmc, "O'Brien\Co")
         Return strTm
@@ -195,7 +172,7 @@ Public Class JobsProductTests
         Dim sBiz As clsTBizSpxx = BizAccess
         SignedIn(sBiz)
         Dim strLb As String = NewName("J13")
-        Dim strTms() As String = {NewSptm(), NewSptm(), NewSptm(), NewSptm()}
+        Dim strTms() As String = {NewCode(), NewCode(), NewCode(), NewCode()}
 
         'CSV模板, 填上两个商品后导入
         Assert.Equal(1, sBiz.bizSpxxExportSpxxMbForCsv())

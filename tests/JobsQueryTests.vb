@@ -50,11 +50,10 @@ Public Class JobsQueryTests
     <InlineData(2)>
     Public Sub J19_SalesQueriesAndStatistics(ByVal iKind As Integer)
         Const D1 As String = "2011-03-05", D2 As String = "2011-03-06"
-        Dim sBiz As clsTBizSpxx = If(iKind = 1, BizAccess, BizSqlServer)
+        Dim sBiz As clsTBizSpxx = Biz(iKind)
         Dim strU As String = ID("")
         Dim strP1 As String = NewSp(sBiz, "A" & strU, strU), strP2 As String = NewSp(sBiz, "B" & strU, strU)
-        Dim strVVId As String = NewVVUser()
-        SignIn(sBiz, strVVId)
+        Dim strVVId As String = SignedIn(sBiz)
         Dim strXsd1 As String = NewSale(sBiz, "2001", #3/5/2011 10:00:00 AM#, strP1, 2, strP2, 1)
         NewSale(sBiz, strVVId, #3/6/2011 8:00:00 PM#, strP1, 3)
         NewSale(sBiz, "2001", #3/8/2011 10:00:00 AM#, strP1, 9)
@@ -85,7 +84,7 @@ Public Class JobsQueryTests
     <InlineData(2)>
     Public Sub J20_PurchaseStockAndProfitQueries(ByVal iKind As Integer)
         Const D1 As String = "2011-04-05", D2 As String = "2011-04-06"
-        Dim sBiz As clsTBizSpxx = If(iKind = 1, BizAccess, BizSqlServer)
+        Dim sBiz As clsTBizSpxx = Biz(iKind)
         Dim sSpxx As clsTSpxx = sBiz.sSpxxMod.sSpxx
         Dim strU As String = ID("")
         Dim strQ1 As String = NewSp(sBiz, "C" & strU, strU), strQ2 As String = NewSp(sBiz, "D" & strU, strU)
@@ -139,8 +138,8 @@ Public Class JobsQueryTests
     <InlineData(1)>
     <InlineData(2)>
     Public Sub J21_Stocktake(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = If(iKind = 1, BizAccess, BizSqlServer)
-        SignIn(sBiz, NewVVUser())
+        Dim sBiz As clsTBizSpxx = Biz(iKind)
+        SignedIn(sBiz)
         Dim sSpxx As clsTSpxx = sBiz.sSpxxMod.sSpxx
         Dim strU As String = ID("")
         Dim strR1 As String = NewSp(sBiz, "E" & strU, ""), strR2 As String = NewSp(sBiz, "F" & strU, "")
@@ -167,8 +166,7 @@ Public Class JobsQueryTests
     <Fact>
     Public Sub J22_MobileStocktake()
         Dim sBiz As clsTBizSpxx = BizAccess
-        Dim strVVId As String = NewVVUser()
-        SignIn(sBiz, strVVId)
+        Dim strVVId As String = SignedIn(sBiz)
         Dim strU As String = ID("")
         NewSp(sBiz, "G" & strU, "")
         Assert.Equal(1, sBiz.bizMobileSetMobilePdData("G" & strU, 7))
@@ -176,13 +174,9 @@ Public Class JobsQueryTests
         Dim ds As New dsPdxx
         Assert.Equal(2, sBiz.bizMobileGetMobilePdData(ds))
 
-        Dim grid As New DataGridView
-        Call New Form().Controls.Add(grid)
-        grid.Columns.Add(New DataGridViewCheckBoxColumn With {.Name = "colSelect"})
-        grid.DataSource = ds.PDXX
-        grid.FindForm().CreateControl()
+        Dim grid As DataGridView = GridOf(ds.PDXX, True)
         For Each row As DataGridViewRow In grid.Rows
-            If Not row.IsNewRow Then row.Cells("colSelect").Value = (CStr(row.Cells("SPTM").Value) = "G" & strU)
+            row.Cells("colSelect").Value = (CStr(row.Cells("SPTM").Value) = "G" & strU)
         Next
         Assert.Equal(1, sBiz.bizYdpdDownloadMobilePdData(grid))
         Assert.Equal("H" & strU, ds.PDXX.Rows.Cast(Of DataRow).Single(Function(r) r.RowState <> DataRowState.Deleted)("SPTM"))
@@ -195,8 +189,8 @@ Public Class JobsQueryTests
     <InlineData(1)>
     <InlineData(2)>
     Public Sub J23_MembersAndPoints(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = If(iKind = 1, BizAccess, BizSqlServer)
-        SignIn(sBiz, NewVVUser())
+        Dim sBiz As clsTBizSpxx = Biz(iKind)
+        SignedIn(sBiz)
         Dim strCard As String = ID("HY")
         Assert.Equal(1, sBiz.bizHyxxAddNewRow(strCard, "张三", "", "", "", "", Today, Today.AddYears(1), True, "").iReturn)
         Dim ds As New dsHyxx

@@ -7,43 +7,20 @@ Imports PCLASS_B001.pub
 <Collection("biz")>
 Public Class JobsSystemTests
 
-    '如登陆窗口: 新的VV用户登陆Access库的后台 (AppType = Client)
-    Private Shared Function SignedIn(Optional ByRef strVV As String = Nothing) As clsTBizSpxx
-        strVV = NewVVUser()
-        Assert.Equal(DialogResult.OK, SignIn(BizAccess, strVV))
-        Return BizAccess
-    End Function
-
-    Private Shared Function Local() As clsTMdb
-        Dim db As New clsTMdb
-        db.ConnToAccess(Path.Combine(BinDir, "ydsale.mdb"), "", "")
-        Return db
-    End Function
-
-    Private Shared Function Stamp() As String
-        Return New clsTComm().GetCZID("").Substring(8)
-    End Function
-
     '旧版本留下的商品 (名称未加密)
     Private Shared Sub AddSpxx(ByVal strCzid As String, ByVal strSplb As String, ByVal strSptm As String, ByVal strSpmc As String, ByVal oUser As Object)
-        Local().ExecuteSql("insert into 商品信息 (操作ID, 所属类别, 商品条码, 商品名称, CO_ID, VV_ID) values (@p0, @p1, @p2, @p3, @p4, @p4)", strCzid, strSplb, strSptm, strSpmc, oUser)
-    End Sub
-
-    'VV服务器上的全局定义: 名称, 值, 名称, 值 …
-    Private Shared Sub Define(ByVal ParamArray strNameValues() As String)
-        For i As Integer = 0 To strNameValues.Length - 1 Step 2
-            VVServer().ExecuteSql("replace into GLOBALDEFINE (NAME, VALUE) values (@p0, @p1)", strNameValues(i), strNameValues(i + 1))
-        Next
+        LocalDb().ExecuteSql("insert into 商品信息 (操作ID, 所属类别, 商品条码, 商品名称, CO_ID, VV_ID) values (@p0, @p1, @p2, @p3, @p4, @p4)", strCzid, strSplb, strSptm, strSpmc, oUser)
     End Sub
 
     <Fact>
     Public Sub J03_ChecksAndCleansProductData()
-        Dim sBiz As clsTBizSpxx = SignedIn()
+        Dim sBiz As clsTBizSpxx = BizAccess
+        SignedIn(sBiz)
         sBiz.bizDbDataDealData()
         Dim strId As String = New clsTComm().GetCZID("311")
-        Dim strLb As String = "类" & Stamp()
+        Dim strLb As String = "类" & NewCode()
         AddSpxx(strId & "A", "05", strId & "A", "旧类别", "c")
-        AddSpxx("S" & Stamp(), strLb, strId & "B", "短ID", "c")
+        AddSpxx("S" & NewCode(), strLb, strId & "B", "短ID", "c")
         AddSpxx(strId & "C", strLb, strId & "C", "无用户", DBNull.Value)
 
         Dim rCheck As clsTResult.rltDbDataDeal = sBiz.bizDbDataCheckData()
@@ -63,7 +40,8 @@ Public Class JobsSystemTests
 
     <Fact>
     Public Sub J04_BacksUpAndReinitialisesTheDatabase()
-        Dim sBiz As clsTBizSpxx = SignedIn()
+        Dim sBiz As clsTBizSpxx = BizAccess
+        SignedIn(sBiz)
         Assert.Equal(EnumAppType.Client, sBiz.AppType)
         Dim sCsb As clsTCsb = sBiz.sSpxxMod.sCsb
         sCsb.InsertGlobalParaMemo("DbBackupPath", "")
@@ -84,12 +62,13 @@ Public Class JobsSystemTests
         Assert.Equal(1, sBiz.bizSpPosAddUserSaleSkill())
         Assert.Equal(1, sBiz.bizDbDataInitDb(1))
         Assert.Single(Directory.GetFiles(strPath, "ydsale*_preinit.dat"))
-        Assert.Equal(0L, CLng(Local().ExecuteScalar("select count(*) from DBSQL")))
+        Assert.Equal(0L, CLng(LocalDb().ExecuteScalar("select count(*) from DBSQL")))
     End Sub
 
     <Fact>
     Public Sub J26_SettingsRoundTripPerControl()
-        Dim sBiz As clsTBizSpxx = SignedIn()
+        Dim sBiz As clsTBizSpxx = BizAccess
+        SignedIn(sBiz)
         Dim sCsb As clsTCsb = sBiz.sSpxxMod.sCsb
         '别的测试(收银、客显)也读这些全门市的设置: 测完恢复
         Dim strKeys() As String = Controls().Select(Function(c) c.Name & If(TypeOf c Is ButtonBase, ".Checked", ".Text")).ToArray()
@@ -173,9 +152,10 @@ Public Class JobsSystemTests
 
     <Fact>
     Public Sub J32_AdsInRegisteredBrowsers()
-        Dim strAd As String = "http://shopnet.example/ads/" & Stamp()
+        Dim strAd As String = "http://shopnet.example/ads/" & NewCode()
         VVServer().ExecuteSql("insert into ADSDEFINE (ADTYPE, URL, SORTNO) values ('HOR', @p0, 1), ('VER', @p1, 1)", strAd & "h.html", strAd & "v.html")
-        Dim sBiz As clsTBizSpxx = SignedIn()
+        Dim sBiz As clsTBizSpxx = BizAccess
+        SignedIn(sBiz)
         Assert.Contains(strAd & "h.html", sBiz.AppInfo.lstHorAds.ToArray())
         Assert.Contains(strAd & "v.html", sBiz.AppInfo.lstVerAds.ToArray())
         Dim strErrLog As String = mTraceFile.Replace("TraceLog", "ErrorLog")
@@ -200,13 +180,13 @@ Public Class JobsSystemTests
 
     <Fact>
     Public Sub J33_BackgroundSyncAtEachCount()
-        Dim strStamp As String = Stamp()
+        Dim strStamp As String = NewCode()
         Dim strMailTo As String = "j33to" & strStamp & "@shopnet.example"
         Dim sCrypt As New PCLASS_C001.pub.clsTCryptStr
         Define("MAILSRV", sCrypt.EncryptString("x;j33from" & strStamp & ";pass;False"), "MAILTO", strMailTo, "SENDTRACE", "1", "SENDERROR", "1")
         Try
-            Dim strVV As String = Nothing
-            Dim sBiz As clsTBizSpxx = SignedIn(strVV)
+            Dim sBiz As clsTBizSpxx = BizAccess
+            Dim strVV As String = SignedIn(sBiz)
             Dim vv As clsTSql = VVServer()
             Dim strSptm As String = "J33" & strStamp
             AddSpxx(New clsTComm().GetCZID("311"), "零称类", strSptm, "同步商品", strVV)
@@ -225,7 +205,8 @@ Public Class JobsSystemTests
                 Assert.Equal(2, smtp.Mails().Count(Function(m) m.Contains(strMailTo) AndAlso m.Contains("j33from" & strStamp & "@")))
                 Assert.Equal(1, CInt(vv.ExecuteScalar("select GRADE from VVUSERS where VV_ID=@p0", strVV)))
                 Assert.Equal(0, sBiz.bizBackDealData(iCount))   '3: 商品名称加密
-                Assert.Equal(sCrypt.EncryptString("同步商品"), Local().ExecuteScalar("select 商品名称 from 商品信息 where 商品条码=@p0", strSptm))
+                Assert.Equal(sCrypt.EncryptString("同步商品"), LocalDb().ExecuteScalar("select 商品名称 from 商品信息 where 商品条码=@p0", strSptm))
+                Assert.Equal(0, sBiz.sSpxxMod.sSpxx.DoEncryptLocalSpxxSpmc())   '已加密的名称不再加密
                 Assert.Equal(0, sBiz.bizBackDealData(iCount))   '4: 上传本地商品
                 Assert.Equal("同步商品", vv.ExecuteScalar("select 商品名称 from VW_SPXX where 商品条码=@p0 and VV_ID=@p1", strSptm, strVV))
             End Using

@@ -1,4 +1,3 @@
-Imports System.Net.Sockets
 Imports bizSpxx.pub
 Imports PCLASS_B001.pub
 
@@ -16,33 +15,10 @@ Public Class JobsUpdateTests
         New String() {"Microsoft.Vbe.Interop", "Microsoft.Vbe.Interop.dll", "vbe", "UmFyIRoHAM+QcwAADQAAAAAAAAC0DHQAgDkAAwAAAAMAAAAAAlEuxQAAIVoUMBkAIAAAAE1pY3Jvc29mdC5WYmUuSW50ZXJvcC5kbGx2YmXEPXsAQAcA"},
         New String() {"Microsoft.Office.Interop.Excel", "Microsoft.Office.Interop.Excel.dll", "excel", "UmFyIRoHAM+QcwAADQAAAAAAAABy7XQAgEIABQAAAAUAAAAAu0BkLwAAIVoUMCIAIAAAAE1pY3Jvc29mdC5PZmZpY2UuSW50ZXJvcC5FeGNlbC5kbGxleGNlbMQ9ewBABwA="}}
 
-    Private Shared Function NewDir(ByVal strName As String) As String
-        Dim strDir As String = Path.Combine(Path.GetTempPath(), strName & "-" & Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(strDir)
-        Return strDir
-    End Function
-
-    '用/usr/bin/python3启动服务器, 等到端口可以连接
-    Private Shared Function StartServer(ByVal strArgs As String, ByVal iPort As Integer) As Process
-        Dim p As Process = Process.Start(New ProcessStartInfo("/usr/bin/python3", strArgs) With {.UseShellExecute = False, .RedirectStandardError = True})
-        p.BeginErrorReadLine()
-        For i As Integer = 1 To 50
-            Try
-                Using tcp As New TcpClient("127.0.0.1", iPort)
-                End Using
-                Exit For
-            Catch ex As SocketException
-                Threading.Thread.Sleep(200)
-            End Try
-        Next
-        Return p
-    End Function
-
     '新的启动布局: 运行的程序是diska中的UpdateDriver (diska/wrich.exe去掉), diskb有报表程序集, diska有OSD文件;
     '服务器的新版本是strCab. 返回根目录, strOutput为UpdateDriver的输出
     Private Shared Function RunUpdate(ByVal strCab As String, ByRef strOutput As String) As String
-        Dim strRoot As String = NewDir("upd")
-        RunProcess("bash", "layout.sh " & strRoot & " " & BinDir, BinDir)
+        Dim strRoot As String = NewLayout()
         File.Delete(Path.Combine(strRoot, "diska", "wrich.exe"))
         File.Copy(Path.Combine(BinDir, "UpdateDriver.exe"), Path.Combine(strRoot, "diska", "UpdateDriver.exe"))
         File.WriteAllText(Path.Combine(strRoot, "diska", "old.OSD"), "")
@@ -53,14 +29,13 @@ Public Class JobsUpdateTests
         Dim strWeb As String = NewDir("web")
         File.Copy(strCab, Path.Combine(strWeb, "wrich.cab"))
         'bizDownUpdateByCAB读的测试版设置键没有名称 (".Checked"), 没有设置时为测试版: 用_T定义
-        Dim db As clsTSql = VVServer()
-        db.ExecuteSql("replace into GLOBALDEFINE (NAME, VALUE) values ('WRICHCABVER2_T', '999000000000'), ('WRICHCAB2_T', @p0)", CAB_URL)
+        Define("WRICHCABVER2_T", "999000000000", "WRICHCAB2_T", CAB_URL)
         Dim web As Process = StartServer("-m http.server --bind 127.0.0.1 -d " & strWeb & " 8734", 8734)
         Try
             strOutput = RunProcess("mono", Path.Combine(strRoot, "diska", "UpdateDriver.exe"), strRoot)
         Finally
             web.Kill() : web.WaitForExit()
-            db.ExecuteSql("delete from GLOBALDEFINE where NAME in ('WRICHCABVER2_T', 'WRICHCAB2_T')")
+            VVServer().ExecuteSql("delete from GLOBALDEFINE where NAME in ('WRICHCABVER2_T', 'WRICHCAB2_T')")
         End Try
         Return strRoot
     End Function
@@ -77,7 +52,7 @@ Public Class JobsUpdateTests
         Assert.True(File.Exists(Path.Combine(strRoot, "update", "wrich.cab")))
         Assert.Equal("report", File.ReadAllText(Path.Combine(strRoot, "diska", "Microsoft.ReportViewer.WinForms.dll")))
         Assert.Empty(Directory.GetFiles(strRoot, "*.OSD", SearchOption.AllDirectories))
-        Assert.Contains("WRICH started: SSSM", RunProcess("mono", Path.Combine(strRoot, "SSSM.exe"), strRoot))
+        Assert.Contains("WRICH started: SSSM", RunSssm(strRoot))
     End Sub
 
     '解压失败时expand.exe输出"无法打开", DISK不变
@@ -96,12 +71,11 @@ Public Class JobsUpdateTests
         Dim sBiz As clsTBizSpxx = BizAccess
         Assert.True(sBiz.bizDownGetAppVersion("1.10.0.0") > sBiz.bizDownGetAppVersion("1.9.0.0"))
         sBiz.IsDbReady = sBiz.sUserMod.sVVUser.isDbConnected()
-        Dim db As clsTSql = VVServer()
-        db.ExecuteSql("replace into GLOBALDEFINE (NAME, VALUE) values ('WRICHCABVER2_T', @p0), ('WRICHCAB2_T', @p1)", sBiz.bizDownGetAppVersion(GetType(clsTBizSpxx).Assembly.GetName().Version.ToString()), CAB_URL)
+        Define("WRICHCABVER2_T", sBiz.bizDownGetAppVersion(GetType(clsTBizSpxx).Assembly.GetName().Version.ToString()), "WRICHCAB2_T", CAB_URL)
         Try
             Assert.Equal(0, sBiz.bizDownUpdateByCAB().iReturn)
         Finally
-            db.ExecuteSql("delete from GLOBALDEFINE where NAME in ('WRICHCABVER2_T', 'WRICHCAB2_T')")
+            VVServer().ExecuteSql("delete from GLOBALDEFINE where NAME in ('WRICHCABVER2_T', 'WRICHCAB2_T')")
         End Try
     End Sub
 

@@ -15,7 +15,7 @@ Public Class JobsUserTests
 
     '程序的方式初始化邮件: 服务器上的MAILSRV, 后台同步的第一轮
     Private Sub InitMail()
-        VVServer().ExecuteSql("replace into GLOBALDEFINE (NAME, VALUE) values ('MAILSRV', @p0)", New PCLASS_C001.pub.clsTCryptStr().EncryptString("x;jobs;pass;False"))
+        Define("MAILSRV", New PCLASS_C001.pub.clsTCryptStr().EncryptString("x;jobs;pass;False"))
         sBiz.bizBackDealData(0)
     End Sub
 
@@ -25,14 +25,9 @@ Public Class JobsUserTests
             Text.Encoding.UTF8.GetString(Convert.FromBase64String(m.Substring(m.IndexOf(vbLf & vbLf)).Trim())), m)).ToArray()
     End Function
 
-    Private Shared Function Golds(ByVal strVV As String) As Integer
-        Return CInt(VVServer().ExecuteScalar("select GOLDS from VVUSERS where VV_ID=@p0", strVV))
-    End Function
-
     <Fact>
     Public Sub J05_SignsInOnTheServerOrFromTheCacheAndKeepsTheDefaults()
-        Dim strVV As String = NewVVUser(7)
-        Assert.Equal(DialogResult.OK, SignIn(sBiz, strVV))
+        Dim strVV As String = SignedIn(sBiz, 7)
         sBiz.AppType = EnumAppType.SpxxNLoginFron
         Dim cbxCo As New ComboBox, cbxUser As New ComboBox
         Dim rlt As clsTResult.rltLoginInfo = sBiz.bizUserGetDefaultValues(cbxCo.Items, cbxUser.Items)
@@ -52,8 +47,7 @@ Public Class JobsUserTests
 
     <Fact>
     Public Sub J05_WrongPasswordsAreCountedAndTheFifthAborts()
-        Dim strVV As String = NewVVUser()
-        Assert.Equal(DialogResult.OK, SignIn(sBiz, strVV))
+        Dim strVV As String = SignedIn(sBiz)
         Try
             For Each bReady As Boolean In {True, False}
                 sBiz.IsDbReady = bReady
@@ -91,8 +85,7 @@ Public Class JobsUserTests
     <Fact>
     Public Sub J05_WithEnableRightOnlyUsersWithTheRightPass()
         Dim strAdmin As String = NewVVUser(), strUser As String = NewVVUser()
-        Dim db As New clsTMdb
-        db.ConnToAccess(Path.Combine(BinDir, "ydsale.mdb"), "", "")
+        Dim db As clsTDb = LocalDb()
         Try
             db.ExecuteSql("insert into VVRIGHT (VV_ID, RIGHTTYPE) values (@p0, 'ADMIN')", strAdmin)
             sBiz.sSpxxMod.sCsb.InsertGlobalParaMemo("EnableRight", "YES", libSpxx.clsTCsb.EffectRange.AllUserEftRange)
@@ -127,8 +120,7 @@ Public Class JobsUserTests
 
     <Fact>
     Public Sub J07_PasswordChangeNeedsTheOldOneAndTheNewOneSignsIn()
-        Dim strVV As String = NewVVUser()
-        SignIn(sBiz, strVV)
+        Dim strVV As String = SignedIn(sBiz)
         Assert.Equal(0, sBiz.bizUserChangePassword("111111", "654321", "654321"))
         Assert.Equal(1, sBiz.bizUserChangePassword("123456", "654321", "654321"))
         Assert.Equal(DialogResult.None, SignIn(sBiz, strVV, "123456"))
@@ -173,8 +165,7 @@ Public Class JobsUserTests
 
     <Fact>
     Public Sub J28_LicenceStaysUnregisteredAndPayingNeedsTheGolds()
-        Dim strVV As String = NewVVUser(30)
-        SignIn(sBiz, strVV)
+        Dim strVV As String = SignedIn(sBiz, 30)
         Dim strZcmName As String = sBiz.sUserMod.sVVUser.GetZCMName(sBiz.AppInfo.sAppName, sBiz.AppInfo.sVerType)
         Assert.Contains("试用期过", sBiz.bizSoftRegCheckPosReg().strFormText)
         Assert.Contains("试用期过", sBiz.bizSoftRegCheckSsmReg().strFormText)
@@ -202,8 +193,7 @@ Public Class JobsUserTests
 
     <Fact>
     Public Sub J29_PrepaidCardRaisesTheGoldsOnceAndSpendsOf30DaysAreListed()
-        Dim strVV As String = NewVVUser(30)
-        SignIn(sBiz, strVV)
+        Dim strVV As String = SignedIn(sBiz, 30)
         Dim strCard As String = Guid.NewGuid.ToString("N")
         VVServer().ExecuteSql("insert into CARDINFO (CARDNO, CARDPWD, CardValue) values (@p0, @p1, 50)", strCard, New clsTSafe().EnCrypt("card-pwd"))
         Assert.Equal(-1, sBiz.bizSoftRegFillCardValue(strVV, strCard, "card-bad"))

@@ -3,26 +3,15 @@ Imports PCLASS_B001.pub
 'J36: SSSM.exe starts <DISK>\wrich.exe with the argument SSSM; clsTConfig writes the wrich.config it reads
 Public Class LauncherTests
 
-    Private Shared Function NewLayout(ByVal strName As String) As String
-        Dim strRoot As String = Path.Combine(Path.GetTempPath(), "sssm-" & strName & "-" & Process.GetCurrentProcess().Id)
-        If Directory.Exists(strRoot) Then Directory.Delete(strRoot, True)
-        RunProcess("bash", "layout.sh " & strRoot & " " & BinDir, BinDir)
-        Return strRoot
-    End Function
-
-    Private Shared Function RunSssm(ByVal strRoot As String) As String
-        Return RunProcess("mono", Path.Combine(strRoot, "SSSM.exe"), strRoot)
-    End Function
-
     <Fact>
     Public Sub J36_StartsWrichFromDiskA()
-        Dim strRoot As String = NewLayout("j36")
+        Dim strRoot As String = NewLayout()
         Assert.Contains("WRICH started: SSSM", RunSssm(strRoot))
     End Sub
 
     <Fact>
     Public Sub J36_DiskWithoutWrichStartsNothing()
-        Dim strRoot As String = NewLayout("nodisk")
+        Dim strRoot As String = NewLayout()
         Directory.CreateDirectory(Path.Combine(strRoot, "diskb"))
         File.WriteAllText(Path.Combine(strRoot, "wrich.config"), File.ReadAllText(Path.Combine(strRoot, "wrich.config")).Replace("DiskA", "DiskB"))
         Assert.DoesNotContain("WRICH started", RunSssm(strRoot))

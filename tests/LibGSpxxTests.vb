@@ -4,12 +4,11 @@ Imports libGSpxx
 
 'libGSpxx (clsTGSpxx, clsTGCsb, dsVwSpxx) against the VV server's replacement (stubs/vvserver.sql)
 Public Class LibGSpxxTests
-    Private Shared ReadOnly sDb As New clsTSql
+    Private Shared ReadOnly sDb As clsTSql = VVServer()
     Private Shared ReadOnly sVVReg As clsTVVReg = NewVVReg()
 
     Private Shared Function NewVVReg() As clsTVVReg
-        Call New clsTConfig().SetConfigValue("VVConnectionString", MariaDbConnString("vvserver", "shopnet.example"))
-        sDb.ConnToSQLServer(MariaDbConnString("vvserver"))
+        SetVVConnection()
         Return New clsTVVReg
     End Function
 
@@ -17,11 +16,6 @@ Public Class LibGSpxxTests
         Dim sGSpxx As New clsTGSpxx
         sGSpxx.initGSpxx(sVVReg)
         Return sGSpxx
-    End Function
-
-    '不重复的13位数字(条码等)
-    Private Shared Function NewCode() As String
-        Return New clsTComm().GetCZID("").Substring(5)
     End Function
 
     '放入网上商品库的商品, 返回操作ID

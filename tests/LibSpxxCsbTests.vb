@@ -1,27 +1,15 @@
 Imports PCLASS_B001.pub
 Imports libSpxx
 
-'clsTCsb settings (scopes and their aliases, sign-in defaults) and the customer display clsTLED
+'clsTCsb settings (scopes and their aliases, no database) and the customer display clsTLED (in the
+'collection "biz": J18 sets the same COM1 in wrich.config)
+<Collection("biz")>
 Public Class LibSpxxCsbTests
 
-    '新的数据库(SQLite文件或MariaDB), 表由clsTSpxx.CheckTableAndColumnsByDefine建立
+    '新的数据库 (TestEnv.NewSpxx) 上的设置
     Private Shared Function NewCsb(ByVal strEngine As String) As clsTCsb
-        Dim db As clsTDb
-        If strEngine = "sqlite" Then
-            Dim strFile As String = Path.Combine(Path.GetTempPath(), "csb-" & Guid.NewGuid().ToString("N") & ".mdb")
-            File.WriteAllBytes(strFile, New Byte() {})
-            Dim mdb As New clsTMdb
-            mdb.ConnToAccess(strFile, "admin", "")
-            db = mdb
-        Else
-            CreateDatabase("csbtest")
-            Dim sql As New clsTSql
-            sql.ConnToSQLServer(MariaDbConnString("csbtest"))
-            db = sql
-        End If
-        Dim sSpxx As New clsTSpxx
-        sSpxx.initSpxx(EnumDbType.DbTypeAccess, db)
-        sSpxx.CheckTableAndColumnsByDefine()
+        Dim db As clsTDb = Nothing
+        NewSpxx(strEngine, db)
         Dim sCsb As New clsTCsb
         sCsb.init(EnumDbType.Mdb, db, Nothing)
         Return sCsb
@@ -51,24 +39,6 @@ Public Class LibSpxxCsbTests
     End Sub
 
     <Fact>
-    Public Sub SignInDefaultsRoundTrip()
-        Dim sCsb As clsTCsb = NewCsb("sqlite")
-        Assert.Null(sCsb.GetVVUserRange())
-        Assert.Empty(sCsb.GetVVCoRange())
-        sCsb.SetProgramTypeDefault(EnumAppType.SpxxVipBack)
-        sCsb.SetVVUserIdDefault("1001")
-        sCsb.SetVVUserIdDefault("1002")
-        sCsb.SetVVCoIdDefault("C01")
-        sCsb.SetNewVVUserInfo("1001", "old")
-        sCsb.SetNewVVUserInfo("1001", "enc")
-        Assert.Equal(EnumAppType.SpxxVipBack, sCsb.GetProgramTypeDefault())
-        Assert.Equal("1002", sCsb.GetVVUserIdDefault())
-        Assert.Equal({"1001", "1002"}, sCsb.GetVVUserRange().OrderBy(Function(s) s))
-        Assert.Equal({"C01"}, sCsb.GetVVCoRange())
-        Assert.Equal("enc", CStr(sCsb.GetVVUserInfos()("1001")))
-    End Sub
-
-    <Fact>
     Public Sub NoDatabaseAnswersEmpty()
         Dim sCsb As New clsTCsb
         sCsb.init(EnumDbType.DbTypeAccess, Nothing, Nothing)
@@ -80,38 +50,13 @@ Public Class LibSpxxCsbTests
 
     <Fact>
     Public Sub DisplayShowsAmountOnSerialPort()
-        Dim info As New ProcessStartInfo("socat", "-d -d pty,raw,echo=0 pty,raw,echo=0")
-        info.UseShellExecute = False
-        info.RedirectStandardError = True
-        Dim sConfig As New clsTConfig
-        Using p As Process = Process.Start(info)
-            Try
-                Dim lstPty As New List(Of String)
-                While lstPty.Count < 2
-                    Dim strLine As String = p.StandardError.ReadLine()
-                    Assert.NotNull(strLine)
-                    If strLine.Contains("PTY is ") Then lstPty.Add(strLine.Substring(strLine.IndexOf("PTY is ") + 7).Trim())
-                End While
-                sConfig.SetConfigValue("COM1", lstPty(0))
-                Using fsFar As New FileStream(lstPty(1), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                    Dim sLed As New clsTLED
-                    Assert.True(sLed.Init(1))
-                    sLed.Connect()
-                    Assert.True(sLed.ShowLEDState(clsTLED.LEDState.在线) > 0)
-                    sLed.ShowLEDCurry("12.50")
-                    Dim strExpect As String = Chr(27) & "QA12.50" & vbCr
-                    Dim strGot As String = ""
-                    Dim buf(255) As Byte
-                    While Not strGot.Contains(strExpect)
-                        Dim readTask = fsFar.ReadAsync(buf, 0, buf.Length)
-                        Assert.True(readTask.Wait(5000) AndAlso readTask.Result > 0, "display got: " & strGot)
-                        strGot &= Text.Encoding.ASCII.GetString(buf, 0, readTask.Result)
-                    End While
-                End Using
-            Finally
-                sConfig.SetConfigValue("COM1", "")
-                p.Kill()
-            End Try
+        Using pty As New PtyPair
+            Dim sLed As New clsTLED
+            Assert.True(sLed.Init(1))
+            sLed.Connect()
+            Assert.True(sLed.ShowLEDState(clsTLED.LEDState.在线) > 0)
+            sLed.ShowLEDCurry("12.50")
+            pty.Received(Function(s) s.Contains(Chr(27) & "QA12.50" & vbCr))
         End Using
     End Sub
 End Class

@@ -1,41 +1,15 @@
 Imports PCLASS_B001.pub
-Imports PCLASS_C001.pub
 Imports libSpxx
 
-'Products, purchases, stock and stocktake of clsTSpxx on SQLite and MariaDB
+'Stock after purchases, returns and stocktake of clsTSpxx on SQLite and MariaDB; where-fragments
 Public Class LibSpxxGoodsTests
     Private Const SP_CZID As String = "311000000000000001"
-    Private ReadOnly sEncry As New clsTCryptStr
 
-    '新的SQLite文件或MariaDB数据库, 结构按定义建立
-    Private Shared Function NewSpxx(ByVal strEngine As String, ByRef db As clsTDb) As clsTSpxx
-        If strEngine = "sqlite" Then
-            Dim strFile As String = Path.Combine(Path.GetTempPath(), "goods-" & Guid.NewGuid().ToString("N") & ".mdb")
-            File.WriteAllBytes(strFile, New Byte() {})
-            Dim mdb As New clsTMdb
-            mdb.ConnToAccess(strFile, "admin", "")
-            db = mdb
-        Else
-            CreateDatabase("goodstest")
-            Dim sql As New clsTSql
-            sql.ConnToSQLServer(MariaDbConnString("goodstest"))
-            db = sql
-        End If
-        Dim sSpxx As New clsTSpxx
-        sSpxx.initSpxx(EnumDbType.DbTypeAccess, db)
-        sSpxx.CheckTableAndColumnsByDefine()
-        sSpxx.CreateOrAlterView()
-        sSpxx.gVvUserId = "1001"
-        sSpxx.gVvCoId = "C01"
-        Return sSpxx
-    End Function
-
-    Private Shared Function NewSpxxRow(ByVal strCzid As String, ByVal strName As String, ByVal strSpgg As String) As dsSpxx.商品信息Row
+    Private Shared Function NewSpxxRow(ByVal strCzid As String, ByVal strName As String) As dsSpxx.商品信息Row
         Dim row As dsSpxx.商品信息Row = New dsSpxx().商品信息.New商品信息Row()
         row.操作ID = strCzid
         row.商品条码 = "69" & strCzid.Substring(7)
         row.商品名称 = strName
-        row.规格型号 = strSpgg
         row.所属类别 = "饮料"
         row.预设售价 = 3.5D
         Return row
@@ -58,7 +32,7 @@ Public Class LibSpxxGoodsTests
     Public Sub StockFollowsPurchasesReturnsAndStocktake(ByVal strEngine As String)
         Dim db As clsTDb = Nothing
         Dim sSpxx As clsTSpxx = NewSpxx(strEngine, db)
-        Assert.Equal(1, sSpxx.InsertLocalSpxxByRow(NewSpxxRow(SP_CZID, "可口可乐", "")))
+        Assert.Equal(1, sSpxx.InsertLocalSpxxByRow(NewSpxxRow(SP_CZID, "可口可乐")))
         Assert.Equal(0D, sSpxx.GetCurKcslBySpczid(SP_CZID))
 
         '采购5, 再次确定改为3(前一条冲回), 退货1
@@ -74,7 +48,7 @@ Public Class LibSpxxGoodsTests
         For Each dSl As Decimal In {4D, 3.5D}
             Dim rowPd As dsPdxx.PDXXRow = New dsPdxx().PDXX.NewPDXXRow()
             rowPd.CZY = "1001"
-            rowPd.SPTM = NewSpxxRow(SP_CZID, "", "").商品条码
+            rowPd.SPTM = NewSpxxRow(SP_CZID, "").商品条码
             rowPd.PDSL = dSl
             rowPd.PDDATE = Now
             Assert.Equal(1, sSpxx.InsertPdxx(rowPd))
@@ -97,35 +71,13 @@ Public Class LibSpxxGoodsTests
         Assert.Equal(CInt(EnumKcbdType.盘点调整), CInt(dtKc.Rows(4)("变动原因")))
     End Sub
 
-    <Theory>
-    <InlineData("sqlite")>
-    <InlineData("mariadb")>
-    Public Sub NamesAreStoredEncryptedAndFoundByEncryptedLike(ByVal strEngine As String)
-        Dim db As clsTDb = Nothing
-        Dim sSpxx As clsTSpxx = NewSpxx(strEngine, db)
-        Const SPGG As String = "500ml'\n"
-        Assert.Equal(1, sSpxx.InsertLocalSpxxByRow(NewSpxxRow(SP_CZID, "可口可乐", SPGG)))
-        '下载的商品: 批量insert语句
-        Dim sqls As New ArrayList From {sSpxx.GetInsertSpxxSql(NewSpxxRow("311000000000000002", "百事可乐", SPGG))}
-        Assert.Equal(1, sSpxx.ExecuteSqls(sqls))
-        '旧数据: 明文名称, 加密一次
-        db.ExecuteSql("insert into 商品信息 (操作ID, 商品名称) values ('311000000000000003', '可乐(旧)')")
-        Assert.Equal(1, sSpxx.DoEncryptLocalSpxxSpmc())
-        Assert.Equal(0, sSpxx.DoEncryptLocalSpxxSpmc())
-
-        Assert.Equal(sEncry.EncryptString("可口可乐"), CStr(db.ExecuteScalar("select 商品名称 from 商品信息 where 操作ID=@p0", SP_CZID)))
-        Dim ds As dsSpxx = sSpxx.GetQryLocalSpxx(New dsSpxx, "(商品名称 like '%" & sEncry.EncryptString("可乐") & "%')")
-        Assert.Equal({"可乐(旧)", "可口可乐", "百事可乐"}.OrderBy(Function(s) s, StringComparer.Ordinal), ds.商品信息.Select(Function(r) r.商品名称).OrderBy(Function(s) s, StringComparer.Ordinal))
-        Assert.All(ds.商品信息.Where(Function(r) r.商品名称.EndsWith("可乐")), Sub(r) Assert.Equal(SPGG, CStr(r("规格型号"))))
-    End Sub
-
     '调用者的条件有的以and开头, 有的没有
     <Fact>
     Public Sub WhereFragmentsWorkWithAndWithoutLeadingAnd()
         Dim db As clsTDb = Nothing
         Dim sSpxx As clsTSpxx = NewSpxx("sqlite", db)
-        sSpxx.InsertLocalSpxxByRow(NewSpxxRow(SP_CZID, "可口可乐", ""))
-        Dim rowOther As dsSpxx.商品信息Row = NewSpxxRow("311000000000000002", "毛巾", "")
+        sSpxx.InsertLocalSpxxByRow(NewSpxxRow(SP_CZID, "可口可乐"))
+        Dim rowOther As dsSpxx.商品信息Row = NewSpxxRow("311000000000000002", "毛巾")
         rowOther.所属类别 = "日用"
         sSpxx.InsertLocalSpxxByRow(rowOther)
         Assert.Equal(SP_CZID, sSpxx.GetQryLocalSpxx(New dsSpxx, " 所属类别='饮料'").商品信息(0).操作ID)

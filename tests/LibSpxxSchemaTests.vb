@@ -4,23 +4,8 @@ Imports libSpxx
 'The local schema of clsTSpxx on SQLite (Access kind) and MariaDB: created complete, upgraded, emptied
 Public Class LibSpxxSchemaTests
 
-    '空的SQLite文件或新的MariaDB数据库
-    Private Shared Function NewDb(ByVal strEngine As String) As clsTDb
-        If strEngine = "sqlite" Then
-            Dim strFile As String = Path.Combine(Path.GetTempPath(), "schema-" & Guid.NewGuid().ToString("N") & ".mdb")
-            File.WriteAllBytes(strFile, New Byte() {})
-            Dim mdb As New clsTMdb
-            mdb.ConnToAccess(strFile, "admin", "")
-            Return mdb
-        End If
-        CreateDatabase("schematest")
-        Dim sql As New clsTSql
-        sql.ConnToSQLServer(MariaDbConnString("schematest"))
-        Return sql
-    End Function
-
     '与bizDbDataCreateDb相同的升级步骤
-    Private Shared Function NewSpxx(ByVal db As clsTDb) As clsTSpxx
+    Private Shared Function NewSchema(ByVal db As clsTDb) As clsTSpxx
         Dim sSpxx As New clsTSpxx
         sSpxx.initSpxx(EnumDbType.DbTypeAccess, db)
         sSpxx.DropTableIndex()
@@ -41,7 +26,7 @@ Public Class LibSpxxSchemaTests
         Assert.True(sEmpty.CheckTableMissingByDefine > 0)
         Assert.True(sEmpty.CheckViewMissingByDefine > 0)
 
-        Dim sSpxx As clsTSpxx = NewSpxx(db)
+        Dim sSpxx As clsTSpxx = NewSchema(db)
         Assert.Equal(0, sSpxx.CheckTableMissingByDefine)
         Assert.Equal(0, sSpxx.CheckViewMissingByDefine)
         Assert.Equal(0, sSpxx.CheckTableAndColumnsByDefine())
@@ -93,7 +78,7 @@ Public Class LibSpxxSchemaTests
     <InlineData("mariadb")>
     Public Sub InitDatabaseEmptiesDataByGrade(ByVal strEngine As String)
         Dim db As clsTDb = NewDb(strEngine)
-        Dim sSpxx As clsTSpxx = NewSpxx(db)
+        Dim sSpxx As clsTSpxx = NewSchema(db)
         db.ExecuteSql("insert into 商品信息 (操作ID) values ('311000000000000001')")
         db.ExecuteSql("insert into POS销售单 (操作ID) values ('XSD0001')")
         db.ExecuteSql("insert into 库存信息 (商品操作ID, 库存数量) values ('311000000000000001', 5)")

@@ -1,4 +1,3 @@
-Imports System.Net.Sockets
 Imports PCLASS_B001.pub
 Imports PCLASS_B001.pub.Tools
 Imports PCLASS_C001.pub
@@ -17,14 +16,14 @@ Public Class dsMailTest
 End Class
 
 'libUser.clsTVVReg against the VV server's replacement (stubs/vvserver.sql), and clsTUpdate (the
-'FTP server on port 21: collection "ftp")
+'FTP server on port 21: in the collection "biz" with the other tests that serve on fixed ports)
 <Collection("biz")>
 Public Class LibUserTests
     Private Shared ReadOnly sVVReg As clsTVVReg = NewVVReg()
     Private Const PWD As String = "ENC-PWD"
 
     Private Shared Function NewVVReg() As clsTVVReg
-        Call New clsTConfig().SetConfigValue("VVConnectionString", MariaDbConnString("vvserver", "shopnet.example"))
+        SetVVConnection()
         Return New clsTVVReg
     End Function
 
@@ -198,29 +197,18 @@ Public Class LibUserTests
 
     <Fact>
     Public Sub UpdateFileMeFetchesMissingAndChangedFiles()
-        Dim strServed As String = Path.Combine(Path.GetTempPath(), "ftp-" & Guid.NewGuid.ToString("N"))
-        Dim strHere As String = Path.Combine(Path.GetTempPath(), "here-" & Guid.NewGuid.ToString("N"))
+        Dim strServed As String = NewDir("ftp")
+        Dim strHere As String = NewDir("here")
         Directory.CreateDirectory(Path.Combine(strServed, "down"))
-        Directory.CreateDirectory(strHere)
         File.WriteAllText(Path.Combine(strServed, "down", "SPOS.rar"), "new archive")
         File.WriteAllText(Path.Combine(strServed, "down", "same.txt"), "server")
         File.WriteAllText(Path.Combine(strServed, "down", "size.txt"), "longer on the server")
         File.WriteAllText(Path.Combine(strHere, "same.txt"), "local!")
         File.WriteAllText(Path.Combine(strHere, "size.txt"), "short")
 
-        Dim ftp As Process = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 21 -u upd -P updpwd -d " & strServed) With {.UseShellExecute = False, .RedirectStandardError = True})
-        ftp.BeginErrorReadLine()
+        Dim ftp As Process = StartServer("-m pyftpdlib -i 127.0.0.1 -p 21 -u upd -P updpwd -d " & strServed, 21)
         Dim strOldDir As String = Environment.CurrentDirectory
         Try
-            For i As Integer = 1 To 50
-                Try
-                    Using tcp As New TcpClient("127.0.0.1", 21)
-                    End Using
-                    Exit For
-                Catch ex As SocketException
-                    Threading.Thread.Sleep(200)
-                End Try
-            Next
             Call New clsTFtp().Init("www.vendor.example", "/down/", "upd", "updpwd", 21)
             Environment.CurrentDirectory = strHere
             Call New clsTUpdate().UpdateFileMe()

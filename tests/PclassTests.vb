@@ -12,8 +12,7 @@ Public Class PclassTests
         Assert.Equal(strName, sEncry.DecryptString(strEnc))
         Assert.DoesNotContain("'", strEnc)
         Assert.Equal(strEnc, sEncry.EncryptString(strName))
-        Dim db As New clsTMdb
-        db.ConnToAccess(NewMdbFile("like"), "admin", "")
+        Dim db As clsTDb = NewDb("sqlite")
         db.ExecuteSql("create table 商品信息 (商品名称 varchar(255))")
         For Each strRow As String In {strName, "燕京啤酒", "可乐"}
             db.ExecuteSql("insert into 商品信息 values ('" & sEncry.EncryptString(strRow) & "')")
@@ -48,18 +47,13 @@ Public Class PclassTests
     '给定SQL的写法: len(, top N, #date# (Access) 在SQLite上
     <Fact>
     Public Sub MdbRunsGivenSql()
-        Dim db As New clsTMdb
-        db.ConnToAccess(NewMdbFile("sql"), "admin", "")
-        Assert.Equal(2L, RunGivenSql(db, "d >= #2024-02-01#"))
+        Assert.Equal(2L, RunGivenSql(NewDb("sqlite"), "d >= #2024-02-01#"))
     End Sub
 
     '给定SQL的写法: len(, top N, getdate()-N (SQL Server) 在MariaDB上
     <Fact>
     Public Sub SqlRunsGivenSql()
-        CreateDatabase("infra_sql")
-        Dim db As New clsTSql
-        db.ConnToSQLServer(MariaDbConnString("infra_sql"))
-        Assert.Equal(2L, RunGivenSql(db, "d >= getdate()-30"))
+        Assert.Equal(2L, RunGivenSql(NewDb("mariadb"), "d >= getdate()-30"))
     End Sub
 
     '三行: 一行旧日期, 两行新日期; 返回按日期条件的行数, 并检查len(和top
@@ -69,15 +63,9 @@ Public Class PclassTests
         Assert.Equal("商品名", db.ExecuteScalar("select top 1 name from t where len(name) = 3 order by id desc"))
         Return Convert.ToInt64(db.ExecuteScalar("select count(*) from t where " & strDateFilter))
     End Function
-
-    Private Shared Function NewMdbFile(ByVal strName As String) As String
-        Dim strFile As String = Path.Combine(Path.GetTempPath(), "infra-" & strName & "-" & Guid.NewGuid().ToString("N") & ".mdb")
-        File.WriteAllBytes(strFile, New Byte() {})
-        Return strFile
-    End Function
 End Class
 
-'SMTP tests share the collection "smtp" so that no test's mail server listens on port 25 meanwhile
+'SendMail tries port 25: in the collection "biz", so that no test's SMTP server listens there meanwhile
 <Collection("biz")>
 Public Class MailTests
     <Fact>

@@ -1,8 +1,8 @@
 #!/bin/bash
 # Builds the start layout (DESIGN.md): ROOT/SSSM.exe, ROOT/wrich.config (DISK=DiskA),
 # ROOT/ydsale.mdb (empty: SQLite opens it as an empty database), ROOT/diska/wrich.exe (the
-# stand-in stubs/WRICH) and the built libraries in ROOT/diska; ROOT/expand.exe (stubs/expand) when
-# BINDIR has it.
+# stand-in stubs/WRICH) and the built libraries in ROOT/diska; ROOT/diska/example.exe and
+# ROOT/expand.exe (stubs/expand) when BINDIR has them.
 # ROOT must be a lower-case path: the launcher lower-cases the path it starts.
 # Usage: bash layout.sh ROOT BINDIR   (BINDIR holds SSSM.exe, WRICH.exe and the libraries)
 set -e

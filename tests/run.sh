@@ -2,7 +2,7 @@
 # The test command: builds the solution, starts a private MariaDB on 127.0.0.1:${TEST_DB_PORT:-3307}
 # (own data folder and socket under /tmp), loads stubs/vvserver.sql into database vvserver,
 # makes the host names the code names resolve, runs the xunit tests under Mono and Xvfb from a
-# lower-case copy of the test output, prints "N passed, N failed" and stops MariaDB.
+# lower-case copy of the test output, prints "N passed, N failed, N skipped" and stops MariaDB.
 # Extra arguments go to the xunit console runner (e.g. -class LauncherTests). To run beside
 # another run, set TEST_DB_PORT to a free port and TEST_ARTIFACTS to a build folder of your own.
 set -u
@@ -62,10 +62,10 @@ cd "$out"
 xvfb-run -a mono "$runner" "$out/Tests.dll" -noshadow "$@" 2>&1 | tee "$work/xunit.log"
 rc=${PIPESTATUS[0]}
 summary=$(grep -E "Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+" "$work/xunit.log" | tail -1)
+if [ -z "$summary" ]; then echo "0 passed, 1 failed"; exit 1; fi
 total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$summary")
 errors=$(sed -E 's/.*Errors: ([0-9]+).*/\1/' <<<"$summary")
 failed=$(sed -E 's/.*Failed: ([0-9]+).*/\1/' <<<"$summary")
 skipped=$(sed -E 's/.*Skipped: ([0-9]+).*/\1/' <<<"$summary")
-if [ -z "$summary" ]; then echo "0 passed, 1 failed"; exit 1; fi
 echo "$((total - failed - skipped)) passed, $((failed + errors)) failed, $skipped skipped"
 exit $rc

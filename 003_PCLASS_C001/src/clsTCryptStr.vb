@@ -15,7 +15,7 @@ Namespace pub
         Public Function EncryptString(ByVal strText As String) As String
             Dim sb As New StringBuilder(strText.Length * 4)
             For Each c As Char In strText
-                Dim iCode As Integer = (AscW(c) And &HFFFF) Xor KEY_XOR
+                Dim iCode As Integer = AscW(c) Xor KEY_XOR
                 sb.Append(LEAD(iCode >> 12)).Append((iCode And &HFFF).ToString("X3"))
             Next
             Return sb.ToString

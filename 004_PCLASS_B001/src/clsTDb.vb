@@ -10,7 +10,6 @@ Namespace pub
     ''' </summary>
     Public MustInherit Class clsTDb
         Protected ReadOnly mLock As New Object
-        Protected mConnString As String = ""
 
         '本地Access文件(SQLite)为True, SQL Server(MariaDB)为False
         Public MustOverride ReadOnly Property IsMdb() As Boolean

@@ -35,14 +35,12 @@ Namespace pub
             strFile = strFile.Replace("\", IO.Path.DirectorySeparatorChar)
             SyncLock mLock
                 If mConn IsNot Nothing Then mConn.Close()
-                mConnString = ""
                 mConn = New SqliteConnection("Data Source=" & strFile & ";Version=3;Pooling=False;DateTimeFormat=ISO8601;")
                 mConn.Open()
                 Using cmd As DbCommand = mConn.CreateCommand()
                     cmd.CommandText = "PRAGMA busy_timeout=10000"
                     cmd.ExecuteNonQuery()
                 End Using
-                mConnString = mConn.ConnectionString
             End SyncLock
             Return 1
         End Function

@@ -11,6 +11,7 @@ Namespace pub
     ''' </summary>
     Public Class clsTSql
         Inherits clsTDb
+        Private mConnString As String = ""
 
         Public Overrides ReadOnly Property IsMdb() As Boolean
             Get

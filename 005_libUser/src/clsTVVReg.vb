@@ -168,7 +168,7 @@ Public Class clsTVVReg
         Next
         args = lstArg.ToArray
         Return "insert into " & strTable & " (" & String.Join(",", lstCol) & ") values (" & _
-            String.Join(",", (From i As Integer In Enumerable.Range(0, lstCol.Count) Select "@p" & i).ToArray) & ")"
+            String.Join(",", lstCol.Select(Function(s, i) "@p" & i)) & ")"
     End Function
 
     Private Function InsertRow(ByVal strTable As String, ByVal row As DataRow) As Integer

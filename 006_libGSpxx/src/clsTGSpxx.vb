@@ -72,11 +72,7 @@ Public Class clsTGSpxx
             For Each col As DataColumn In db.GetDataTable("select * from SPXX where 1=0").Columns
                 If dtLocal.Columns.Contains(col.ColumnName) Then lstCol.Add(col.ColumnName)
             Next
-            Dim lstParam As New List(Of String)
-            For i As Integer = 0 To lstCol.Count - 1
-                lstParam.Add("@p" & i)
-            Next
-            Dim strSql As String = "insert into SPXX (" & String.Join(",", lstCol) & ") values (" & String.Join(",", lstParam) & ")"
+            Dim strSql As String = "insert into SPXX (" & String.Join(",", lstCol) & ") values (" & String.Join(",", lstCol.Select(Function(s, i) "@p" & i)) & ")"
             Dim lstSql As New List(Of String)
             Dim lstArgs As New List(Of Object())
             For Each row As DataRow In dtLocal.Rows

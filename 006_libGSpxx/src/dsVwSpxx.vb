@@ -21,12 +21,6 @@ Public Class dsVwSpxx
         Public Sub New()
             MyBase.New("VW_SPXX", "操作ID,商品条码,商品名称,生产厂商", "操作ID")
         End Sub
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return Rows.Count
-            End Get
-        End Property
     End Class
 
     Public Class VW_SPXXRow

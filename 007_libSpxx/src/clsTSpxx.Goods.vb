@@ -10,6 +10,7 @@ Partial Public Class clsTSpxx
     Private Shared ReadOnly SpcgCols() As String = ColsOf(dsSpcg.商品采购DataTable.Define)
     Private Shared ReadOnly JhdCols() As String = ColsOf(dsJhd.进货单DataTable.Define)
     Private Shared ReadOnly PdxxCols() As String = ColsOf(dsPdxx.PDXXDataTable.Define)
+    Private sEncry As New PCLASS_C001.pub.clsTCryptStr
     'clsTCryptStr的密文: 每个字符为一个G-V的字母加3位十六进制
     Private Shared ReadOnly rxSpmcEncrypted As New Text.RegularExpressions.Regex("^([G-V][0-9A-F]{3})*$")
     '商品操作ID出现的表和列 (UpdateSpxxSpCzidLength 一并修改)
@@ -78,7 +79,6 @@ Partial Public Class clsTSpxx
     '逐条执行, 返回成功的条数; 一条出错不影响其余的, 全部出错时 -1
     Public Function ExecuteSqls(ByVal sqls As ArrayList) As Integer
         Dim iDone As Integer = 0
-        If sqls Is Nothing Then Return 0
         For Each strSql As String In sqls
             Try
                 sData.ExecuteSql(strSql)
@@ -113,12 +113,12 @@ Partial Public Class clsTSpxx
     End Function
 
     Public Function IsExistLocalSpxxFindByBarcode(ByVal strBarcode As String) As Boolean
-        Return CLng(ScalarOf(0L, 0L, "select count(*) from 商品信息 where 商品条码=@p0", strBarcode)) > 0
+        Return ExistsOf("select count(*) from 商品信息 where 商品条码=@p0", strBarcode)
     End Function
 
     'ds只是调用者的临时DataSet, 不用它
     Public Function IsExistLocalSpxxFindByCzid(ByVal ds As dsSpxx, ByVal strCzid As String) As Boolean
-        Return CLng(ScalarOf(0L, 0L, "select count(*) from 商品信息 where 操作ID=@p0", strCzid)) > 0
+        Return ExistsOf("select count(*) from 商品信息 where 操作ID=@p0", strCzid)
     End Function
 
     '商品条码, 没有时为""
@@ -279,7 +279,6 @@ Partial Public Class clsTSpxx
             Dim lstSql As New List(Of String)
             Dim lstArgs As New List(Of Object())
             Dim dsJhdNew As New dsJhd
-            If dsSpcgIn Is Nothing Then dsSpcgIn = New dsSpcg
             dsSpcgIn.商品采购.Clear()
             For Each rowXsd As dsSpxs.POS销售单Row In dsSpxsIn.POS销售单
                 Dim rowsXs() As dsSpxs.POS销售商品Row = dsSpxsIn.POS销售商品.Where(Function(r) r.销售操作ID = rowXsd.操作ID).ToArray()
@@ -478,7 +477,6 @@ Partial Public Class clsTSpxx
     'VW_SPXX的一行转为ds的一个新商品信息行(不加入表), 同名的列照抄, 保留操作ID
     Public Function GetRemoteVwSpxxRowToLocal(ByVal rowW As libGSpxx.dsVwSpxx.VW_SPXXRow, ByVal ds As dsSpxx) As dsSpxx.商品信息Row
         Try
-            If ds Is Nothing Then ds = New dsSpxx
             Dim row As dsSpxx.商品信息Row = ds.商品信息.New商品信息Row()
             For Each col As DataColumn In rowW.Table.Columns
                 If ds.商品信息.Columns.Contains(col.ColumnName) AndAlso Not rowW.IsNull(col) Then row(col.ColumnName) = rowW(col)
@@ -524,48 +522,14 @@ Partial Public Class clsTSpxx
         Return ds
     End Function
 
-    '执行一条SQL, 返回影响的行数, 出错 -1
-    Private Function RunSql(ByVal strSql As String, ByVal ParamArray args() As Object) As Integer
-        Try
-            Return sData.ExecuteSql(strSql, args)
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return -1
-        End Try
-    End Function
-
-    '第一行第一列; 没有或为空时objNone, 出错时objError
-    Private Function ScalarOf(ByVal objNone As Object, ByVal objError As Object, ByVal strSql As String, ByVal ParamArray args() As Object) As Object
-        Try
-            Return If(sData.ExecuteScalar(strSql, args), objNone)
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return objError
-        End Try
-    End Function
-
-    '按列表的列插入一行(行中没有的列为NULL)
-    Private Function InsertRow(ByVal strTable As String, ByVal strCols() As String, ByVal row As DataRow) As Integer
-        Try
-            Return sData.ExecuteSql(InsertSqlOf(strTable, strCols), ValuesOf(row, strCols))
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return -1
-        End Try
-    End Function
-
-    '类型化表的列定义("列:类型,…")中的列名
-    Private Shared Function ColsOf(ByVal strDefine As String) As String()
-        Return strDefine.Split(","c).Select(Function(s) s.Split(":"c)(0).Trim()).ToArray()
-    End Function
-
-    Private Shared Function ValuesOf(ByVal row As DataRow, ByVal strCols() As String) As Object()
-        Return strCols.Select(Function(s) If(row.Table.Columns.Contains(s), row(s), DBNull.Value)).ToArray()
-    End Function
-
-    Private Shared Function InsertSqlOf(ByVal strTable As String, ByVal strCols() As String) As String
-        Return "insert into " & strTable & " (" & String.Join(",", strCols) & ") values (" & String.Join(",", strCols.Select(Function(s, i) "@p" & i)) & ")"
-    End Function
+    '商品信息.商品名称存的是加密后的文字, 读出时还原
+    Private Sub DecryptSpmc(ByVal dt As DataTable)
+        If dt Is Nothing OrElse Not dt.Columns.Contains("商品名称") Then Return
+        For Each row As DataRow In dt.Rows
+            If Not row.IsNull("商品名称") Then row("商品名称") = sEncry.DecryptString(CStr(row("商品名称")))
+        Next
+        dt.AcceptChanges()
+    End Sub
 
     '商品信息一行要保存的值: 名称加密, 空的CO_ID/VV_ID取当前用户的
     Private Function SpxxValues(ByVal row As DataRow) As Object()

@@ -22,16 +22,20 @@ Partial Public Class clsTSpxx
     Private Shared ReadOnly HyjfCols() As String = ColsOf(dsHyjf.HYJFDataTable.Define)
     Private Shared ReadOnly VVInfoCols() As String = ColsOf(dsVVInfo.VVINFODataTable.Define)
 
-    '清空(没有则新建)ds中的表strTable, 先按strDefine("列:类型,…")建好合计要用的数值列, 再填入查询结果
+    '清空(没有则新建)ds中的表strTable, 先按strDefine("列:类型,…")建好合计要用的数值列, 再填入查询结果(商品名称是明文, 不还原)
     Private Function FillDefined(ByVal ds As DataSet, ByVal strTable As String, ByVal strDefine As String, ByVal strSql As String, ByVal ParamArray args() As Object) As DataSet
         If ds Is Nothing Then ds = New DataSet
-        If Not ds.Tables.Contains(strTable) Then ds.Tables.Add(strTable)
-        Dim dt As DataTable = ds.Tables(strTable)
-        For Each strCol As String In strDefine.Split(","c)
-            Dim lstPart() As String = strCol.Split(":"c)
-            If Not dt.Columns.Contains(lstPart(0)) Then dt.Columns.Add(lstPart(0), Type.GetType("System." & lstPart(1)))
-        Next
-        Return FillTable(ds, strTable, strSql, args)
+        Try
+            If Not ds.Tables.Contains(strTable) Then ds.Tables.Add(strTable)
+            Dim dt As DataTable = ds.Tables(strTable)
+            For Each col As DataColumn In New clsTDataTable(Of DataRow)(strTable, strDefine).Columns
+                If Not dt.Columns.Contains(col.ColumnName) Then dt.Columns.Add(col.ColumnName, col.DataType)
+            Next
+            FillTable(ds, strTable, strSql, args)
+        Catch ex As Exception
+            clsTTrace.TraceError(ex)
+        End Try
+        Return ds
     End Function
 
     '销售查询的where: 调用者的条件, 不显示全部时只要当前用户的销售单(单头的别名strXsd, 参数见SpxsArgs)
@@ -95,64 +99,38 @@ Partial Public Class clsTSpxx
 
     'POS按商品汇总的销售: 表POS销售商品(商品条码, 商品名称, 商品数量, 商品金额)
     Public Function GetQryPosSpxs(ByVal ds As DataSet, ByVal strWhere As String, ByVal bShowAll As Boolean) As DataSet
-        Try
-            Return FillDefined(ds, "POS销售商品", "商品条码:String,商品名称:String,商品数量:Double,商品金额:Decimal", _
-                "select max(c.商品条码) as 商品条码, max(a.商品名称) as 商品名称, sum(a.销售数量) as 商品数量, sum(a.销售总金额) as 商品金额" & _
-                SPXS_FROM & SpxsWhere(strWhere, bShowAll) & " group by a.商品操作ID order by max(c.商品条码)", SpxsArgs(bShowAll))
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return ds
-        End Try
+        Return FillDefined(ds, "POS销售商品", "商品条码:String,商品名称:String,商品数量:Double,商品金额:Decimal", _
+            "select max(c.商品条码) as 商品条码, max(a.商品名称) as 商品名称, sum(a.销售数量) as 商品数量, sum(a.销售总金额) as 商品金额" & _
+            SPXS_FROM & SpxsWhere(strWhere, bShowAll) & " group by a.商品操作ID order by max(c.商品条码)", SpxsArgs(bShowAll))
     End Function
 
     '销售明细: 表POS销售商品(每个销售商品一行)
     Public Function GetQrySpxs(ByVal ds As DataSet, ByVal strWhere As String, ByVal bShowAll As Boolean) As DataSet
-        Try
-            Return FillDefined(ds, "POS销售商品", "商品条码:String,销售单价:Decimal,销售数量:Double,打折率:Decimal,销售总金额:Decimal,折后单价:Decimal", _
-                "select a.操作ID as 操作ID, a.商品名称 as 商品名称, c.商品单位 as 商品单位, c.商品条码 as 商品条码, a.操作员 as 操作员, a.销售单价 as 销售单价, " & _
-                "a.销售数量 as 销售数量, a.打折率 as 打折率, a.折后金额 as 折后单价, a.销售总金额 as 销售总金额" & _
-                SPXS_FROM & SpxsWhere(strWhere, bShowAll) & " order by a.操作时间, a.操作ID", SpxsArgs(bShowAll))
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return ds
-        End Try
+        Return FillDefined(ds, "POS销售商品", "商品条码:String,销售单价:Decimal,销售数量:Double,打折率:Decimal,销售总金额:Decimal,折后单价:Decimal", _
+            "select a.操作ID as 操作ID, a.商品名称 as 商品名称, c.商品单位 as 商品单位, c.商品条码 as 商品条码, a.操作员 as 操作员, a.销售单价 as 销售单价, " & _
+            "a.销售数量 as 销售数量, a.打折率 as 打折率, a.折后金额 as 折后单价, a.销售总金额 as 销售总金额" & _
+            SPXS_FROM & SpxsWhere(strWhere, bShowAll) & " order by a.操作时间, a.操作ID", SpxsArgs(bShowAll))
     End Function
 
     '销售单(单头), 按strOrder排序
     Public Function GetQrySpxsd(ByVal ds As DataSet, ByVal strWhere As String, ByVal strOrder As String, ByVal bShowAll As Boolean) As DataSet
-        Try
-            If ds Is Nothing Then ds = New DataSet
-            Dim strSql As String = "select a.* from POS销售单 a" & SpxsWhere(strWhere, bShowAll, "a")
-            If Not String.IsNullOrEmpty(strOrder) Then strSql &= " order by " & strOrder
-            Return FillTable(ds, "POS销售单", strSql, SpxsArgs(bShowAll))
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return ds
-        End Try
+        Dim strSql As String = "select a.* from POS销售单 a" & SpxsWhere(strWhere, bShowAll, "a")
+        If Not String.IsNullOrEmpty(strOrder) Then strSql &= " order by " & strOrder
+        Return FillQuery(ds, "POS销售单", strSql, SpxsArgs(bShowAll))
     End Function
 
     '按商品统计销售
     Public Function GetQryTjSpxs(ByVal ds As DataSet, ByVal strWhere As String) As DataSet
-        Try
-            Return FillDefined(ds, "POS销售商品", "销售数量:Double,销售总金额:Decimal", _
-                "select max(c.商品条码) as 商品条码, max(a.商品名称) as 商品名称, sum(a.销售数量) as 销售数量, sum(a.销售总金额) as 销售总金额" & _
-                SPXS_FROM & SpxsWhere(strWhere, True) & " group by a.商品操作ID order by sum(a.销售总金额) desc")
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return ds
-        End Try
+        Return FillDefined(ds, "POS销售商品", "销售数量:Double,销售总金额:Decimal", _
+            "select max(c.商品条码) as 商品条码, max(a.商品名称) as 商品名称, sum(a.销售数量) as 销售数量, sum(a.销售总金额) as 销售总金额" & _
+            SPXS_FROM & SpxsWhere(strWhere, True) & " group by a.商品操作ID order by sum(a.销售总金额) desc")
     End Function
 
     '按收银员(VV_ID)统计销售
     Public Function GetQryTjSpxsByVvId(ByVal ds As DataSet, ByVal strWhere As String) As DataSet
-        Try
-            Return FillDefined(ds, "POS销售单", "销售单数:Int32,销售数量:Double,销售总金额:Decimal", _
-                "select b.VV_ID as VV_ID, count(distinct b.操作ID) as 销售单数, sum(a.销售数量) as 销售数量, sum(a.销售总金额) as 销售总金额" & _
-                SPXS_FROM & SpxsWhere(strWhere, True) & " group by b.VV_ID order by b.VV_ID")
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return ds
-        End Try
+        Return FillDefined(ds, "POS销售单", "销售单数:Int32,销售数量:Double,销售总金额:Decimal", _
+            "select b.VV_ID as VV_ID, count(distinct b.操作ID) as 销售单数, sum(a.销售数量) as 销售数量, sum(a.销售总金额) as 销售总金额" & _
+            SPXS_FROM & SpxsWhere(strWhere, True) & " group by b.VV_ID order by b.VV_ID")
     End Function
 
     '期间内的销售单和销售商品, 填入ds
@@ -175,12 +153,10 @@ Partial Public Class clsTSpxx
             If Not strEndDate.Contains(":") Then strEndDate &= " 23:59:59"
             Dim dtStart As Date = Date.Parse(strStartDate)
             Dim dtEnd As Date = Date.Parse(strEndDate)
-            Dim dt As DataTable = sData.GetDataTable("select sum(a.销售总金额) as 销售金额, sum(a.销售数量 * c.预设进价) as 销售成本" & SPXS_FROM & _
-                                                     "where a.操作时间 between @p0 and @p1", dtStart, dtEnd)
-            If dt.Rows.Count > 0 Then
-                If Not dt.Rows(0).IsNull(0) Then rlt.dXsje = CDec(dt.Rows(0)(0))
-                If Not dt.Rows(0).IsNull(1) Then rlt.dXscb = CDec(dt.Rows(0)(1))
-            End If
+            Dim row As DataRow = sData.GetDataTable("select sum(a.销售总金额) as 销售金额, sum(a.销售数量 * c.预设进价) as 销售成本" & SPXS_FROM & _
+                                                    "where a.操作时间 between @p0 and @p1", dtStart, dtEnd).Rows(0)
+            rlt.dXsje = Dec0(row(0))
+            rlt.dXscb = Dec0(row(1))
             rlt.dXslr = rlt.dXsje - rlt.dXscb
             rlt.dCgJhDCount = CDec(sData.ExecuteScalar("select count(distinct 进货单操作ID) from 商品采购 where 操作时间 between @p0 and @p1", dtStart, dtEnd))
         Catch ex As Exception
@@ -193,13 +169,7 @@ Partial Public Class clsTSpxx
 #Region "会员和积分"
     '会员: strWhere为""或" and (…) or (…)", 整个作为一个条件
     Public Function GetHyxx(ByVal ds As dsHyxx, ByVal strWhere As String) As dsHyxx
-        Try
-            If ds Is Nothing Then ds = New dsHyxx
-            Return FillTable(ds, "HYXX", "select * from HYXX where " & WhereOf(strWhere) & " order by ID")
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return ds
-        End Try
+        Return FillQuery(ds, "HYXX", "select * from HYXX where " & WhereOf(strWhere) & " order by ID")
     End Function
 
     Public Function InsertHyxx(ByVal row As dsHyxx.HYXXRow) As Integer
@@ -232,16 +202,10 @@ Partial Public Class clsTSpxx
 
 #Region "本地联系人"
     Public Function GetVVInfo(ByVal ds As dsVVInfo, ByVal strWhere As String) As dsVVInfo
-        Try
-            If ds Is Nothing Then ds = New dsVVInfo
-            Return FillTable(ds, "VVINFO", "select * from VVINFO where " & WhereOf(strWhere) & " order by VV_ID")
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return ds
-        End Try
+        Return FillQuery(ds, "VVINFO", "select * from VVINFO where " & WhereOf(strWhere) & " order by VV_ID")
     End Function
 
-    '写入ds的全部联系人(不论RowState), 返回行数
+    '写入ds的全部联系人(不论RowState, 删除了的除外), 返回行数
     Public Function InsertVVInfo(ByVal ds As dsVVInfo) As Integer
         Try
             Dim lstSql As New List(Of String)
@@ -313,23 +277,11 @@ Partial Public Class clsTSpxx
 
 #Region "城市和行业"
     Public Function GetCnCity(ByVal ds As dsCnCity) As dsCnCity
-        Try
-            If ds Is Nothing Then ds = New dsCnCity
-            Return FillTable(ds, "CNCITY", "select * from CNCITY order by CITY_ID")
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return ds
-        End Try
+        Return FillQuery(ds, "CNCITY", "select * from CNCITY order by CITY_ID")
     End Function
 
     Public Function GetDictBusi(ByVal ds As dsDictBusi) As dsDictBusi
-        Try
-            If ds Is Nothing Then ds = New dsDictBusi
-            Return FillTable(ds, "DICTBUSI", "select * from DICTBUSI order by BUSI_ID")
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return ds
-        End Try
+        Return FillQuery(ds, "DICTBUSI", "select * from DICTBUSI order by BUSI_ID")
     End Function
 #End Region
 
@@ -341,13 +293,7 @@ Partial Public Class clsTSpxx
 
     '等待执行的SQL: 表DBSQL(操作ID, SQLTEXT, 操作时间, EXNET), 按排队的先后
     Public Function GetDbSQLDs(ByVal ds As DataSet) As DataSet
-        Try
-            If ds Is Nothing Then ds = New DataSet
-            Return FillTable(ds, "DBSQL", "select 操作ID, SQLTEXT, 操作时间, EXNET from DBSQL where EXNET = 0 order by 操作时间, 操作ID")
-        Catch ex As Exception
-            clsTTrace.TraceError(ex)
-            Return ds
-        End Try
+        Return FillQuery(ds, "DBSQL", "select 操作ID, SQLTEXT, 操作时间, EXNET from DBSQL where EXNET = 0 order by 操作时间, 操作ID")
     End Function
 
     '把ds中(已在VV服务器上执行)的SQL标为已执行

@@ -71,12 +71,8 @@ Partial Public Class clsTSpxx
 
     '列定义 → (列名, 数据库类型)
     Private Function SqlColumns(ByVal strDefine As String) As List(Of String())
-        Dim lst As New List(Of String())
-        For Each strCol As String In strDefine.Split(","c)
-            Dim lstPart() As String = strCol.Trim().Split(":"c)
-            lst.Add(New String() {lstPart(0), SqlType(lstPart(0), If(lstPart.Length > 1, lstPart(1), "String"))})
-        Next
-        Return lst
+        Return (From col As DataColumn In New clsTDataTable(Of DataRow)("", strDefine).Columns
+                Select New String() {col.ColumnName, SqlType(col.ColumnName, col.DataType.Name)}).ToList()
     End Function
 
     Private Function CreateTableSql(ByVal def() As String) As String
@@ -112,7 +108,6 @@ Partial Public Class clsTSpxx
     Private Function CreateOrAlterTable(ByVal def() As String, ByVal lstTables As HashSet(Of String)) As Integer
         If Not lstTables.Contains(def(0)) Then
             sData.ExecuteSql(CreateTableSql(def))
-            lstTables.Add(def(0))
             Return 1
         End If
         Dim iCount As Integer = 0

@@ -8,7 +8,6 @@ Partial Public Class clsTSpxx
     Public gVvUserId As String = ""
     Private mDbType As EnumDbType
     Private sData As clsTDb
-    Private sEncry As New PCLASS_C001.pub.clsTCryptStr
 
     Public Sub initSpxx(ByVal dbType As EnumDbType, ByVal dataMe As Object)
         mDbType = dbType
@@ -43,14 +42,48 @@ Partial Public Class clsTSpxx
         Return ds
     End Function
 
-    '商品信息.商品名称存的是加密后的文字, 读出时还原
-    Private Sub DecryptSpmc(ByVal dt As DataTable)
-        If dt Is Nothing OrElse Not dt.Columns.Contains("商品名称") Then Return
-        For Each row As DataRow In dt.Rows
-            If Not row.IsNull("商品名称") Then row("商品名称") = sEncry.DecryptString(CStr(row("商品名称")))
-        Next
-        dt.AcceptChanges()
-    End Sub
+    '执行一条SQL, 返回影响的行数, 出错 -1
+    Private Function RunSql(ByVal strSql As String, ByVal ParamArray args() As Object) As Integer
+        Try
+            Return sData.ExecuteSql(strSql, args)
+        Catch ex As Exception
+            clsTTrace.TraceError(ex)
+            Return -1
+        End Try
+    End Function
+
+    '第一行第一列; 没有或为空时objNone, 出错时objError
+    Private Function ScalarOf(ByVal objNone As Object, ByVal objError As Object, ByVal strSql As String, ByVal ParamArray args() As Object) As Object
+        Try
+            Return If(sData.ExecuteScalar(strSql, args), objNone)
+        Catch ex As Exception
+            clsTTrace.TraceError(ex)
+            Return objError
+        End Try
+    End Function
+
+    '按列表的列插入一行(行中没有的列为NULL)
+    Private Function InsertRow(ByVal strTable As String, ByVal strCols() As String, ByVal row As DataRow) As Integer
+        Try
+            Return sData.ExecuteSql(InsertSqlOf(strTable, strCols), ValuesOf(row, strCols))
+        Catch ex As Exception
+            clsTTrace.TraceError(ex)
+            Return -1
+        End Try
+    End Function
+
+    '类型化表的列定义("列:类型,…")中的列名
+    Private Shared Function ColsOf(ByVal strDefine As String) As String()
+        Return strDefine.Split(","c).Select(Function(s) s.Split(":"c)(0).Trim()).ToArray()
+    End Function
+
+    Private Shared Function ValuesOf(ByVal row As DataRow, ByVal strCols() As String) As Object()
+        Return strCols.Select(Function(s) If(row.Table.Columns.Contains(s), row(s), DBNull.Value)).ToArray()
+    End Function
+
+    Private Shared Function InsertSqlOf(ByVal strTable As String, ByVal strCols() As String) As String
+        Return "insert into " & strTable & " (" & String.Join(",", strCols) & ") values (" & String.Join(",", strCols.Select(Function(s, i) "@p" & i)) & ")"
+    End Function
 
     Public Function IsNotNull(ByVal ds As DataSet) As Boolean
         Return ds IsNot Nothing AndAlso ds.Tables.Count > 0

@@ -3,12 +3,11 @@
 ''' </summary>
 Public Class clsTTree
 
-    '根节点"所有类别", 其下每个CS_TypeName = strTypeName的行一个节点; 名称为空的类别显示为"其它"
+    '根节点"所有类别", 其下每个CS_TypeName = strTypeName的行一个节点(空的类别已由GetLocalSpxxSplbCount记为"其它")
     Public Shared Function SetCsbTreeView(ByVal dsIn As dsCsb, ByVal tvIn As TreeView, ByVal strTypeName As String) As Integer
         Try
             Dim nodeRoot As TreeNode = tvIn.Nodes.Add("所有类别", "所有类别")
             For Each strName As String In clsTCombo.GetParaNames(dsIn, strTypeName)
-                If Text.RegularExpressions.Regex.IsMatch(strName, "^\(\d+\)$") Then strName = "其它" & strName
                 nodeRoot.Nodes.Add(strName)
             Next
             Return nodeRoot.Nodes.Count

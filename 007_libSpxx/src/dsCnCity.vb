@@ -9,12 +9,6 @@ Public Class dsCnCity
         Tables.Add(New CNCITYDataTable)
     End Sub
 
-    Public ReadOnly Property CNCITY() As CNCITYDataTable
-        Get
-            Return CType(Tables("CNCITY"), CNCITYDataTable)
-        End Get
-    End Property
-
     Public Class CNCITYDataTable
         Inherits clsTDataTable(Of CNCITYRow)
         Friend Const Define As String = "CITY_ID,COUNTRY,PROVINCE,CITY"

@@ -9,12 +9,6 @@ Public Class dsDictBusi
         Tables.Add(New DICTBUSIDataTable)
     End Sub
 
-    Public ReadOnly Property DICTBUSI() As DICTBUSIDataTable
-        Get
-            Return CType(Tables("DICTBUSI"), DICTBUSIDataTable)
-        End Get
-    End Property
-
     Public Class DICTBUSIDataTable
         Inherits clsTDataTable(Of DICTBUSIRow)
         Friend Const Define As String = "BUSI_ID,BUSI_NAME"

@@ -1,5 +1,5 @@
 ''' <summary>
-''' 类型化DataSet: 视图VW_SPXX_SPCG(商品采购及其商品信息)。列定义(Define)同时是本地数据库表的定义(见clsTSpxx.Schema.vb)。
+''' 类型化DataSet: 视图VW_SPXX_SPCG(商品采购及其商品信息)。列定义(Define)是该视图查询的列(视图见clsTSpxx.Schema.vb)。
 ''' </summary>
 Public Class dsVwSpcg
     Inherits DataSet
