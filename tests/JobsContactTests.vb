@@ -93,8 +93,10 @@ Public Class JobsContactTests
         Dim tv As New TreeView
         tv.SelectedNode = tv.Nodes.Add("VV_SUPPLIER", "S")
         Assert.True(sBiz.bizFriendGetListToNodeChild(tv) >= 1 AndAlso tv.SelectedNode.Nodes.ContainsKey(strCoName))
+        '没有设置供应商和生产商标志的联系人(手工加入的, 没有公司资料的)在好友中
         tv.SelectedNode = tv.Nodes.Add("VV_FRIEND", "F")
-        Assert.True(sBiz.bizFriendGetListToNodeChild(tv) >= 1 AndAlso tv.SelectedNode.Nodes.ContainsKey(strFriend))
+        Assert.True(sBiz.bizFriendGetListToNodeChild(tv) >= 3 AndAlso tv.SelectedNode.Nodes.ContainsKey(strFriend) AndAlso tv.SelectedNode.Nodes.ContainsKey(strRemote))
+        Assert.Contains(strManual, tv.SelectedNode.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
         Dim dsNode As New dsVVInfo
         Assert.Equal(1, sBiz.bizFriendGetDsVVInfoByNodeName("VV_SUPPLIER", dsNode))
         Assert.Equal(strCo & "co@shop.example", String.Concat(dsNode.VVINFO.Select("VV_ID in (" & strCo & "," & strFriend & ")").Select(Function(r) r("VV_ID").ToString & r("VV_MAIL").ToString)))
@@ -157,13 +159,17 @@ Public Class JobsContactTests
             File.WriteAllText(strOld(i), "Error")
             File.SetLastWriteTime(strOld(i), Today.AddDays(iDays(i)).AddHours(12))
         Next
+        '今天的ErrorLog早于TraceLog写入, 也随历史日志发送
+        clsTTrace.TraceError(New ApplicationException("J27"))
         clsTTrace.TraceInformation("J27")
+        Dim strMine As String = Path.Combine(NewDir("j27"), "mine.txt")
+        File.WriteAllText(strMine, "mine")
 
         Using smtp As New SmtpServer
             Assert.Equal(1, sBiz.bizHelpSendLogMail().iReturn)
             Assert.Equal(1, sBiz.bizHelpSendHisLogMail(2, False, True).iReturn)
             Assert.Equal(1, sBiz.bizHelpSendSupportMail("P1", "x").iReturn)
-            Assert.Equal(1, sBiz.bizHelpSendMeMail("memo", "x", New String() {}).iReturn)
+            Assert.Equal(1, sBiz.bizHelpSendMeMail("memo", "x", New String() {strMine}).iReturn)
             Assert.Equal(1, sBiz.bizHelpUserQuestion("Q1", "Q2").iReturn)
             sBiz.lstMailList = New List(Of Net.Mail.MailMessage) From {New Net.Mail.MailMessage("a@shop.example", "c1@shop.example", "sale", "x")}
             Assert.Equal(0, sBiz.bizHelpSendMails())
@@ -183,6 +189,11 @@ Public Class JobsContactTests
                 Assert.Single(strSent, strOne)
             Next
         End Using
+        '发送后附件的文件已关闭: 错误日志可以续写, 用户的文件可以再写
+        Dim strMark As String = "J27-" & Guid.NewGuid().ToString()
+        clsTTrace.TraceError(New ApplicationException(strMark))
+        Assert.Contains(strMark, File.ReadAllText(clsTTrace.mTraceFile.Replace("TraceLog_", "ErrorLog_")))
+        File.WriteAllText(strMine, "again")
         For Each strFile As String In strOld
             File.Delete(strFile)
         Next

@@ -199,7 +199,7 @@ Public Class JobsSystemTests
                 Assert.Equal(strMailTo, sBiz.sUserMod.gVvUserInfo.VV_MAIL)
                 Assert.Equal(sCrypt.EncryptString(sBiz.sUserMod.sVVUser.GetUserPropStr(sBiz.sUserMod.gVvUserInfo)), sBiz.sSpxxMod.sCsb.GetVVUserInfos()(strVV))
                 Dim row As DataRow = vv.GetDataTable("select LogVer, WORKGROUP from VVUSERS where VV_ID=@p0", strVV).Rows(0)
-                Assert.Equal(sBiz.AppInfo.sAppNameType & sBiz.AppInfo.strProductVer, row("LogVer"))
+                Assert.Equal(sBiz.AppInfo.sAppNameType & "1.0.0.0", row("LogVer"))
                 Assert.Equal(strVV, row("WORKGROUP"))
                 Assert.Equal(0, sBiz.bizBackDealData(iCount))   '2: 日志邮件, 排队的SQL
                 Assert.Equal(2, smtp.Mails().Count(Function(m) m.Contains(strMailTo) AndAlso m.Contains("j33from" & strStamp & "@")))

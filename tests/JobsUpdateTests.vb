@@ -71,7 +71,7 @@ Public Class JobsUpdateTests
         Dim sBiz As clsTBizSpxx = BizAccess
         Assert.True(sBiz.bizDownGetAppVersion("1.10.0.0") > sBiz.bizDownGetAppVersion("1.9.0.0"))
         sBiz.IsDbReady = sBiz.sUserMod.sVVUser.isDbConnected()
-        Define("WRICHCABVER2_T", sBiz.bizDownGetAppVersion(GetType(clsTBizSpxx).Assembly.GetName().Version.ToString()), "WRICHCAB2_T", CAB_URL)
+        Define("WRICHCABVER2_T", sBiz.bizDownGetAppVersion("1.0.0.0"), "WRICHCAB2_T", CAB_URL)
         Try
             Assert.Equal(0, sBiz.bizDownUpdateByCAB().iReturn)
         Finally

@@ -141,6 +141,9 @@ Public Class JobsUserTests
         Assert.Equal({101, 12, 31, 121}, cbx.Take(4).Select(Function(c) c.Items.Count))
         Assert.Equal(CStr(Today.Year), cbx(0).Items(0))
         Assert.Equal({"完全共享", "完全保密", "仅联系人可见"}, dsProtect.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+        Assert.Equal(34, dsCity.Tables("CNCITY").Select("COUNTRY='中国'").Length)
+        Assert.Single(dsCity.Tables("CNCITY").Select("PROVINCE='广东' and CITY='广州'"))
+        Assert.Equal("超市", dsBusi.Tables("DICTBUSI").Rows(0)("BUSI_NAME"))
         Assert.Equal(-1, CInt(dsInfo.VVUSERINFO(0)("VV_PROTECT")))
         Assert.Equal(strVV, CStr(dsInfo.VVCOINFO(0)("VV_ID")))
     End Sub

@@ -31,6 +31,11 @@ Public Class LibSpxxSchemaTests
         Assert.Equal(0, sSpxx.CheckViewMissingByDefine)
         Assert.Equal(0, sSpxx.CheckTableAndColumnsByDefine())
         Assert.Equal(1L, CLng(db.ExecuteScalar("select count(*) from 参数表 where CS_TypeName=@p0 and CS_ParaName=@p1", "商品类别", "零称类")))
+        '字典只填一次; 联系人没有设置的标志为0
+        Assert.Equal(0, sSpxx.InitTableData())
+        Assert.Equal(43L, CLng(db.ExecuteScalar("select (select count(*) from CNCITY) + (select count(*) from DICTBUSI)")))
+        db.ExecuteSql("insert into VVINFO (VV_ID) values (1)")
+        Assert.Equal(1L, CLng(db.ExecuteScalar("select count(*) from VVINFO where not(IS_SUPPLIER=1 or IS_PRODUCER=1) and IS_STORE=0")))
 
         '视图VW_SPXX_SPCG: 采购行及其商品名称, VV_ID为数字
         db.ExecuteSql("insert into 商品信息 (操作ID, 商品条码, 商品名称, 是否不积分, 操作时间) values (@p0, @p1, @p2, @p3, @p4)", "311000000000000001", "690001", "enc", True, Now)

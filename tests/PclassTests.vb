@@ -73,6 +73,9 @@ Public Class MailTests
         Dim sMail As New clsTMail
         Assert.Contains("发送失败", sMail.SendMail("a@shop.example", "s", "b"))
         sMail.InitMail("127.0.0.1", "user", "pwd", "0")
-        Assert.Contains("发送失败", sMail.SendMail("a@shop.example", "s", "b", "", "/no/such/file"))
+        Dim strFile As String = Path.Combine(NewDir("mail"), "a.txt")
+        File.WriteAllText(strFile, "a")
+        Assert.Contains("发送失败", sMail.SendMail("a@shop.example", "s", "b", "", "/no/such/file", strFile))
+        File.WriteAllText(strFile, "again")
     End Sub
 End Class

@@ -4,8 +4,8 @@ Namespace pub
 
     ''' <summary>
     ''' The base of the libraries' typed DataTables: the columns come from a list such as
-    ''' "操作ID,数量:Decimal,操作时间:DateTime" (String when no type is given), rows are built as TRow,
-    ''' and the typed table may name a primary key.
+    ''' "操作ID,数量:Decimal,操作时间:DateTime,标志:Int32:0" (String when no type is given; a third part is
+    ''' the column's default), rows are built as TRow, and the typed table may name a primary key.
     ''' </summary>
     Public Class clsTDataTable(Of TRow As DataRow)
         Inherits DataTable
@@ -20,6 +20,7 @@ Namespace pub
                 Dim lstPart() As String = strCol.Trim().Split(":"c)
                 Dim strType As String = If(lstPart.Length > 1, lstPart(1), "String")
                 Columns.Add(lstPart(0), Type.GetType("System." & strType))
+                If lstPart.Length > 2 Then Columns(lstPart(0)).DefaultValue = lstPart(2)
             Next
             If strKey.Length > 0 Then PrimaryKey = New DataColumn() {Columns(strKey)}
         End Sub

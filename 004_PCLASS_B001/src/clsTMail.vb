@@ -35,7 +35,8 @@ Namespace pub
                     If mUser.Length > 0 Then smtp.Credentials = New NetworkCredential(mUser, mPassword)
                     strFrom = If(IsValidEmail(mUser), mUser, mUser & "@" & mServer)
                 End SyncLock
-                Using msg As New MailMessage(strFrom, strTo, strSubject, strBody)
+                '附件的文件在返回时关闭, 发送失败也一样 (Mono的MailMessage.Dispose不关闭它们)
+                Using msg As New MailMessage(strFrom, strTo, strSubject, strBody), lstAttach As AttachmentCollection = msg.Attachments
                     For Each strFile As String In strFiles
                         If Not String.IsNullOrEmpty(strFile) AndAlso File.Exists(strFile) Then msg.Attachments.Add(New Attachment(strFile))
                     Next

@@ -27,6 +27,18 @@ Partial Public Class clsTSpxx
         New String() {"DICTSPLB", "SPLB_CODE,SPLB_NAME", "SPLB_CODE", "0"}, _
         New String() {"SUPPLIER", "SUPPLIER_ID,SUPPLIER_NAME", "SUPPLIER_ID", "2"}}
 
+    '字典表的行(InitTableData在表是空的时候填入): 表名, 然后每行的值按列定义的顺序以","分隔
+    Private Shared ReadOnly mDictRows()() As String = { _
+        New String() {"CNCITY", _
+            "11,中国,北京,北京", "12,中国,天津,天津", "13,中国,河北,石家庄", "14,中国,山西,太原", "15,中国,内蒙古,呼和浩特", _
+            "21,中国,辽宁,沈阳", "22,中国,吉林,长春", "23,中国,黑龙江,哈尔滨", "31,中国,上海,上海", "32,中国,江苏,南京", _
+            "33,中国,浙江,杭州", "34,中国,安徽,合肥", "35,中国,福建,福州", "36,中国,江西,南昌", "37,中国,山东,济南", _
+            "41,中国,河南,郑州", "42,中国,湖北,武汉", "43,中国,湖南,长沙", "44,中国,广东,广州", "45,中国,广西,南宁", _
+            "46,中国,海南,海口", "50,中国,重庆,重庆", "51,中国,四川,成都", "52,中国,贵州,贵阳", "53,中国,云南,昆明", _
+            "54,中国,西藏,拉萨", "61,中国,陕西,西安", "62,中国,甘肃,兰州", "63,中国,青海,西宁", "64,中国,宁夏,银川", _
+            "65,中国,新疆,乌鲁木齐", "71,中国,台湾,台北", "81,中国,香港,香港", "82,中国,澳门,澳门"}, _
+        New String() {"DICTBUSI", "01,超市", "02,便利店", "03,食品", "04,服装", "05,五金", "06,文具", "07,药店", "08,餐饮", "09,其它"}}
+
     '长文字列(MariaDB上用TEXT, 其它文字列VARCHAR(255))
     Private Const LONG_TEXT_COLUMNS As String = ",商品名称,备注,MEMOINFO,SQLTEXT,参数值,"
 
@@ -69,10 +81,10 @@ Partial Public Class clsTSpxx
         End Select
     End Function
 
-    '列定义 → (列名, 数据库类型)
+    '列定义 → (列名, 数据库类型和定义的缺省值)
     Private Function SqlColumns(ByVal strDefine As String) As List(Of String())
         Return (From col As DataColumn In New clsTDataTable(Of DataRow)("", strDefine).Columns
-                Select New String() {col.ColumnName, SqlType(col.ColumnName, col.DataType.Name)}).ToList()
+                Select New String() {col.ColumnName, SqlType(col.ColumnName, col.DataType.Name) & If(IsDBNull(col.DefaultValue), "", " DEFAULT " & CStr(col.DefaultValue))}).ToList()
     End Function
 
     Private Function CreateTableSql(ByVal def() As String) As String
@@ -215,12 +227,21 @@ Partial Public Class clsTSpxx
         End Try
     End Function
 
-    '新数据库必备的行: 参数表的必备项目(由clsTCsb.UpdateCsbDefaultValue定义, 如商品类别'零称类'); 返回插入的行数, 出错-1
+    '新数据库必备的行: 参数表的必备项目(由clsTCsb.UpdateCsbDefaultValue定义, 如商品类别'零称类')和空字典表的行(mDictRows); 返回插入的行数, 出错-1
     Public Function InitTableData() As Integer
         Try
             Dim csb As New clsTCsb
             csb.init(mDbType, sData, Nothing)
-            Return csb.UpdateCsbDefaultValue()
+            Dim lstSql As New List(Of String)
+            Dim lstArgs As New List(Of Object())
+            For Each def() As String In mDictRows
+                If CInt(sData.ExecuteScalar("select count(*) from `" & def(0) & "`")) > 0 Then Continue For
+                For Each strRow As String In def.Skip(1)
+                    lstSql.Add(InsertSqlOf(def(0), ColsOf(GetTableDefine(def(0))(1))))
+                    lstArgs.Add(strRow.Split(","c))
+                Next
+            Next
+            Return csb.UpdateCsbDefaultValue() + If(lstSql.Count = 0, 0, sData.ExecuteSqlTran(lstSql, lstArgs))
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return -1

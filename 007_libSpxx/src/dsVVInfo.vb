@@ -17,7 +17,7 @@ Public Class dsVVInfo
 
     Public Class VVINFODataTable
         Inherits clsTDataTable(Of VVINFORow)
-        Friend Const Define As String = "VV_ID:Decimal,VV_NAME,VV_MAIL,VV_MOBILE,VV_TEL,CONT,CO_NAME,CO_ADDR,CO_WEB,CO_BANK,CO_BANKACCOUNT,CO_BUSI,CO_DUTY,IS_STORE:Int32,IS_PRODUCER:Int32,IS_SUPPLIER:Int32,CZY,CRDATE:DateTime"
+        Friend Const Define As String = "VV_ID:Decimal,VV_NAME,VV_MAIL,VV_MOBILE,VV_TEL,CONT,CO_NAME,CO_ADDR,CO_WEB,CO_BANK,CO_BANKACCOUNT,CO_BUSI,CO_DUTY,IS_STORE:Int32:0,IS_PRODUCER:Int32:0,IS_SUPPLIER:Int32:0,CZY,CRDATE:DateTime"
 
         Public Sub New()
             MyBase.New("VVINFO", Define)
