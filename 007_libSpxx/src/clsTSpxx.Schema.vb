@@ -236,8 +236,9 @@ Partial Public Class clsTSpxx
             Dim lstArgs As New List(Of Object())
             For Each def() As String In mDictRows
                 If CInt(sData.ExecuteScalar("select count(*) from `" & def(0) & "`")) > 0 Then Continue For
+                Dim strInsert As String = InsertSqlOf(def(0), ColsOf(GetTableDefine(def(0))(1)))
                 For Each strRow As String In def.Skip(1)
-                    lstSql.Add(InsertSqlOf(def(0), ColsOf(GetTableDefine(def(0))(1))))
+                    lstSql.Add(strInsert)
                     lstArgs.Add(strRow.Split(","c))
                 Next
             Next
