@@ -82,6 +82,12 @@ Public Class JobsContactTests
         Assert.True(sBiz.bizFriendSearchVVUser(dsUser, strFriend) >= 1)
         Dim dtUser As DataTable = dsUser.Tables("VVUSERS")
         Assert.Equal(1, sBiz.bizFriendAddVVUser(GridOf(dtUser, False, dtUser.Rows.IndexOf(dtUser.Select("帐号=" & strFriend)(0))), "VVUSERS"))
+        '资料公开而没有公司资料的用户
+        Dim strOpen As String = NewVVUser(0, "open@shop.example")
+        db.ExecuteSql("insert into VVUSERINFO (VV_ID, VV_PROTECT) values (@p0, 0)", strOpen)
+        Assert.True(sBiz.bizFriendSearchVVUser(dsUser, strOpen) >= 1)
+        dtUser = dsUser.Tables("VVUSERS")
+        Assert.Equal(1, sBiz.bizFriendAddVVUser(GridOf(dtUser, False, dtUser.Rows.IndexOf(dtUser.Select("帐号=" & strOpen)(0))), "VVUSERS"))
         Dim dsRemote As dsVVUserInfo = sBiz.sUserMod.sVVUser.GetVVUserInfoByVVId(New dsVVUserInfo, strRemote)
         Assert.Equal(1, sBiz.bizFriendAddVVCoFromRemote(dsRemote).iReturn)
         Assert.Equal(0, sBiz.bizFriendAddVVCoFromRemote(dsRemote).iReturn)
@@ -116,11 +122,13 @@ Public Class JobsContactTests
         SignedIn(sBiz)
         Dim strTag As String = New clsTComm().GetCZID("CSV")
         Dim dsVVInfo As dsVVInfo = Manual(sBiz, "A" & strTag, "13900000009")
+        dsVVInfo.VVINFO(0).CO_ADDR = "北京路1号,2楼"
         Assert.Equal(1, sBiz.bizFriendAddVVCoManual(dsVVInfo))
         Assert.Equal(1, sBiz.bizFriendGetDsVVInfoByNodeName("", dsVVInfo))
         Dim strFile As String = ""
         Assert.Equal(1, sBiz.bizFriendExportContactDataToCsv(dsVVInfo, strFile))
         Assert.Contains("A" & strTag & ",13900000009,", File.ReadAllText(strFile))
+        Assert.Contains(",""北京路1号,2楼"",", File.ReadAllText(strFile))
         Assert.Equal(1, sBiz.bizFriendExportContactMbForCsv())
         Assert.StartsWith("姓名,移动电话,", File.ReadAllText(Path.Combine(sBiz.AppInfo.strLocalAppPath, "联系人模板.csv")))
 

@@ -49,6 +49,9 @@ Public Class JobsPosTests
         Assert.Equal(1, sBiz.bizCgjhSaveCgxxBySpCzidAndPrice(dsSpcg, "", EnumKcbdType.采购退货, strCzid, "2", "6.5"))
         Assert.Equal(-2D, Stock(sBiz, strCzid))
         Assert.Equal(6.5D, CDec(sBiz.bizCgjhGetSpxxBySpCzid(strCzid, dsSpxx).strScjj))
+        '其它类型不保存, 待入库的一行和库存不变
+        Assert.Equal(0, sBiz.bizCgjhSaveCgxxBySpCzidAndPrice(dsSpcg, "", EnumKcbdType.盘点调整, strCzid, "3", "6.5"))
+        Assert.Equal(-2D, Stock(sBiz, strCzid))
 
         '按字段值的一行和它的进货单
         Dim strJhd As String = New clsTComm().GetCZID("JHD")
@@ -110,6 +113,11 @@ Public Class JobsPosTests
         Assert.True(rlt.bDownloaded)
         Assert.Equal(38D, rlt.dSpSum)
         Assert.Equal(1, CInt(VVServer().ExecuteScalar("select count(*) from VVSPENDS where VV_ID=@p0 and SPMEMO=@p1", strVVId, strSptmC)))
+        '下载了但数量不对: 没有加入销售
+        Dim strSptmD As String = NewCode()
+        VVServer().ExecuteSql("insert into SPXX (操作ID, 所属类别, 商品条码, 商品名称, 预设售价) values (@p0, '饮料', @p1, '可乐', 3)", New clsTComm().GetCZID("311"), strSptmD)
+        Assert.Equal(-1, sBiz.bizSpPosGetSpxx(dsSpxx, ds, strSptmD, "两", strXsd, 4, rlt.dSpSum, "").iReturn)
+        Assert.Equal(3, ds.POS销售商品.Count)
         '任意价商品
         rlt = sBiz.bizSpPosGetSpxxAnyPrice(dsSpxx, ds, "1", strXsd, 4, rlt.dSpSum, "")
         Assert.Equal(48D, rlt.dSpSum)

@@ -35,6 +35,9 @@ Public Class JobsProductTests
         Dim strCzid As String = row.操作ID
         Assert.Equal(1, sBiz.bizSpxxAddSpxxToLocal(row, rowIns, strTm1, "百事可乐", strLb, "BSKL", "500ml", "瓶", "4", "", "", False, "10").iReturn)
         Assert.Equal(strCzid, rowIns.操作ID)
+        '售价不是数字: 出错, 已存的商品还在
+        Assert.ThrowsAny(Of Exception)(Sub() sBiz.bizSpxxAddSpxxToLocal(row, rowIns, strTm1, "百事可乐", strLb, "BSKL", "500ml", "瓶", "四元", "", "", False, "10"))
+        Assert.True(sBiz.sSpxxMod.sSpxx.IsExistLocalSpxxFindByBarcode(strTm1))
 
         '删除绑定的DataGridView中选中的行
         Dim grid As DataGridView = GridOf(ds.商品信息, False, ds.商品信息.Rows.IndexOf(ds.商品信息.First(Function(r) r.商品条码 = strTm2)))
@@ -172,7 +175,7 @@ Public Class JobsProductTests
         Dim sBiz As clsTBizSpxx = BizAccess
         SignedIn(sBiz)
         Dim strLb As String = NewName("J13")
-        Dim strTms() As String = {NewCode(), NewCode(), NewCode(), NewCode()}
+        Dim strTms() As String = {NewCode(), NewCode(), NewCode(), NewCode(), NewCode(), NewCode()}
 
         'CSV模板, 填上两个商品后导入
         Assert.Equal(1, sBiz.bizSpxxExportSpxxMbForCsv())
@@ -203,6 +206,14 @@ Public Class JobsProductTests
         Assert.Equal("参考售价", xlw.Cells(1, 8).value)
         xlw.SaveAs(strXls)
         Assert.Equal(1, sBiz.bizSpxxImportSpxxFromXls(strXls, ds))
+        Assert.Equal(1, ImportIntoDb(sBiz, ds))
+
+        '没有进价列, 没有售价列: 价格不设
+        File.WriteAllLines(strCsv, {"商品条码,商品名称,所属类别,参考售价", strTms(4) & ",盐," & strLb & ",2"})
+        Assert.Equal(1, sBiz.bizSpxxImportSpxxFromCsv(strCsv, ds))
+        Assert.Equal(1, ImportIntoDb(sBiz, ds))
+        File.WriteAllLines(strCsv, {"商品条码,商品名称,所属类别,参考进价", strTms(5) & ",糖," & strLb & ",1"})
+        Assert.Equal(1, sBiz.bizSpxxImportSpxxFromCsv(strCsv, ds))
         Assert.Equal(1, ImportIntoDb(sBiz, ds))
 
         Dim dsSp As dsSpxx = LocalRows(sBiz, strLb)

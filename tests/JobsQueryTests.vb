@@ -157,8 +157,16 @@ Public Class JobsQueryTests
         Assert.Equal(1, sBiz.bizPdxxGetNotSppdDataSet(dsNot).iReturn)
         Assert.Equal({strR2}, dsNot.Tables("PDXX").Select("商品条码 like '*" & strU & "'").Select(Function(r) CStr(r("操作ID"))))
 
+        '一行的库存调整失败(库存变动拒绝该商品): 盘点保留, 再次更新时补上
+        Assert.Equal(1, sBiz.bizPdxxAddSppdRow(New dsSpxx, dsPd, "F" & strU, "4").iReturn)
+        Dim db As clsTDb = LocalDb(iKind)
+        db.ExecuteSql(If(iKind = 1, "create trigger J21 before insert on 库存变动 when new.商品操作ID='" & strR2 & "' begin select raise(abort, 'J21'); end",
+                                    "create trigger J21 before insert on 库存变动 for each row if new.商品操作ID='" & strR2 & "' then signal sqlstate '45000'; end if"))
         Assert.True(sBiz.bizPdxxUpdateKcxxByPdResult(dsPd) > 0)
+        db.ExecuteSql("drop trigger J21")
         Assert.Equal({8D, 5D}, {sSpxx.GetCurKcslBySpczid(strR1), sSpxx.GetCurKcslBySpczid(strR2)})
+        Assert.True(sBiz.bizPdxxUpdateKcxxByPdResult(dsPd) > 0)
+        Assert.Equal({8D, 4D}, {sSpxx.GetCurKcslBySpczid(strR1), sSpxx.GetCurKcslBySpczid(strR2)})
         Assert.Equal(0, sSpxx.GetLocalPdxx(New DataSet).Tables("PDXX").Rows.Count)
     End Sub
 
@@ -208,6 +216,12 @@ Public Class JobsQueryTests
         Assert.Equal(1, sBiz.bizHyxxModiRow(ds.HYXX(0), strCard, "李四", "", "", "", "", Today, Today.AddYears(2), True, "").iReturn)
         Assert.Equal(1, sBiz.bizHyxxQryRow(strCard, ds))
         Assert.Equal({strCzid, "李四"}, {ds.HYXX(0).CZID, ds.HYXX(0).NAME})
+        '修改后保存失败(MariaDB上地址超过255个字): 原来的会员还在
+        If iKind = 2 Then
+            Assert.Equal(-1, sBiz.bizHyxxModiRow(ds.HYXX(0), strCard, "王五", "", "", "", "", Today, Today.AddYears(2), True, New String("址"c, 300)).iReturn)
+            Assert.Equal(1, sBiz.bizHyxxQryRow(strCard, ds))
+            Assert.Equal("李四", ds.HYXX(0).NAME)
+        End If
 
         '购物得100分; 兑换150不足被拒, 兑换100(正好)可以
         sBiz.sSpxxMod.sSpxx.InsertHyjf(Cols(New dsHyjf().HYJF.NewHYJFRow, "HYID", strCard, "USEDSCORE", 100), True)

@@ -92,6 +92,11 @@ Public Class JobsUpdateTests
         Dim ftp As Process = StartServer("-m pyftpdlib -i 127.0.0.1 -p 21 -u ftpuser -P ""<FTP_PASSWORD>"" -d " & strServed, 21)
         Dim strOldDir As String = Environment.CurrentDirectory
         Try
+            'FTP帐号在wrich.config中, 不在程序集中
+            Dim latin1 As Text.Encoding = Text.Encoding.GetEncoding(28591)
+            Assert.DoesNotContain(latin1.GetString(Text.Encoding.Unicode.GetBytes("<FTP_PASSWORD>")), latin1.GetString(File.ReadAllBytes(Path.Combine(BinDir, "bizSpxx.pub.dll"))))
+            Call New clsTConfig().SetConfigValue("FtpUser", "ftpuser")
+            Call New clsTConfig().SetConfigValue("FtpPassword", "<FTP_PASSWORD>")
             sBiz.sSpxxMod.InitSrv()
             Environment.CurrentDirectory = strHere
             sBiz.sUserMod.CheckUpdateFile()

@@ -1,5 +1,5 @@
 #!/bin/bash
-# Builds the start layout (DESIGN.md): ROOT/SSSM.exe, ROOT/wrich.config (DISK=DiskA),
+# Builds the start layout (DESIGN.md): ROOT/SSSM.exe, ROOT/wrich.config (DISK=DiskA, the FTP account),
 # ROOT/ydsale.mdb (empty: SQLite opens it as an empty database), ROOT/diska/wrich.exe (the
 # stand-in stubs/WRICH) and the built libraries in ROOT/diska; ROOT/diska/example.exe and
 # ROOT/expand.exe (stubs/expand) when BINDIR has them.
@@ -21,6 +21,8 @@ cat > "$root/wrich.config" <<'XML'
 <configuration>
   <appSettings>
     <add key="DISK" value="DiskA" />
+    <add key="FtpUser" value="ftpuser" />
+    <add key="FtpPassword" value="&lt;FTP_PASSWORD&gt;" />
   </appSettings>
 </configuration>
 XML

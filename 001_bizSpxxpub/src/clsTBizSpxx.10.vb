@@ -482,10 +482,10 @@ Partial Public Class clsTBizSpxx
     ''' </summary>
     Private Function getSearchSql(ByVal strStartDate As String, ByVal strEndDate As String) As String
         getSearchSql = ""
-        ' An end date without a time is widened to 23:59 so that the whole end day is included.
-        ' For example, "yyyy-MM-dd" becomes "yyyy-MM-dd 23:59:00".
+        ' An end date without a time is widened to 23:59:59 so that the whole end day is included.
+        ' For example, "yyyy-MM-dd" becomes "yyyy-MM-dd 23:59:59".
         If strEndDate.Contains(":") = False Then
-            strEndDate = (strEndDate + " " + "23:59")
+            strEndDate = (strEndDate + " " + "23:59:59")
         End If
         strStartDate = getSqlDateText(strStartDate)
         strEndDate = getSqlDateText(strEndDate)
@@ -504,7 +504,7 @@ Partial Public Class clsTBizSpxx
     Private Function getSearchSql(ByVal strStartDate As String, ByVal strEndDate As String, ByVal strSplb As String, ByVal strSearch As String) As String
         getSearchSql = ""
         If strEndDate.Contains(":") = False Then
-            strEndDate = (strEndDate + " " + "23:59")
+            strEndDate = (strEndDate + " " + "23:59:59")
         End If
         strStartDate = getSqlDateText(strStartDate)
         strEndDate = getSqlDateText(strEndDate)
@@ -534,7 +534,7 @@ Partial Public Class clsTBizSpxx
     Private Function getSearchJhdSql(ByVal strStartDate As String, ByVal strEndDate As String, ByVal strSearch As String) As String
         getSearchJhdSql = ""
         If strEndDate.Contains(":") = False Then
-            strEndDate = (strEndDate + " " + "23:59")
+            strEndDate = (strEndDate + " " + "23:59:59")
         End If
         strStartDate = getSqlDateText(strStartDate)
         strEndDate = getSqlDateText(strEndDate)

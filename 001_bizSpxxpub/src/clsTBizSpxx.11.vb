@@ -18,7 +18,7 @@ Partial Public Class clsTBizSpxx
     Private Function getSearchJhdSqlDetail(ByVal strStartDate As String, ByVal strEndDate As String, ByVal strSearch As String, ByVal strJhdId As String) As String
         Dim strSql As String = ""
         If Not strEndDate.Contains(":") Then
-            strEndDate = strEndDate & " 23:59"
+            strEndDate = strEndDate & " 23:59:59"
         End If
         Try
             If Me.DbType = EnumDbType.DbTypeAccess Then
@@ -37,6 +37,7 @@ Partial Public Class clsTBizSpxx
             End If
             Return strSql
         Catch ex As Exception
+            clsTTrace.TraceError(ex)
             strSql = " 1=2 "
             Return strSql
         End Try
@@ -44,7 +45,7 @@ Partial Public Class clsTBizSpxx
     Private Function getSearchSpxsSql(ByVal strStartDate As String, ByVal strEndDate As String, ByVal strSearch As String, ByVal strSplb As String) As String
         Dim strSql As String = ""
         If Not strEndDate.Contains(":") Then
-            strEndDate = strEndDate & " 23:59"
+            strEndDate = strEndDate & " 23:59:59"
         End If
 
         If Me.DbType = EnumDbType.DbTypeAccess Then

@@ -419,8 +419,9 @@ Partial Public Class clsTBizSpxx
 
             strPath = strDefPath
         Catch ex As Exception
-            ' Any failure, including directory creation, yields an empty string instead of an
-            ' exception.
+            ' Any failure, including directory creation, is traced and yields an empty string
+            ' instead of an exception.
+            clsTTrace.TraceError(ex)
             strPath = ""
         End Try
 
@@ -436,6 +437,7 @@ Partial Public Class clsTBizSpxx
             Dim strPathFile As String
 
             strPathBackup = bizDbDataInitDbBackupPath()
+            If String.IsNullOrEmpty(strPathBackup) Then Return -1
 
             ' The timestamp has one-second resolution. File.Copy does not overwrite, so a second
             ' call within the same second throws, and -1 is returned before InitDatabase runs.
@@ -615,8 +617,7 @@ Partial Public Class clsTBizSpxx
             Else
 
                 ' With no tabs at all, the replace request becomes an add.
-                Call bizMainFormAddChildForm(tcMainForm, frmNew)
-                Return 1
+                Return bizMainFormAddChildForm(tcMainForm, frmNew)
 
             End If
         Catch err As Exception

@@ -86,7 +86,8 @@ Partial Public Class clsTBizSpxx
         Do While True
             Try
                 Thread.Sleep(60000)
-                bizAdsRunning()
+                '浏览器属于界面线程, 广告在界面线程上轮换
+                If Not IsNothing(wbContext) Then wbContext.Post(Sub(o) bizAdsRunning(), Nothing)
                 objRandom = New Random()
                 If IsNumeric(AppInfo.strAdsPeriod) Then
                     iPeriod = CInt(AppInfo.strAdsPeriod)
@@ -189,7 +190,10 @@ Partial Public Class clsTBizSpxx
             If sUserMod.sVVUser.SetVVUserWorkGroup(CStr(sUserMod.gVvUserInfo.VV_ID), sUserMod.gVvCoId) < 0 Then iReturn += 1
             If sUserMod.sVVUser.GetDMailCount(sUserMod.gVVUserID, newAppInfo.iMsgCount) < 0 Then iReturn += 1
             If sUserMod.sVVUser.GetTlkCount(sUserMod.gVVUserID, newAppInfo.iTalkCount) < 0 Then iReturn += 1
+            iReturnIn += iReturn
         Catch ex As Exception
+            PCLASS_B001.pub.clsTTrace.TraceError(ex)
+            iReturnIn += 1
             iReturn = -1
         Finally
             objHost = Nothing
@@ -234,7 +238,6 @@ Partial Public Class clsTBizSpxx
                             End If
                             Thread.Sleep(3000)
                             If File.Exists(strBackupFile) Then
-                                iReturnIn += 1
                                 iReturn = 1
                             Else
                                 iReturn = 0
@@ -250,6 +253,8 @@ Partial Public Class clsTBizSpxx
                     End If
                 End If
             Catch ex As Exception
+                PCLASS_B001.pub.clsTTrace.TraceError(ex)
+                iReturnIn += 1
                 iReturn = -1
             End Try
             Return iReturn
@@ -310,6 +315,7 @@ Partial Public Class clsTBizSpxx
     End Function
 
     Public Sub bizAdsSetAdsense(ByRef wbIn As System.Windows.Forms.WebBrowser)
+        wbContext = SynchronizationContext.Current
         wbList.Add(wbIn)
         bizAdsRunning()
     End Sub
@@ -433,6 +439,8 @@ Partial Public Class clsTBizSpxx
             Catch ex As Exception
                 PCLASS_B001.pub.clsTTrace.TraceError(ex)
                 rltReturn.iReturn = -1
+            Finally
+                If Not IsNothing(objResponse) Then objResponse.Close()
             End Try
         End If
         Return rltReturn
@@ -504,15 +512,14 @@ Partial Public Class clsTBizSpxx
             strOldPath = strAppPath
             PCLASS_B001.pub.clsTTrace.TraceInformation("当前的路径为:" & strAppPath)
             Dim arrArgs As String()
-            If strAppPath.Contains("diska") Then
+            If IO.Path.GetFileName(strAppPath) = "diska" Then
                 strOldDisk = "DiskA"
                 strNewDisk = "DiskB"
             Else
                 strOldDisk = "DiskB"
                 strNewDisk = "DiskA"
             End If
-            strAppPath = strAppPath.Replace(IO.Path.DirectorySeparatorChar & "diska", "")
-            strAppPath = strAppPath.Replace(IO.Path.DirectorySeparatorChar & "diskb", "")
+            If IO.Path.GetFileName(strAppPath) = "diska" Or IO.Path.GetFileName(strAppPath) = "diskb" Then strAppPath = IO.Path.GetDirectoryName(strAppPath)
             strUpdatePath = strAppPath & "\" & strNewDisk.ToLower()
             PCLASS_B001.pub.clsTTrace.TraceInformation("更新的路径为:" & strUpdatePath)
             If Not Directory.Exists(strUpdatePath) Then Directory.CreateDirectory(strUpdatePath)

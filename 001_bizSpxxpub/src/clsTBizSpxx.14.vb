@@ -18,14 +18,13 @@ Partial Public Class clsTBizSpxx
             ' Lowercased so the "diska"/"diskb" tests ignore case; the copy destination below is
             ' built from this lowercased path.
             strLocalRunPath = System.IO.Path.GetDirectoryName(strLocalRunPath).ToLower
-            ' The backup folder is the run path with the other disk name swapped in; Replace swaps
-            ' every occurrence, not just the first.
-            If strLocalRunPath.Contains("diska") Then
-                strLocalBakPath = strLocalRunPath.Replace("diska", "diskb")
-            ElseIf strLocalRunPath.Contains("diskb") Then
-                strLocalBakPath = strLocalRunPath.Replace("diskb", "diska")
+            ' The backup folder is the other disk folder beside the run folder.
+            If IO.Path.GetFileName(strLocalRunPath) = "diska" Then
+                strLocalBakPath = IO.Path.Combine(IO.Path.GetDirectoryName(strLocalRunPath), "diskb")
+            ElseIf IO.Path.GetFileName(strLocalRunPath) = "diskb" Then
+                strLocalBakPath = IO.Path.Combine(IO.Path.GetDirectoryName(strLocalRunPath), "diska")
             Else
-                ' Fixed fallback used only when the run path contains neither name.
+                ' Fixed fallback used only when the run folder is neither disk folder.
                 strLocalBakPath = "C:\Program Files\EvleTec\DiskA"
             End If
 
@@ -34,9 +33,8 @@ Partial Public Class clsTBizSpxx
             ' When the run folder already has matching files nothing is copied and 1 is returned,
             ' whatever the number found.
             If lstFiles.Length < 1 Then
-                ' GetFiles throws if the backup folder does not exist; that ends the search in the
-                ' Catch with -1, so the system folder is not tried.
-                lstFiles = IO.Directory.GetFiles(strLocalBakPath, strFindFilter)
+                ' A backup folder that does not exist is skipped, and the system folder is tried.
+                If IO.Directory.Exists(strLocalBakPath) Then lstFiles = IO.Directory.GetFiles(strLocalBakPath, strFindFilter)
                 If lstFiles.Length < 1 Then
                     Dim windowsDir As String = Environment.SystemDirectory
                     lstFiles = IO.Directory.GetFiles(windowsDir, strFindFilter)

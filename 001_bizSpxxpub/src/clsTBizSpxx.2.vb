@@ -543,7 +543,7 @@ Partial Public Class clsTBizSpxx
                 Try
 
                     ' Rows are skipped when no barcode column is chosen.
-                    If IsNothing(rowTemp.Item(cbxSptm.Text)) Or cbxSptm.Text.Length = 0 Then
+                    If cbxSptm.Text.Length = 0 OrElse IsNothing(rowTemp.Item(cbxSptm.Text)) Then
                         Continue For
                     Else
                         rowNewTemp.商品条码 = rowTemp.Item(cbxSptm.Text.Trim)
@@ -555,9 +555,9 @@ Partial Public Class clsTBizSpxx
 
                         If cbxSpdw.Text.Length > 0 Then rowNewTemp.商品单位 = rowTemp.Item(cbxSpdw.Text)
                         If cbxSpgg.Text.Length > 0 Then rowNewTemp.规格型号 = rowTemp.Item(cbxSpgg.Text)
-                        ' Purchase and sale prices are set only when the cell is numeric;
-                        ' otherwise they stay unset.
-                        If IsNumeric(rowTemp.Item(cbxSpjj.Text.Trim)) Then rowNewTemp.预设进价 = rowTemp.Item(cbxSpjj.Text)
+                        ' Purchase and sale prices are set only when their column is chosen and the
+                        ' cell is numeric; otherwise they stay unset.
+                        If cbxSpjj.Text.Length > 0 AndAlso IsNumeric(rowTemp.Item(cbxSpjj.Text.Trim)) Then rowNewTemp.预设进价 = rowTemp.Item(cbxSpjj.Text)
                         If cbxSplb.Text.Length > 0 Then rowNewTemp.所属类别 = rowTemp.Item(cbxSplb.Text)
 
                         If cbxSpmc.Text.Length > 0 Then
@@ -566,7 +566,7 @@ Partial Public Class clsTBizSpxx
                             ' Without a name column the row is skipped and counted nowhere.
                             Continue For
                         End If
-                        If IsNumeric(rowTemp.Item(cbxSpsj.Text.Trim)) Then rowNewTemp.预设售价 = rowTemp.Item(cbxSpsj.Text.Trim)
+                        If cbxSpsj.Text.Length > 0 AndAlso IsNumeric(rowTemp.Item(cbxSpsj.Text.Trim)) Then rowNewTemp.预设售价 = rowTemp.Item(cbxSpsj.Text.Trim)
                         If cbxSpys.Text.Length > 0 Then rowNewTemp.商品颜色 = rowTemp.Item(cbxSpys.Text)
 
                         If sSpxxMod.sSpxx.InsertLocalSpxxByRow(rowNewTemp) > 0 Then
@@ -580,9 +580,9 @@ Partial Public Class clsTBizSpxx
                         iExist += 1
                     End If
                 Catch ex As Exception
-                    ' A failing row is logged and listed, but not added to iFailSave, and the loop
-                    ' goes on.
+                    ' A failing row is logged, listed and counted in iFailSave, and the loop goes on.
                     clsTTrace.TraceError(ex)
+                    iFailSave += 1
 
                     strResultShow += "失败:" & ex.Message
                 End Try

@@ -56,8 +56,9 @@ Partial Public Class clsTBizSpxx
 
 
     ''' <summary>
-    ''' Replaces the local purchase record of this product. It returns 1 when saved, 0 when the
-    ''' insert fails or the type is unsupported, and -1 on an exception, including a bad price or
+    ''' Replaces the local purchase record of this product: the earlier records are deleted only
+    ''' after the new one is saved. It returns 1 when saved, 0 when the insert fails or the type is
+    ''' unsupported (the earlier records stay), and -1 on an exception, including a bad price or
     ''' quantity string.
     ''' </summary>
     Public Function bizCgjhSaveCgxxBySpCzidAndPrice(ByRef dsSpcgIn As libSpxx.dsSpcg, ByVal strCgJhd As String, ByVal spcgType As EnumKcbdType, _
@@ -89,15 +90,10 @@ Partial Public Class clsTBizSpxx
             row1.操作员 = sUserMod.gVvUserInfo.VV_ID.ToString()
             row1.操作时间 = Now
 
-            ' A failed delete is only traced, and the insert below is still tried.
-            Try
-                sSpxxMod.sSpxx.DeleteLocalSpcgBySpCzid(strSpCzid)
-            Catch ex As Exception
-                clsTTrace.TraceError(ex)
-            End Try
-
             If spcgType = EnumKcbdType.入库 Then
                 If sSpxxMod.sSpxx.InsertLocalSpcgByRow(row1) > 0 Then
+                    ' A failed delete is only traced.
+                    sSpxxMod.sSpxx.DeleteLocalSpcgBySpCzid(strSpCzid, row1.操作ID)
                     dsSpcgThis.商品采购.Add商品采购Row(row1)
                     ' The row is merged into the caller's dataset only after the local insert
                     ' succeeds, so dsSpcgIn holds only rows that were saved.
@@ -109,6 +105,7 @@ Partial Public Class clsTBizSpxx
                 End If
             ElseIf spcgType = EnumKcbdType.采购退货 Then
                 If sSpxxMod.sSpxx.InsertLocalSpcgThByRow(row1) > 0 Then
+                    sSpxxMod.sSpxx.DeleteLocalSpcgBySpCzid(strSpCzid, row1.操作ID)
                     dsSpcgThis.商品采购.Add商品采购Row(row1)
                     dsSpcgIn.Merge(dsSpcgThis)
                     Return 1
@@ -117,8 +114,7 @@ Partial Public Class clsTBizSpxx
                     Return 0
                 End If
             Else
-                ' For types other than 入库 and 采购退货, nothing is inserted, but the delete above has
-                ' already run.
+                ' For types other than 入库 and 采购退货 nothing is inserted or deleted.
                 Return 0
             End If
         Catch ex As Exception
@@ -204,6 +200,7 @@ Partial Public Class clsTBizSpxx
                         iReturn = 1
                     End If
                 Else
+                    sSpxxMod.sLedShow.bEnable = False
                 End If
 
             Else
@@ -259,20 +256,19 @@ Partial Public Class clsTBizSpxx
                                                              strSpSl, strCzid, iSpCount, dSpSum, strJe, rltSpos)
                     End If
                 Else
-                    ' CDbl throws on a non-numeric barcode, and the catch turns that into iReturn
-                    ' -1. The download setting counts as on unless it is exactly "False". VB's And
-                    ' evaluates both sides.
-                    If CDbl(strSpbm) > 10 And sSpxxMod.sCsb.GetGlobalParaMemo("ckbDownSpxx.Checked", libSpxx.clsTCsb.EffectRange.本门市) <> "False" Then
+                    ' A non-numeric barcode is not looked up online. The download setting counts as
+                    ' on unless it is exactly "False". VB's And evaluates both sides.
+                    If IsNumeric(strSpbm) AndAlso CDbl(strSpbm) > 10 And sSpxxMod.sCsb.GetGlobalParaMemo("ckbDownSpxx.Checked", libSpxx.clsTCsb.EffectRange.本门市) <> "False" Then
                         bizSpPosGetRemoteSpxx(dsSpxx1, dsSpxs1, _
                                                 strSpbm, strSpSl, strCzid, iSpCount, dSpSum, strJe, rltSpos)
+                        If rltSpos.iReturn = 0 Then strSql = rltSpos.strReturn
                     Else
                         strSql = "未发现该商品,是否添加新商品?"
                         rltSpos.bDownloaded = False
                         rltSpos.iReturn = 0
                     End If
-                    ' After the remote path strSql is still empty, so no question is shown and
-                    ' iAsk stays Yes. A failed download therefore always asks for a new product
-                    ' price.
+                    ' After the remote path strSql holds its question; after an error it is empty,
+                    ' so no question is shown and iAsk stays Yes.
                     If Not rltSpos.bDownloaded Then
                         rltSpos.iReturn = 0
                         If Not Me.IsTesting And strSql.Length > 0 Then
@@ -317,9 +313,9 @@ Partial Public Class clsTBizSpxx
         Return rltIn
     End Function
     ''' <summary>
-    ''' Asks for a price when 预设售价 is null or zero. It returns 1 when a price is set, 0 when "0" is
-    ''' typed, and -1 for anything non-numeric. A cancelled InputBox gives an empty string, so it
-    ''' returns -1 with no message.
+    ''' Asks for a price when 预设售价 is null or zero. It returns 1 when a price is set, 0 when zero or
+    ''' a negative price is typed, and -1 for anything non-numeric. A cancelled InputBox gives an
+    ''' empty string, so it returns -1 with no message.
     ''' </summary>
     Private Function bizSpPosSetLocalSpxxNewPrice(ByRef rowSpxx As libSpxx.dsSpxx.商品信息Row) As Integer
 
@@ -338,7 +334,7 @@ Partial Public Class clsTBizSpxx
                 ' Testing mode skips the dialog and uses a fixed price.
                 strInputPrice = "10"
             End If
-            If strInputPrice = "0" Then
+            If IsNumeric(strInputPrice) AndAlso CDec(strInputPrice) <= 0 Then
                 If Me.IsTesting = False Then MsgBox("价格设置有误，不可以为零，请重新设置", MsgBoxStyle.OkOnly, "提示")
                 Return 0
             ElseIf IsNumeric(strInputPrice) Then
@@ -472,15 +468,17 @@ Partial Public Class clsTBizSpxx
                     bizSpPosAddNewLocalSpxxRow(row2, dsSpxs1, _
                                                strSpSl, strCzid, iSpCount, dSpSum, strJe, rlt)
                     sUserMod.sVVUser.AddSpends_DownSpxxOne(sUserMod.gVvUserInfo.VV_ID.ToString, row2.商品条码)
+                    ' iReturn stays the add step's result: 0 or -1 when the item was not added.
                     rlt.bDownloaded = True
-                    rlt.iReturn = 1
                 Else
                     strAsk = "添加网络商品不成功,是否添加新商品?"
+                    rlt.strReturn = strAsk
                     rlt.bDownloaded = False
                     rlt.iReturn = 0
                 End If
             Else
                 strAsk = "未发现网络上该商品,是否添加新商品?"
+                rlt.strReturn = strAsk
                 rlt.bDownloaded = False
                 rlt.iReturn = 0
             End If

@@ -33,9 +33,10 @@ Partial Public Class clsTBizSpxx
                         iRowsCount += 1
                     End If
                 Next
-                ' One successful adjustment is enough to clear the whole local stocktake,
-                ' including rows whose AddKcsl call returned 0 or less.
-                If iRowsCount > 0 Then
+                ' The local stocktake is cleared only when every row was adjusted. Otherwise it
+                ' stays, and the next update applies what is still missing: the adjusted rows'
+                ' counts now equal their stock.
+                If iRowsCount > 0 AndAlso iRowsCount = dsKcxx.Tables(0).Rows.Count Then
                     sSpxxMod.sSpxx.TruncateLocalPdxx()
                 End If
             End If
@@ -282,13 +283,14 @@ Partial Public Class clsTBizSpxx
                     End If
                     drNew.ADDR = strAddress
                     ' The old record is deleted before the new one is inserted. If the insert then
-                    ' fails, -1 is returned and the old record is already gone. If the delete
+                    ' fails, the old record is inserted again and -1 is returned. If the delete
                     ' affects no rows, 0 is returned and no insert is tried.
                     If sSpxxMod.sSpxx.DelLocalHyxx(rowHyxx.CZID) > 0 Then
                         If sSpxxMod.sSpxx.InsertHyxx(drNew) > 0 Then
                             rlt.strReturn = "会员:" + strUserName + "信息，保存成功！"
                             rlt.iReturn = 1
                         Else
+                            sSpxxMod.sSpxx.InsertHyxx(rowHyxx)
                             rlt.strReturn = "会员:" + strUserName + "信息保存失败,请检查"
                             rlt.iReturn = -1
                         End If

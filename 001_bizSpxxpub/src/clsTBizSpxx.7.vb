@@ -49,7 +49,7 @@ Partial Public Class clsTBizSpxx
                             r.VV_MOBILE = dsVVUserInfo.VVUSERS(0).VV_MOBILE
                             r.VV_TEL = dsVVUserInfo.VVUSERS(0).VV_TEL
                             r.CONT = dsVVUserInfo.VVUSERS(0).CONT
-                            r.CO_NAME = dsVVUserInfo.VVCOINFO(0).CO_NAME
+                            If dsVVUserInfo.VVCOINFO.Rows.Count > 0 Then r.CO_NAME = dsVVUserInfo.VVCOINFO(0).CO_NAME
                         End If
                     End If
                 End If
@@ -487,7 +487,7 @@ Partial Public Class clsTBizSpxx
 
                 Try
                     ' Rows with no mapped name are skipped without being counted in any total.
-                    If IsNothing(drRow(cbxVVName.Text)) Or cbxVVName.Text.Length = 0 Then
+                    If cbxVVName.Text.Length = 0 OrElse IsNothing(drRow(cbxVVName.Text)) Then
                         Continue For
                     Else
                         rLatestRow.VV_NAME = drRow(cbxVVName.Text.Trim)
@@ -535,6 +535,7 @@ Partial Public Class clsTBizSpxx
                 Catch ex As Exception
                     PCLASS_B001.pub.clsTTrace.TraceError(ex)
                     strResult = strResult & "失败:" & ex.Message
+                    iFailNumber += 1
                 End Try
             Next
             txtResult.Clear()

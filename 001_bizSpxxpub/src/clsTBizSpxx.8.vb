@@ -43,7 +43,9 @@ Partial Public Class clsTBizSpxx
             lstReconCsv.Add(strRow)
             '逐行提取明细数据:
             For Each dsRow In dsVvInfoIn.VVINFO.Rows
-                strRow = dsRow.VV_NAME & "," & dsRow.VV_MOBILE & "," & dsRow.VV_TEL & "," & dsRow.VV_MAIL & "," & dsRow.CONT & "," & dsRow.CO_ADDR & "," & dsRow.CO_NAME
+                '含逗号、引号或换行的字段加引号, 字段中的引号写两次
+                strRow = String.Join(",", New String() {dsRow.VV_NAME, dsRow.VV_MOBILE, dsRow.VV_TEL, dsRow.VV_MAIL, dsRow.CONT, dsRow.CO_ADDR, dsRow.CO_NAME}.Select( _
+                    Function(strField) If(strField.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0, strField, """" & strField.Replace("""", """""") & """")))
                 lstReconCsv.Add(strRow)
             Next
             'lines必须是String() 类型，将List(Of String) 转为 String()类型。
@@ -126,7 +128,8 @@ Partial Public Class clsTBizSpxx
                     strExpression = "(VV_ID = " & strKeyword & ") or " & "(VV_MOBILE like '%" & strKeyword & "%') or " & "(CONT like '%" & strKeyword & "%')  "
                 Else
                     If Not String.IsNullOrEmpty(strKeyword) Then
-                        Dim strLikeKey As String = strKeyword.Replace("'", "''")
+                        '通配符和方括号放进方括号, 按原字符匹配
+                        Dim strLikeKey As String = System.Text.RegularExpressions.Regex.Replace(strKeyword.Replace("'", "''"), "[\[\]*%]", "[$0]")
                         strExpression = "(VV_NAME like '%" & strLikeKey & "%') or " & "(VV_MAIL like '%" & strLikeKey & "%') or " & _
                                    "(VV_MOBILE like '%" & strLikeKey & "%') or " & "(CONT like '%" & strLikeKey & "%')  "
                     Else

@@ -8,8 +8,8 @@ Imports System.Text
 Partial Public Class clsTBizSpxx
 
     ''' <summary>
-    ''' Returns the number of messages whose reply contains "出错", 0 when there is nothing to send,
-    ''' and -1 when the summary mail throws.
+    ''' Returns the number of messages whose reply contains "出错" or whose send throws, 0 when there
+    ''' is nothing to send, and -1 when the summary mail throws.
     ''' </summary>
     Public Function bizHelpSendSmss() As Integer
         If IsNothing(lstMobileList) Then Return 0
@@ -22,8 +22,7 @@ Partial Public Class clsTBizSpxx
         Try
             For Each onsms As PCLASS_B001.pub.SmsMessage In lstMobileList
                 sCommon.strReturn = ""
-                ' An exception from one send is swallowed. That number is neither counted nor
-                ' listed, and the loop moves on.
+                ' A send that throws is counted and listed like a failed one, and the loop moves on.
                 Try
                     sCommon.strReturn = sUserMod.sVVUser.SendSms(onsms.Content, onsms.Mobile, sUserMod.gVvUserInfo.VV_ID, sUserMod.gVvUserInfo.VV_PWD)
 
@@ -32,7 +31,9 @@ Partial Public Class clsTBizSpxx
                         strFailMobiles &= onsms.Mobile & vbCrLf
                     End If
                 Catch ex As Exception
-
+                    PCLASS_B001.pub.clsTTrace.TraceError(ex)
+                    iReturn = iReturn + 1
+                    strFailMobiles &= onsms.Mobile & vbCrLf
                 End Try
             Next
 
@@ -240,9 +241,9 @@ Partial Public Class clsTBizSpxx
             End If
 
         Catch ex As Exception
-            ' Only the trace is written here. iReturn and strReturn keep the values they had when
-            ' the exception was thrown.
             PCLASS_B001.pub.clsTTrace.TraceError(ex)
+            sRlt.iReturn = -1
+            sRlt.strReturn = ex.Message
         End Try
 
         Return sRlt

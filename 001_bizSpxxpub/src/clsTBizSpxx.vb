@@ -19,6 +19,7 @@ Partial Public Class clsTBizSpxx
     Public sEncry As PCLASS_C001.pub.clsTCryptStr
     Public sMail As PCLASS_B001.pub.clsTMail
     Private wbList As New List(Of WebBrowser)
+    Private wbContext As System.Threading.SynchronizationContext
     '###############读写变量######################
     Private newDbType As PCLASS_B001.pub.EnumDbType
     Private newAppType As PCLASS_B001.pub.EnumAppType
@@ -279,7 +280,6 @@ Partial Public Class clsTBizSpxx
             Else
                 growSpxxInsert.操作ID = growSpxx("操作ID").ToString
             End If
-            Dim iret As Integer = sSpxxMod.sSpxx.DeleteLocalSpxxByCzid(growSpxx("操作ID").ToString)
             growSpxx("所属类别") = strSplb
             growSpxx("商品条码") = strSptm
             growSpxx("商品名称") = strSpmc
@@ -318,7 +318,7 @@ Partial Public Class clsTBizSpxx
             growSpxxInsert.预设售价 = 0.0
         Else
             ' Non-numeric text makes Parse throw, and this method has no handler, so the exception
-            ' reaches the caller. The same holds for 库存下限 below.
+            ' reaches the caller before the stored record is touched. The same holds for 库存下限 below.
             growSpxxInsert.预设售价 = Decimal.Parse(strCksj)
         End If
         If String.IsNullOrEmpty(strKcxx) Then
@@ -337,6 +337,7 @@ Partial Public Class clsTBizSpxx
         End If
         ' Records saved here are always marked in use.
         growSpxxInsert.是否使用 = True
+        If Not IsNothing(growSpxx) Then sSpxxMod.sSpxx.DeleteLocalSpxxByCzid(growSpxx("操作ID").ToString)
         Dim iRowCount As Integer = sSpxxMod.sSpxx.InsertLocalSpxxByRow(growSpxxInsert)
         If iRowCount > 0 Then
             rReturn.iReturn = 1

@@ -54,8 +54,8 @@ Partial Public Class clsTBizSpxx
         Try
             Dim strTmp As String = Reflection.Assembly.GetCallingAssembly().Location
             strTmp = IO.Path.GetDirectoryName(strTmp)
-            strTmp = strTmp.Replace("diska", "")
-            strTmp = strTmp.Replace("diskb", "")
+            '在diska或diskb文件夹中时, 数据库在上一级文件夹
+            If IO.Path.GetFileName(strTmp) = "diska" Or IO.Path.GetFileName(strTmp) = "diskb" Then strTmp = IO.Path.GetDirectoryName(strTmp)
             Dim strDbFileName As String = strTmp & "\" & "ydsale.mdb"
             Return strDbFileName
         Catch ex As Exception
@@ -160,6 +160,9 @@ Partial Public Class clsTBizSpxx
             ds1.VVUSERS.Rows.Add(dr)
         Catch ex As Exception
             Call clsTTrace.TraceError(ex)
+            result.strReturn = "帐户申请未成功."
+            result.iReturn = -1
+            Return result
         End Try
 
         Dim strMsg As String
@@ -346,7 +349,8 @@ Partial Public Class clsTBizSpxx
                 & "CurrentDirectory:" & Environment.CurrentDirectory & vbCrLf _
                 & "Screen:" & Windows.Forms.SystemInformation.PrimaryMonitorSize.Width & "*" & Windows.Forms.SystemInformation.PrimaryMonitorSize.Height & vbCrLf
 
-        drives = DriveInfo.GetDrives
+        '未就绪的驱动器(如没有光盘的光驱)读不出卷标和大小, 不列出
+        drives = Array.FindAll(DriveInfo.GetDrives, Function(d) d.IsReady)
         strInfo = strInfo & "Disk Information:" & vbCrLf
         For Each drive In drives
             strInfo = strInfo & "DISK:" & drive.Name & "(" & drive.VolumeLabel & ")" _
@@ -414,6 +418,9 @@ Partial Public Class clsTBizSpxx
                         strEmailFail &= mailUnit.To.Item(0).Address & vbCrLf
                     End If
                 Catch ex As Exception
+                    Call clsTTrace.TraceError(ex)
+                    iRet += 1
+                    strEmailFail &= mailUnit.To.ToString & vbCrLf
                 End Try
             Next
             If Me.lstMailList.Count > 0 Then

@@ -16,9 +16,13 @@ Public Class clsTSpxxMod
 
     Public sLedShow As New libSpxx.clsTLED
 
+    ''' <summary>
+    ''' The FTP account is read from wrich.config (keys FtpUser and FtpPassword), not kept in the library.
+    ''' </summary>
     Sub InitSrv()
         Dim sFtp As New clsTFtp
-        sFtp.Init("www.vendor.example", "/ftpuser/web/down/", "ftpuser", "<FTP_PASSWORD>", 21)
+        Dim sConfig As New clsTConfig
+        sFtp.Init("www.vendor.example", "/ftpuser/web/down/", sConfig.GetConfigValue("FtpUser"), sConfig.GetConfigValue("FtpPassword"), 21)
     End Sub
     ''' <summary>
     ''' sUserModIn must not be Nothing. The database-backed objects are initialized first, then

@@ -34,11 +34,10 @@ Module modPub
         Try
             Dim fileMap As New ExeConfigurationFileMap()
             Dim strDllpath As String = System.Reflection.Assembly.GetCallingAssembly.Location
-            strDllpath = System.IO.Path.GetDirectoryName(strDllpath)
-            ' Removing these folder names makes a copy running inside DiskA or DiskB read the same
-            ' wrich.config from the parent folder.
-            strDllpath = strDllpath.ToLower.Replace("diska", "")
-            strDllpath = strDllpath.ToLower.Replace("diskb", "")
+            strDllpath = System.IO.Path.GetDirectoryName(strDllpath).ToLower
+            ' A copy running inside the DiskA or DiskB folder reads the same wrich.config from the
+            ' parent folder; other folder names are kept whole.
+            If Path.GetFileName(strDllpath) = "diska" Or Path.GetFileName(strDllpath) = "diskb" Then strDllpath = Path.GetDirectoryName(strDllpath)
             fileMap.ExeConfigFilename = strDllpath + "\wrich.config"
             Dim config As System.Configuration.Configuration = ConfigurationManager.OpenMappedExeConfiguration(fileMap, ConfigurationUserLevel.None)
             ConfigurationManager.RefreshSection("AppSettings")

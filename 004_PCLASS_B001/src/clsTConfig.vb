@@ -3,8 +3,8 @@ Imports System.Configuration
 Namespace pub
 
     ''' <summary>
-    ''' wrich.config: the same file the launcher SSSM reads. The folder of this dll, lower-cased,
-    ''' without "diska"/"diskb", so a copy in DiskA or DiskB uses the file in the folder above.
+    ''' wrich.config: the same file the launcher SSSM reads. The folder of this dll, lower-cased;
+    ''' a copy in the folder DiskA or DiskB uses the file in the folder above.
     ''' </summary>
     Public Class clsTConfig
         Private Shared ReadOnly mLock As New Object
@@ -12,7 +12,7 @@ Namespace pub
         Private Function OpenConfig() As Configuration
             Dim fileMap As New ExeConfigurationFileMap()
             Dim strPath As String = Path.GetDirectoryName(GetType(clsTConfig).Assembly.Location).ToLower
-            strPath = strPath.Replace("diska", "").Replace("diskb", "")
+            If Path.GetFileName(strPath) = "diska" Or Path.GetFileName(strPath) = "diskb" Then strPath = Path.GetDirectoryName(strPath)
             fileMap.ExeConfigFilename = strPath & "\wrich.config"
             Return ConfigurationManager.OpenMappedExeConfiguration(fileMap, ConfigurationUserLevel.None)
         End Function

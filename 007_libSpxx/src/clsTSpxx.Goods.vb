@@ -206,12 +206,12 @@ Partial Public Class clsTSpxx
         Return InsertSpcg(row, EnumKcbdType.采购退货)
     End Function
 
-    '删除该商品的采购记录并冲回它们入的库存, 返回删除的条数
-    Public Function DeleteLocalSpcgBySpCzid(ByVal strSpCzid As String) As Integer
+    '删除该商品的采购记录(strKeepCzid那条除外)并冲回它们入的库存, 返回删除的条数
+    Public Function DeleteLocalSpcgBySpCzid(ByVal strSpCzid As String, Optional ByVal strKeepCzid As String = "") As Integer
         Try
             Dim lstSql As New List(Of String)
             Dim lstArgs As New List(Of Object())
-            Dim dt As DataTable = sData.GetDataTable("select 操作ID, 操作员, 数量, 参考进价 from 商品采购 where 商品操作ID=@p0", strSpCzid)
+            Dim dt As DataTable = sData.GetDataTable("select 操作ID, 操作员, 数量, 参考进价 from 商品采购 where 商品操作ID=@p0 and 操作ID<>@p1", strSpCzid, strKeepCzid)
             For Each row As DataRow In dt.Rows
                 AddKcslSql(lstSql, lstArgs, EnumKcbdType.采购入库, Convert.ToString(row("操作员")), strSpCzid, -Dec0(row("数量")), Dec0(row("参考进价")))
                 lstSql.Add("delete from 商品采购 where 操作ID=@p0")
