@@ -7,7 +7,7 @@ cd "$(dirname "$0")"
 root=${1:-/tmp/sssm}
 bin=$(mktemp -d)
 trap 'rm -rf "$bin"' EXIT
-for p in 002_SSSM/src/SSSM.vbproj stubs/WRICH/WRICH.vbproj stubs/expand/expand.vbproj 001_bizSpxxpub/example/example.vbproj; do
+for p in SSSM/src/SSSM.vbproj stubs/WRICH/WRICH.vbproj stubs/expand/expand.vbproj bizSpxx.pub/example/example.vbproj; do
   dotnet build "$p" -o "$bin" -nologo -v q >/dev/null
 done
 bash tests/layout.sh "$root" "$bin"
