@@ -295,7 +295,6 @@ Partial Public Class clsTBizSpxx
                             iType = CType(rowDmail.Item("DTYPE"), libUser.clsTVVReg.DMailType)
 
                             If iType = libUser.clsTVVReg.DMailType.SpxxData Then
-                                dsSpxx = New libSpxx.dsSpxx
                                 dsSpxx = CType(Me.sUserMod.sVVUser.GetDMailContent(strCzid), libSpxx.dsSpxx)
 
                                 sqls = New ArrayList
@@ -517,7 +516,6 @@ Partial Public Class clsTBizSpxx
                     ' With no local match it falls back to the remote download, returning True
                     ' when that reports at least one result; the grid is not rebound here.
                     rltSpxxDld = Me.bizSpxxGetRemoteSpxxToLocal(strSearch)
-                    Dim strMsg As String = rltSpxxDld.strReturn
 
                     If rltSpxxDld.iReturn < 1 Then
                         Return False

@@ -62,7 +62,7 @@ Partial Public Class clsTBizSpxx
             For I = 0 To dsTemp.Tables("商品信息").Rows.Count - 1
                 rowTemp = dsCsbTemp.参数表.New参数表Row
                 ' ID and code are the row position in this result, not a stable category key.
-                rowTemp.CS_ID = Decimal.Parse(I.ToString)
+                rowTemp.CS_ID = I
                 rowTemp.CS_TypeCode = "1"
                 rowTemp.CS_TypeName = "商品类别"
                 rowTemp.CS_ParaCode = I.ToString
@@ -95,7 +95,7 @@ Partial Public Class clsTBizSpxx
 
             For I = 0 To dsTemp.Tables("商品信息").Rows.Count - 1
                 rowTemp = dsCsbTemp.参数表.New参数表Row
-                rowTemp.CS_ID = Decimal.Parse(I.ToString)
+                rowTemp.CS_ID = I
                 rowTemp.CS_TypeCode = "1"
                 rowTemp.CS_TypeName = "商品类别"
                 rowTemp.CS_ParaCode = I.ToString
@@ -385,11 +385,11 @@ Partial Public Class clsTBizSpxx
             Next
             '分析第二行到第N行
             For I As Integer = 2 To iRows
-                Dim strNewRowTemp As DataRow = dsDataIn.Tables(0).NewRow
+                Dim rowNewTemp As DataRow = dsDataIn.Tables(0).NewRow
                 For J As Integer = 1 To iCols
-                    strNewRowTemp(J - 1) = Convert.ToString(xlwPceWorksheet.Cells(I, J).value)
+                    rowNewTemp(J - 1) = Convert.ToString(xlwPceWorksheet.Cells(I, J).value)
                 Next
-                dsDataIn.Tables(0).Rows.Add(strNewRowTemp)
+                dsDataIn.Tables(0).Rows.Add(rowNewTemp)
             Next
             xlaPceAppication.ActiveWorkbook.Close()
 
@@ -410,33 +410,33 @@ Partial Public Class clsTBizSpxx
     ''' </summary>
     Public Function bizSpxxImportSpxxFromCsv(ByRef strFileName As String, ByRef dsDataIn As DataSet) As Integer
 
-        Dim d As OpenFileDialog = New OpenFileDialog()
+        Dim dlg As OpenFileDialog = New OpenFileDialog()
         Dim strTitles() As String
         Dim arrFileLines() As String
-        Dim strEncode As System.Text.Encoding
-        Dim strCls As DataColumn
+        Dim encCsv As System.Text.Encoding
+        Dim colTemp As DataColumn
         If IsTesting = False Then
-            d.InitialDirectory = AppInfo.strLocalAppPath
-            d.Filter = "CSV逗号分隔(*.csv)|*.csv"
-            d.FilterIndex = 2
-            d.RestoreDirectory = True       '保存或打开后是否恢复到"当前目录". 默认为true.
-            If d.ShowDialog = Windows.Forms.DialogResult.Cancel Then
+            dlg.InitialDirectory = AppInfo.strLocalAppPath
+            dlg.Filter = "CSV逗号分隔(*.csv)|*.csv"
+            dlg.FilterIndex = 2
+            dlg.RestoreDirectory = True       '保存或打开后是否恢复到"当前目录". 默认为true.
+            If dlg.ShowDialog = Windows.Forms.DialogResult.Cancel Then
                 Return 0
             End If
 
-            If d.FileName = Nothing Then
+            If dlg.FileName = Nothing Then
                 If IsTesting = False Then MsgBox("请选择要导入的CSV文件", MsgBoxStyle.OkOnly, "提示")
                 Return 0
             End If
-            strFileName = d.FileName
+            strFileName = dlg.FileName
         End If
 
         Try
             '独立分析各行
-            strEncode = sComm.DetectFileEncoding(strFileName)
-            arrFileLines = System.IO.File.ReadAllLines(strFileName, strEncode)
+            encCsv = sComm.DetectFileEncoding(strFileName)
+            arrFileLines = System.IO.File.ReadAllLines(strFileName, encCsv)
             '分析第一行，将各列转变成datatable的columns字段
-            strTitles = arrFileLines(0).Split(CType(",", Char))
+            strTitles = arrFileLines(0).Split(","c)
             dsDataIn.Clear()
             If dsDataIn.Tables.Count = 0 Then dsDataIn.Tables.Add("SPXX")
             ' Old columns are removed so a second import replaces the previous layout; duplicate
@@ -444,8 +444,8 @@ Partial Public Class clsTBizSpxx
             dsDataIn.Tables(0).Columns.Clear()
             For Each itmTemp As String In strTitles
 
-                strCls = New DataColumn(itmTemp)
-                dsDataIn.Tables(0).Columns.Add(strCls)
+                colTemp = New DataColumn(itmTemp)
+                dsDataIn.Tables(0).Columns.Add(colTemp)
             Next
             '分析第二行到第N行
             If arrFileLines.Length > 1 Then
@@ -453,13 +453,13 @@ Partial Public Class clsTBizSpxx
                 Dim arrCurColData() As String
                 For I = 1 To arrFileLines.Length - 1
                     strFileCurLine = arrFileLines(I)
-                    arrCurColData = strFileCurLine.Split(CType(",", Char))
-                    Dim strNewRowTemp As DataRow
-                    strNewRowTemp = dsDataIn.Tables(0).NewRow
+                    arrCurColData = strFileCurLine.Split(","c)
+                    Dim rowNewTemp As DataRow
+                    rowNewTemp = dsDataIn.Tables(0).NewRow
                     ' A line with more fields than headers throws and ends the whole import with
                     ' -1; a shorter line leaves the remaining columns unset.
-                    strNewRowTemp.ItemArray = arrCurColData
-                    dsDataIn.Tables(0).Rows.Add(strNewRowTemp)
+                    rowNewTemp.ItemArray = arrCurColData
+                    dsDataIn.Tables(0).Rows.Add(rowNewTemp)
                 Next
 
             End If

@@ -22,31 +22,31 @@ Partial Public Class clsTBizSpxx
         ''' </summary>
 
         Try
-            Dim rltSpxx1 As clsTResult.rltSpxxSpxx = New clsTResult.rltSpxxSpxx
-            rltSpxx1 = bizSpxxGetSpxxBySpCzid(strSpCzid)
+            Dim rltSpxx As clsTResult.rltSpxxSpxx
+            rltSpxx = bizSpxxGetSpxxBySpCzid(strSpCzid)
             ' Any earlier rows are discarded, so afterwards the table holds just this one row.
             ' Nothing is written to the local store here.
             dsSpcgIn.商品采购.Clear()
-            Dim row1 As libSpxx.dsSpcg.商品采购Row = dsSpcgIn.商品采购.New商品采购Row
-            row1.操作ID = sSpxxMod.sSpxx.GetCzID("311")
-            row1.门市编号 = sUserMod.gVvUserInfo.VV_ID.ToString
-            row1.参考进价 = Decimal.Parse(strCkjj)
-            row1.上次进价 = Decimal.Parse(strScjj)
-            row1.商品条码 = rltSpxx1.strSptm
-            row1.商品操作ID = strSpCzid
+            Dim rowSpcg As libSpxx.dsSpcg.商品采购Row = dsSpcgIn.商品采购.New商品采购Row
+            rowSpcg.操作ID = sSpxxMod.sSpxx.GetCzID("311")
+            rowSpcg.门市编号 = sUserMod.gVvUserInfo.VV_ID.ToString
+            rowSpcg.参考进价 = Decimal.Parse(strCkjj)
+            rowSpcg.上次进价 = Decimal.Parse(strScjj)
+            rowSpcg.商品条码 = rltSpxx.strSptm
+            rowSpcg.商品操作ID = strSpCzid
             If enumMe = EnumKcbdType.入库 Then
-                row1.数量 = Integer.Parse(strSl)
+                rowSpcg.数量 = Integer.Parse(strSl)
             ElseIf enumMe = EnumKcbdType.采购退货 Then
                 ' A supplier return is stored as a negative quantity: "5" becomes -5.
-                row1.数量 = -1 * Integer.Parse(strSl)
+                rowSpcg.数量 = -1 * Integer.Parse(strSl)
             Else
-                row1.数量 = Integer.Parse(strSl)
+                rowSpcg.数量 = Integer.Parse(strSl)
             End If
-            row1.操作员 = sUserMod.gVvUserInfo.VV_ID.ToString
-            row1.操作时间 = Now
-            row1.进货单操作ID = strJhdCzid
-            row1.CO_ID = sUserMod.gVvCoId
-            dsSpcgIn.商品采购.Add商品采购Row(row1)
+            rowSpcg.操作员 = sUserMod.gVvUserInfo.VV_ID.ToString
+            rowSpcg.操作时间 = Now
+            rowSpcg.进货单操作ID = strJhdCzid
+            rowSpcg.CO_ID = sUserMod.gVvCoId
+            dsSpcgIn.商品采购.Add商品采购Row(rowSpcg)
             Return 1
         Catch ex As Exception
             clsTTrace.TraceError(ex)
@@ -68,33 +68,33 @@ Partial Public Class clsTBizSpxx
         ''' </summary>
 
         Dim dsSpcgThis As New libSpxx.dsSpcg
-        Dim rltSpxx1 As clsTResult.rltSpxxSpxx = New clsTResult.rltSpxxSpxx
+        Dim rltSpxx As clsTResult.rltSpxxSpxx
 
         Try
-            rltSpxx1 = bizSpxxGetSpxxBySpCzid(strSpCzid)
-            Dim row1 As libSpxx.dsSpcg.商品采购Row = dsSpcgThis.商品采购.New商品采购Row
-            row1.操作ID = sSpxxMod.sSpxx.GetCzID("311")
-            row1.门市编号 = sUserMod.gVvUserInfo.VV_ID.ToString()
-            row1.参考进价 = Decimal.Parse(strSpNewPrice)
-            row1.上次进价 = Decimal.Parse(rltSpxx1.strScjj)
-            row1.商品条码 = rltSpxx1.strSptm
-            row1.商品操作ID = strSpCzid
-            row1.进货单操作ID = strCgJhd
+            rltSpxx = bizSpxxGetSpxxBySpCzid(strSpCzid)
+            Dim rowSpcg As libSpxx.dsSpcg.商品采购Row = dsSpcgThis.商品采购.New商品采购Row
+            rowSpcg.操作ID = sSpxxMod.sSpxx.GetCzID("311")
+            rowSpcg.门市编号 = sUserMod.gVvUserInfo.VV_ID.ToString()
+            rowSpcg.参考进价 = Decimal.Parse(strSpNewPrice)
+            rowSpcg.上次进价 = Decimal.Parse(rltSpxx.strScjj)
+            rowSpcg.商品条码 = rltSpxx.strSptm
+            rowSpcg.商品操作ID = strSpCzid
+            rowSpcg.进货单操作ID = strCgJhd
             If spcgType = EnumKcbdType.入库 Then
-                row1.数量 = Integer.Parse(strSpCount)
+                rowSpcg.数量 = Integer.Parse(strSpCount)
             ElseIf spcgType = EnumKcbdType.采购退货 Then
-                row1.数量 = -1 * Integer.Parse(strSpCount)
+                rowSpcg.数量 = -1 * Integer.Parse(strSpCount)
             Else
-                row1.数量 = Integer.Parse(strSpCount)
+                rowSpcg.数量 = Integer.Parse(strSpCount)
             End If
-            row1.操作员 = sUserMod.gVvUserInfo.VV_ID.ToString()
-            row1.操作时间 = Now
+            rowSpcg.操作员 = sUserMod.gVvUserInfo.VV_ID.ToString()
+            rowSpcg.操作时间 = Now
 
             If spcgType = EnumKcbdType.入库 Then
-                If sSpxxMod.sSpxx.InsertLocalSpcgByRow(row1) > 0 Then
+                If sSpxxMod.sSpxx.InsertLocalSpcgByRow(rowSpcg) > 0 Then
                     ' A failed delete is only traced.
-                    sSpxxMod.sSpxx.DeleteLocalSpcgBySpCzid(strSpCzid, row1.操作ID)
-                    dsSpcgThis.商品采购.Add商品采购Row(row1)
+                    sSpxxMod.sSpxx.DeleteLocalSpcgBySpCzid(strSpCzid, rowSpcg.操作ID)
+                    dsSpcgThis.商品采购.Add商品采购Row(rowSpcg)
                     ' The row is merged into the caller's dataset only after the local insert
                     ' succeeds, so dsSpcgIn holds only rows that were saved.
                     dsSpcgIn.Merge(dsSpcgThis)
@@ -104,9 +104,9 @@ Partial Public Class clsTBizSpxx
                     Return 0
                 End If
             ElseIf spcgType = EnumKcbdType.采购退货 Then
-                If sSpxxMod.sSpxx.InsertLocalSpcgThByRow(row1) > 0 Then
-                    sSpxxMod.sSpxx.DeleteLocalSpcgBySpCzid(strSpCzid, row1.操作ID)
-                    dsSpcgThis.商品采购.Add商品采购Row(row1)
+                If sSpxxMod.sSpxx.InsertLocalSpcgThByRow(rowSpcg) > 0 Then
+                    sSpxxMod.sSpxx.DeleteLocalSpcgBySpCzid(strSpCzid, rowSpcg.操作ID)
+                    dsSpcgThis.商品采购.Add商品采购Row(rowSpcg)
                     dsSpcgIn.Merge(dsSpcgThis)
                     Return 1
                 Else
@@ -142,26 +142,26 @@ Partial Public Class clsTBizSpxx
         Try
             dsSpxxIn = sSpxxMod.sSpxx.GetLocalSpxxByCzid(dsSpxxIn, strSpCzid)
             If sSpxxMod.sSpxx.IsNotRowNull(dsSpxxIn) Then
-                Dim row1 As libSpxx.dsSpxx.商品信息Row = dsSpxxIn.商品信息(0)
+                Dim rowSpxx As libSpxx.dsSpxx.商品信息Row = dsSpxxIn.商品信息(0)
 
-                sSpxxMod.sSpxx.GetDbSqlForSpxxCount(dsSpxxIn, row1.商品条码)
+                sSpxxMod.sSpxx.GetDbSqlForSpxxCount(dsSpxxIn, rowSpxx.商品条码)
 
                 ' Without a short code, one is derived from the product name. A null name makes
                 ' the typed accessor throw, which ends in -1.
-                If row1.Is商品简码Null Then
-                    rltJhd.strSpjm = clsTChn.GetPyAbbr(row1.商品名称)
+                If rowSpxx.Is商品简码Null Then
+                    rltJhd.strSpjm = clsTChn.GetPyAbbr(rowSpxx.商品名称)
                 Else
-                    rltJhd.strSpjm = row1.商品简码
+                    rltJhd.strSpjm = rowSpxx.商品简码
                 End If
-                If Not row1.Is商品名称Null Then rltJhd.strSpmc = row1.商品名称
-                If Not row1.Is商品条码Null Then
-                    rltJhd.strSptm = row1.商品条码
+                If Not rowSpxx.Is商品名称Null Then rltJhd.strSpmc = rowSpxx.商品名称
+                If Not rowSpxx.Is商品条码Null Then
+                    rltJhd.strSptm = rowSpxx.商品条码
                     ' The last purchase price is only looked up when the row has a barcode.
                     rltJhd.strScjj = CStr(sSpxxMod.sSpxx.GetLocalSpcgLastPriceBySpCzid(strSpCzid))
                 End If
 
-                If Not row1.Is商品单位Null Then rltJhd.strSpdw = row1.商品单位
-                If Not row1.Is生产厂商Null Then rltJhd.strSccs = row1.生产厂商
+                If Not rowSpxx.Is商品单位Null Then rltJhd.strSpdw = rowSpxx.商品单位
+                If Not rowSpxx.Is生产厂商Null Then rltJhd.strSccs = rowSpxx.生产厂商
 
                 rltJhd.iReturn = 1
             End If
@@ -223,7 +223,7 @@ Partial Public Class clsTBizSpxx
     ''' <summary>
     ''' POS销售检索商品
     ''' </summary>
-    Public Function bizSpPosGetSpxx(ByVal dsSpxx1 As libSpxx.dsSpxx, ByRef dsSpxs1 As libSpxx.dsSpxs, _
+    Public Function bizSpPosGetSpxx(ByVal dsSpxxIn As libSpxx.dsSpxx, ByRef dsSpxsIn As libSpxx.dsSpxs, _
                                  ByVal strSpbm As String, _
                                  ByVal strSpSl As String, _
                                  ByVal strCzid As String, _
@@ -232,9 +232,9 @@ Partial Public Class clsTBizSpxx
         Dim rltSpos As New clsTResult.rltSpxxPos
         Dim iAsk As Microsoft.VisualBasic.MsgBoxResult = MsgBoxResult.Yes
         Try
-            If sSpxxMod.sSpxx.IsNotNull(dsSpxx1) Then
+            If sSpxxMod.sSpxx.IsNotNull(dsSpxxIn) Then
                 Dim dsSpxxEx As New libSpxx.dsSpxx
-                Dim strSql As String = ""
+                Dim strAsk As String = ""
                 dsSpxxEx.Merge(sSpxxMod.sSpxx.GetSpxxFindByBarCode(dsSpxxEx, strSpbm))
 
                 sSpxxMod.sSpxx.GetDbSqlForSpxxCount(dsSpxxEx, strSpbm)
@@ -247,32 +247,32 @@ Partial Public Class clsTBizSpxx
                         rltSpos.bShowSpxxSelect = True
                         rltSpos.iReturn = dsSpxxEx.商品信息.Rows.Count
                     ElseIf dsSpxxEx.商品信息.Rows.Count > 0 Then
-                        Dim row1 As libSpxx.dsSpxx.商品信息Row = dsSpxxEx.商品信息(0)
+                        Dim rowSpxx As libSpxx.dsSpxx.商品信息Row = dsSpxxEx.商品信息(0)
 
                         ' iSpCount and dSpSum are passed by value here, so the caller's copies do
                         ' not change. The new running total reaches the caller only through
                         ' rltSpos.dSpSum.
-                        bizSpPosAddNewLocalSpxxRow(row1, dsSpxs1, _
+                        bizSpPosAddNewLocalSpxxRow(rowSpxx, dsSpxsIn, _
                                                              strSpSl, strCzid, iSpCount, dSpSum, strJe, rltSpos)
                     End If
                 Else
                     ' A non-numeric barcode is not looked up online. The download setting counts as
                     ' on unless it is exactly "False". VB's And evaluates both sides.
                     If IsNumeric(strSpbm) AndAlso CDbl(strSpbm) > 10 And sSpxxMod.sCsb.GetGlobalParaMemo("ckbDownSpxx.Checked", libSpxx.clsTCsb.EffectRange.本门市) <> "False" Then
-                        bizSpPosGetRemoteSpxx(dsSpxx1, dsSpxs1, _
+                        bizSpPosGetRemoteSpxx(dsSpxxIn, dsSpxsIn, _
                                                 strSpbm, strSpSl, strCzid, iSpCount, dSpSum, strJe, rltSpos)
-                        If rltSpos.iReturn = 0 Then strSql = rltSpos.strReturn
+                        If rltSpos.iReturn = 0 Then strAsk = rltSpos.strReturn
                     Else
-                        strSql = "未发现该商品,是否添加新商品?"
+                        strAsk = "未发现该商品,是否添加新商品?"
                         rltSpos.bDownloaded = False
                         rltSpos.iReturn = 0
                     End If
-                    ' After the remote path strSql holds its question; after an error it is empty,
+                    ' After the remote path strAsk holds its question; after an error it is empty,
                     ' so no question is shown and iAsk stays Yes.
                     If Not rltSpos.bDownloaded Then
                         rltSpos.iReturn = 0
-                        If Not Me.IsTesting And strSql.Length > 0 Then
-                            iAsk = MsgBox(strSql, MsgBoxStyle.YesNo, "示例销售系统")
+                        If Not Me.IsTesting And strAsk.Length > 0 Then
+                            iAsk = MsgBox(strAsk, MsgBoxStyle.YesNo, "示例销售系统")
                         End If
                         ' In testing mode no dialog is shown, so iAsk keeps its initial Yes.
                         If iAsk = MsgBoxResult.Yes Then
@@ -296,14 +296,14 @@ Partial Public Class clsTBizSpxx
         Return rltSpos
     End Function
 
-    Public Function bizSpPosAddNewLocalSpxxRow(ByVal rowSpxx As libSpxx.dsSpxx.商品信息Row, ByRef dsSpxs1 As libSpxx.dsSpxs, _
+    Public Function bizSpPosAddNewLocalSpxxRow(ByVal rowSpxx As libSpxx.dsSpxx.商品信息Row, ByRef dsSpxsIn As libSpxx.dsSpxs, _
                                          ByVal strSpSl As String, ByVal strCzid As String, _
                                          ByRef iSpCount As Integer, ByRef dSpSum As Decimal, ByVal strJe As String _
                                          , ByRef rltIn As clsTResult.rltSpxxPos) As clsTResult.rltSpxxPos
         If Not IsNothing(rowSpxx) Then
             rltIn.iReturn = bizSpPosSetLocalSpxxNewPrice(rowSpxx)
             If rltIn.iReturn > 0 Then
-                rltIn = bizSpPosAddNewRow(rowSpxx, dsSpxs1, _
+                rltIn = bizSpPosAddNewRow(rowSpxx, dsSpxsIn, _
                                               strSpSl, strCzid, iSpCount, dSpSum, rltIn)
                 bizSpPosSetLedShow(strJe)
             End If
@@ -371,28 +371,28 @@ Partial Public Class clsTBizSpxx
             Return 1
         End If
     End Function
-    Private Function bizSpPosAddNewRow(ByVal row1 As libSpxx.dsSpxx.商品信息Row, ByRef dsSpxsIn As libSpxx.dsSpxs, _
+    Private Function bizSpPosAddNewRow(ByVal rowSpxx As libSpxx.dsSpxx.商品信息Row, ByRef dsSpxsIn As libSpxx.dsSpxs, _
                                             ByVal strSpsl As String, ByVal strCzid As String, _
                                             ByRef iSpCount As Integer, ByRef dSpSum As Decimal, ByRef rlt As clsTResult.rltSpxxPos) As clsTResult.rltSpxxPos
         Try
             ' The table may lack a 商品条码 column. It is added untyped, which is why it is set
             ' through the indexer below.
             If Not dsSpxsIn.POS销售商品.Columns.Contains("商品条码") Then
-                Dim dataColumn1 As New DataColumn("商品条码", System.Type.GetType("System.String"))
-                dsSpxsIn.POS销售商品.Columns.Add(dataColumn1)
+                Dim colSptm As New DataColumn("商品条码", System.Type.GetType("System.String"))
+                dsSpxsIn.POS销售商品.Columns.Add(colSptm)
             End If
             Dim rowSpxs As libSpxx.dsSpxs.POS销售商品Row = dsSpxsIn.POS销售商品.NewPOS销售商品Row
-            Dim clsComm As New PCLASS_B001.pub.clsTComm
+            Dim sCommLocal As New PCLASS_B001.pub.clsTComm
             ' The id is built from the row count before this row is added.
-            rowSpxs.操作ID = clsComm.GetCZID("XSP", dsSpxsIn.POS销售商品.Rows.Count)
-            rowSpxs.商品操作ID = row1.操作ID
-            rowSpxs("商品条码") = row1.商品条码
-            rowSpxs.商品名称 = row1.商品名称
-            rowSpxs.销售单价 = row1.预设售价
+            rowSpxs.操作ID = sCommLocal.GetCZID("XSP", dsSpxsIn.POS销售商品.Rows.Count)
+            rowSpxs.商品操作ID = rowSpxx.操作ID
+            rowSpxs("商品条码") = rowSpxx.商品条码
+            rowSpxs.商品名称 = rowSpxx.商品名称
+            rowSpxs.销售单价 = rowSpxx.预设售价
             rowSpxs.打折率 = 1
             ' A rate of 1 means no discount, so the line total is price times quantity: 12.50 × 2
             ' = 25.00.
-            rowSpxs.折后金额 = row1.预设售价 * 1
+            rowSpxs.折后金额 = rowSpxx.预设售价 * 1
             ' A non-numeric quantity throws here and ends in -1 with a message.
             rowSpxs.销售数量 = CDbl(Decimal.Parse(strSpsl))
             rowSpxs.销售总金额 = rowSpxs.折后金额 * rowSpxs.销售数量
@@ -421,17 +421,17 @@ Partial Public Class clsTBizSpxx
     ''' <summary>
     ''' Counts line totals toward member points unless 是否不积分 is True. A null flag counts.
     ''' </summary>
-    Private Function bizSpPosHyxxGetHyjf(dsSpxs1 As libSpxx.dsSpxs) As Decimal
+    Private Function bizSpPosHyxxGetHyjf(dsSpxsIn As libSpxx.dsSpxs) As Decimal
         Dim dHyjf As Decimal = 0
-        For Each row1 As libSpxx.dsSpxs.POS销售商品Row In dsSpxs1.POS销售商品.Rows
-            If Not row1.Is是否不积分Null Then
-                If row1.是否不积分 Then
+        For Each rowSpxs As libSpxx.dsSpxs.POS销售商品Row In dsSpxsIn.POS销售商品.Rows
+            If Not rowSpxs.Is是否不积分Null Then
+                If rowSpxs.是否不积分 Then
                 Else
-                    dHyjf += row1.销售总金额
+                    dHyjf += rowSpxs.销售总金额
 
                 End If
             Else
-                dHyjf += row1.销售总金额
+                dHyjf += rowSpxs.销售总金额
             End If
         Next
         Return dHyjf
@@ -439,35 +439,34 @@ Partial Public Class clsTBizSpxx
     ''' <summary>
     ''' POS获取远程商品信息
     ''' </summary>
-    Private Function bizSpPosGetRemoteSpxx(ByVal dsSpxx1 As libSpxx.dsSpxx, ByVal dsSpxs1 As libSpxx.dsSpxs, _
+    Private Function bizSpPosGetRemoteSpxx(ByVal dsSpxxIn As libSpxx.dsSpxx, ByVal dsSpxsIn As libSpxx.dsSpxs, _
                                                 ByVal strSpbm As String, _
                                                 ByVal strSpSl As String, _
                                                 ByVal strCzid As String, _
                                                 ByVal iSpCount As Integer, _
                                                 ByVal dSpSum As Decimal, ByVal strJe As String, _
                                                 ByRef rlt As clsTResult.rltSpxxPos) As clsTResult.rltSpxxPos
-        Dim dsVwSpxx1 As New libGSpxx.dsVwSpxx
-        Dim iAsk As Microsoft.VisualBasic.MsgBoxResult
+        Dim dsVwSpxxRemote As New libGSpxx.dsVwSpxx
         Dim strAsk As String
         Try
             ' Single quotes are doubled so the barcode cannot break out of the filter string.
-            dsVwSpxx1 = sSpxxMod.sGSpxx.GetRemoteSpxx(dsVwSpxx1, "商品条码='" & Replace(strSpbm, "'", "''") & "'", 0)
-            If dsVwSpxx1.VW_SPXX.Rows.Count > 0 Then
-                Dim row1 As libGSpxx.dsVwSpxx.VW_SPXXRow = dsVwSpxx1.VW_SPXX(0)
+            dsVwSpxxRemote = sSpxxMod.sGSpxx.GetRemoteSpxx(dsVwSpxxRemote, "商品条码='" & Replace(strSpbm, "'", "''") & "'", 0)
+            If dsVwSpxxRemote.VW_SPXX.Rows.Count > 0 Then
+                Dim rowVwSpxx As libGSpxx.dsVwSpxx.VW_SPXXRow = dsVwSpxxRemote.VW_SPXX(0)
 
-                If sSpxxMod.sSpxx.GetRemoteVwSpxxToLocal(dsVwSpxx1) > 0 Then
-                    If Not (row1.Is商品名称Null Or row1.Is商品条码Null) Then
-                        strAsk = "已下载商品:" & vbCrLf & "商品条码:" & row1.商品条码 & vbCrLf & "商品名称:" & row1.商品名称
-                        If Me.IsTesting = False Then iAsk = MsgBox(strAsk, MsgBoxStyle.OkOnly, "示例销售系统")
+                If sSpxxMod.sSpxx.GetRemoteVwSpxxToLocal(dsVwSpxxRemote) > 0 Then
+                    If Not (rowVwSpxx.Is商品名称Null Or rowVwSpxx.Is商品条码Null) Then
+                        strAsk = "已下载商品:" & vbCrLf & "商品条码:" & rowVwSpxx.商品条码 & vbCrLf & "商品名称:" & rowVwSpxx.商品名称
+                        If Me.IsTesting = False Then MsgBox(strAsk, MsgBoxStyle.OkOnly, "示例销售系统")
                     End If
-                    Dim dsSpxx1Ex As libSpxx.dsSpxx = New libSpxx.dsSpxx
+                    Dim dsSpxxLocal As libSpxx.dsSpxx = New libSpxx.dsSpxx
                     ' If the local copy cannot be read back, indexing (0) throws and the catch
                     ' returns -1.
-                    Dim row2 As libSpxx.dsSpxx.商品信息Row = sSpxxMod.sSpxx.GetLocalSpxxByCzid(dsSpxx1Ex, row1.操作ID).商品信息(0)
+                    Dim rowSpxx As libSpxx.dsSpxx.商品信息Row = sSpxxMod.sSpxx.GetLocalSpxxByCzid(dsSpxxLocal, rowVwSpxx.操作ID).商品信息(0)
 
-                    bizSpPosAddNewLocalSpxxRow(row2, dsSpxs1, _
+                    bizSpPosAddNewLocalSpxxRow(rowSpxx, dsSpxsIn, _
                                                strSpSl, strCzid, iSpCount, dSpSum, strJe, rlt)
-                    sUserMod.sVVUser.AddSpends_DownSpxxOne(sUserMod.gVvUserInfo.VV_ID.ToString, row2.商品条码)
+                    sUserMod.sVVUser.AddSpends_DownSpxxOne(sUserMod.gVvUserInfo.VV_ID.ToString, rowSpxx.商品条码)
                     ' iReturn stays the add step's result: 0 or -1 when the item was not added.
                     rlt.bDownloaded = True
                 Else

@@ -422,8 +422,8 @@ Partial Public Class clsTBizSpxx
             Dim strMsg As String = sUserMod.sVVUser.checkUserGolds(sUserMod.gVvUserInfo, iCountAll)
             If strMsg.Length > 0 Then
                 lblHelp.Text = strMsg
-                Dim simileyGold As Double = 0.3
-                irows = iCountAll * simileyGold
+                Dim dShortGoldsRate As Double = 0.3
+                irows = iCountAll * dShortGoldsRate
             End If
             Dim sGSpxx As New dsVwSpxx
             sGSpxx.Merge(sSpxxMod.sGSpxx.GetRemoteSpxx(sGSpxx, strWhere, 0))
@@ -505,7 +505,7 @@ Partial Public Class clsTBizSpxx
             ' A local match returns at once; the online catalogue is queried only when nothing is
             ' found locally.
             If sSpxxMod.sSpxx.IsNotRowNull(dsSpxxIn) Then rReturn.iReturn = 1 : rReturn.bShowAddSpxx = False : rReturn.bDownloaded = False : Return rReturn
-            Dim sHaveDowmloaded As Boolean = False
+            Dim bHaveDownloaded As Boolean = False
             Dim strMsg As String
             ' Only keywords over 10 characters are tried as a barcode online.
             If strSearch.Length > 10 Then
@@ -520,7 +520,7 @@ Partial Public Class clsTBizSpxx
                         strMsg = "已下载商品:" & vbCrLf & _
                             "条码:" & tSpxxW.商品条码 & vbCrLf & _
                             "名称:" & strSpmc & vbCrLf
-                        sHaveDowmloaded = True
+                        bHaveDownloaded = True
                         sUserMod.sVVUser.AddSpends_DownSpxxOne(sUserMod.gVvUserInfo.VV_ID.ToString, tSpxxW.商品条码)
                         ' Queried again so the caller's dataset includes the row just downloaded.
                         dsSpxxIn = sSpxxMod.sSpxx.GetQryLocalSpxx(dsSpxxIn, strWhere)
@@ -531,19 +531,19 @@ Partial Public Class clsTBizSpxx
                         rReturn.bShowAddSpxx = False
                     Else
                         strMsg = "添加网络商品不成功,是否添加新商品?"
-                        sHaveDowmloaded = False
+                        bHaveDownloaded = False
                     End If
                 Else
                     strMsg = "未发现网络上该商品,是否添加新商品?"
-                    sHaveDowmloaded = False
+                    bHaveDownloaded = False
                 End If
             Else
                 strMsg = "是否添加新商品?"
-                sHaveDowmloaded = False
+                bHaveDownloaded = False
             End If
             ' The add-new prompt appears only for 13-character keywords. For other lengths without
             ' a match, iReturn and bShowAddSpxx are not set here.
-            If sHaveDowmloaded = False And strSearch.Length = 13 Then
+            If bHaveDownloaded = False And strSearch.Length = 13 Then
                 Dim iMsg As MsgBoxResult = MsgBoxResult.No
                 ' While testing no box is shown, and the answer stays No.
                 If IsTesting = False Then iMsg = MsgBox(strMsg, MsgBoxStyle.YesNo, "易达网销售系统")
@@ -570,21 +570,21 @@ Partial Public Class clsTBizSpxx
         Try
             Dim iSpxxCountIn As Integer = dgSpxxIn.SelectedRows.Count
             Dim iMsg As MsgBoxResult = MsgBoxResult.Yes
-            Dim iMsg2 As MsgBoxResult = MsgBoxResult.Yes
+            Dim iMsgAll As MsgBoxResult = MsgBoxResult.Yes
             ' With one row selected, that row is always confirmed. With several, Yes confirms each
             ' row, No deletes all without asking, and Cancel deletes nothing.
             If iSpxxCountIn = 1 Then
-                iMsg2 = MsgBoxResult.Yes
+                iMsgAll = MsgBoxResult.Yes
             ElseIf iSpxxCountIn > 1 Then
-                If IsTesting = False Then iMsg2 = MsgBox("已选中" + iSpxxCountIn.ToString + "条商品，是否逐条确认删除?", MsgBoxStyle.YesNoCancel, "易达网销售系统")
-                If iMsg2 = MsgBoxResult.Cancel Then bizSpxxDeleteSpxxRows = 0 : Exit Try
+                If IsTesting = False Then iMsgAll = MsgBox("已选中" + iSpxxCountIn.ToString + "条商品，是否逐条确认删除?", MsgBoxStyle.YesNoCancel, "易达网销售系统")
+                If iMsgAll = MsgBoxResult.Cancel Then bizSpxxDeleteSpxxRows = 0 : Exit Try
             Else
                 bizSpxxDeleteSpxxRows = 0 : Exit Try
             End If
             For Each orw As DataGridViewRow In dgSpxxIn.SelectedRows
                 ' The grid must be bound to a view of 商品信息 rows, or this cast fails.
                 Dim tSpxxIn As dsSpxx.商品信息Row = CType(orw.DataBoundItem, DataRowView).Row
-                If iMsg2 = MsgBoxResult.Yes Then
+                If iMsgAll = MsgBoxResult.Yes Then
                     Dim sSpxxInfo As String = "条码:" & tSpxxIn.商品条码 & ";品名:" & tSpxxIn.商品名称
                     ' While testing no box is shown, and iMsg stays Yes, so every row is deleted.
                     If IsTesting = False Then iMsg = MsgBox("确定是否删除商品:" & vbCrLf & sSpxxInfo & "?", MsgBoxStyle.YesNoCancel, "易达网销售系统")
@@ -600,7 +600,7 @@ Partial Public Class clsTBizSpxx
                         bizSpxxDeleteSpxxRows = 0 : Exit Try
                     End If
                 Else
-                    Dim iRet As Integer = sSpxxMod.sSpxx.DeleteLocalSpxxByCzid(tSpxxIn.操作ID)
+                    sSpxxMod.sSpxx.DeleteLocalSpxxByCzid(tSpxxIn.操作ID)
                     dsSpxxIn.商品信息.Rows.Remove(tSpxxIn)
                     hasDeleted = True
                     icount += 1
