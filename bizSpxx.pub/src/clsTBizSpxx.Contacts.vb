@@ -133,7 +133,7 @@ Partial Public Class clsTBizSpxx
     ''' Adds a remote user as a local contact. iReturn is 1 when inserted, 0 for a duplicate or a
     ''' failed insert, and -1 on error. Message boxes here ignore IsTesting.
     ''' </summary>
-    Public Function bizFriendAddVVCoFromRemote(ByVal dsVVUserInfo1 As libUser.dsVVUserInfo) As clsTResult.rltCommon
+    Public Function bizFriendAddVVCoFromRemote(ByVal dsVVUserInfoIn As libUser.dsVVUserInfo) As clsTResult.rltCommon
         Dim rlt As New clsTResult.rltCommon
         Try
             Dim dsVVInfo As New dsVVInfo
@@ -142,8 +142,7 @@ Partial Public Class clsTBizSpxx
 
 
             Dim strVVId As String
-            strVVId = ""
-            strVVId = dsVVUserInfo1.VVUSERS(0).VV_ID.ToString
+            strVVId = dsVVUserInfoIn.VVUSERS(0).VV_ID.ToString
             ' The duplicate id check runs before the user is reloaded, so an existing contact is
             ' rejected without a lookup.
             If sSpxxMod.sSpxx.IsExistVVInfoByVVId(strVVId) = True Then
@@ -157,17 +156,17 @@ Partial Public Class clsTBizSpxx
             r.CZY = sUserMod.gVVUserID
             r.CRDATE = Now()
             ' Reassigning this ByVal parameter does not change the caller's variable.
-            dsVVUserInfo1 = sUserMod.sVVUser.GetVVUserInfoByVVId(dsVVUserInfo1, strVVId)
+            dsVVUserInfoIn = sUserMod.sVVUser.GetVVUserInfoByVVId(dsVVUserInfoIn, strVVId)
 
-            r.VV_NAME = dsVVUserInfo1.VVUSERS(0).VV_NAME
-            If Not IsNothing(dsVVUserInfo1.VVUSERINFO) Then
-                If dsVVUserInfo1.VVUSERINFO.Rows.Count > 0 Then
+            r.VV_NAME = dsVVUserInfoIn.VVUSERS(0).VV_NAME
+            If Not IsNothing(dsVVUserInfoIn.VVUSERINFO) Then
+                If dsVVUserInfoIn.VVUSERINFO.Rows.Count > 0 Then
                 End If
             End If
-            If Not IsNothing(dsVVUserInfo1.VVCOINFO) Then
-                If dsVVUserInfo1.VVCOINFO.Rows.Count > 0 Then
-                    If dsVVUserInfo1.VVCOINFO(0).IsCO_NAMENull = False Then
-                        If sSpxxMod.sSpxx.IsExistVVInfoByCoName(dsVVUserInfo1.VVCOINFO(0).CO_NAME) = True Then
+            If Not IsNothing(dsVVUserInfoIn.VVCOINFO) Then
+                If dsVVUserInfoIn.VVCOINFO.Rows.Count > 0 Then
+                    If dsVVUserInfoIn.VVCOINFO(0).IsCO_NAMENull = False Then
+                        If sSpxxMod.sSpxx.IsExistVVInfoByCoName(dsVVUserInfoIn.VVCOINFO(0).CO_NAME) = True Then
                             MsgBox("该公司名称已存在，请检查!", MsgBoxStyle.OkOnly, "lanvalor")
                             ' strReturn stays empty on this path; only iReturn reports the
                             ' duplicate.
@@ -175,18 +174,18 @@ Partial Public Class clsTBizSpxx
                             Return rlt
                         End If
                     End If
-                    r.IS_STORE = dsVVUserInfo1.VVCOINFO(0).IS_STORE
-                    r.IS_PRODUCER = dsVVUserInfo1.VVCOINFO(0).IS_PRODUCER
-                    r.IS_SUPPLIER = dsVVUserInfo1.VVCOINFO(0).IS_SUPPLIER
+                    r.IS_STORE = dsVVUserInfoIn.VVCOINFO(0).IS_STORE
+                    r.IS_PRODUCER = dsVVUserInfoIn.VVCOINFO(0).IS_PRODUCER
+                    r.IS_SUPPLIER = dsVVUserInfoIn.VVCOINFO(0).IS_SUPPLIER
                     ' VVCOINFO必须是唯一的名称
-                    If dsVVUserInfo1.VVCOINFO(0).IS_STORE = 1 Or dsVVUserInfo1.VVCOINFO(0).IS_PRODUCER = 1 Or dsVVUserInfo1.VVCOINFO(0).IS_SUPPLIER = 1 Then
-                        r.CO_ADDR = dsVVUserInfo1.VVCOINFO(0).CO_ADDR
-                        r.CO_BANK = dsVVUserInfo1.VVCOINFO(0).CO_BANK
-                        r.CO_BANKACCOUNT = dsVVUserInfo1.VVCOINFO(0).CO_BANKACCOUNT
-                        r.CO_BUSI = dsVVUserInfo1.VVCOINFO(0).CO_BUSI
-                        r.CO_DUTY = dsVVUserInfo1.VVCOINFO(0).CO_DUTY
-                        r.CO_NAME = dsVVUserInfo1.VVCOINFO(0).CO_NAME
-                        r.CO_WEB = dsVVUserInfo1.VVCOINFO(0).CO_WEB
+                    If dsVVUserInfoIn.VVCOINFO(0).IS_STORE = 1 Or dsVVUserInfoIn.VVCOINFO(0).IS_PRODUCER = 1 Or dsVVUserInfoIn.VVCOINFO(0).IS_SUPPLIER = 1 Then
+                        r.CO_ADDR = dsVVUserInfoIn.VVCOINFO(0).CO_ADDR
+                        r.CO_BANK = dsVVUserInfoIn.VVCOINFO(0).CO_BANK
+                        r.CO_BANKACCOUNT = dsVVUserInfoIn.VVCOINFO(0).CO_BANKACCOUNT
+                        r.CO_BUSI = dsVVUserInfoIn.VVCOINFO(0).CO_BUSI
+                        r.CO_DUTY = dsVVUserInfoIn.VVCOINFO(0).CO_DUTY
+                        r.CO_NAME = dsVVUserInfoIn.VVCOINFO(0).CO_NAME
+                        r.CO_WEB = dsVVUserInfoIn.VVCOINFO(0).CO_WEB
                     Else
                         r.CO_ADDR = ""
                         r.CO_BANK = ""
@@ -232,11 +231,11 @@ Partial Public Class clsTBizSpxx
     ''' dataset is passed to InsertVVInfo. An empty company name skips the company check, while the
     ''' contact name is always checked. Returns 1, 0 or -1.
     ''' </summary>
-    Public Function bizFriendAddVVCoManual(ByVal dsVVInfo1 As dsVVInfo) As Integer
+    Public Function bizFriendAddVVCoManual(ByVal dsVVInfoIn As dsVVInfo) As Integer
         Try
-            If sSpxxMod.sSpxx.IsNotRowNull(dsVVInfo1) Then
+            If sSpxxMod.sSpxx.IsNotRowNull(dsVVInfoIn) Then
                 Dim r As dsVVInfo.VVINFORow
-                r = dsVVInfo1.VVINFO(0)
+                r = dsVVInfoIn.VVINFO(0)
                 If Not String.IsNullOrEmpty(r.CO_NAME) Then
                     If sSpxxMod.sSpxx.IsExistVVInfoByCoName(r.CO_NAME) = True Then
                         If IsTesting = False Then MsgBox("该商家名称已存在，请检查", MsgBoxStyle.OkOnly, "lanvalor")
@@ -248,7 +247,7 @@ Partial Public Class clsTBizSpxx
                     Return 0
                 End If
 
-                If sSpxxMod.sSpxx.InsertVVInfo(dsVVInfo1) > 0 Then
+                If sSpxxMod.sSpxx.InsertVVInfo(dsVVInfoIn) > 0 Then
                     Return 1
                 Else
                     If IsTesting = False Then MsgBox("很抱歉，未能成功更新", MsgBoxStyle.Information, "lanvalor")
@@ -314,7 +313,7 @@ Partial Public Class clsTBizSpxx
     ''' </summary>
     Public Function bizFriendImportContactFromCsv(ByRef strFileName As String, ByRef dsDataIn As DataSet) As Integer
         Dim dlg As New OpenFileDialog
-        Dim strFilePath1 As String
+        Dim strPathFile As String
         If IsTesting = False Then
 
             Dim strCurrentPath As String
@@ -330,25 +329,25 @@ Partial Public Class clsTBizSpxx
                 If IsTesting = False Then MsgBox("请选择要导入的CSV文件", MsgBoxStyle.OkOnly, "提示")
                 Return 0
             End If
-            strFilePath1 = dlg.FileName
-            strFileName = strFilePath1
-            Dim strFilePath As String
-            strFilePath = IO.Path.GetDirectoryName(strFilePath1)
-            sSpxxMod.sCsb.InsertGlobalParaMemo("strSelectPath", strFilePath, libSpxx.clsTCsb.EffectRange.Global)
+            strPathFile = dlg.FileName
+            strFileName = strPathFile
+            Dim strSelectPath As String
+            strSelectPath = IO.Path.GetDirectoryName(strPathFile)
+            sSpxxMod.sCsb.InsertGlobalParaMemo("strSelectPath", strSelectPath, libSpxx.clsTCsb.EffectRange.Global)
         Else
-            strFilePath1 = strFileName
+            strPathFile = strFileName
         End If
 
         Try
             Dim coding As System.Text.Encoding
-            coding = sComm.DetectFileEncoding(strFilePath1)
-            Dim A() As String = System.IO.File.ReadAllLines(strFilePath1, coding)
+            coding = sComm.DetectFileEncoding(strPathFile)
+            Dim arrFileLines() As String = System.IO.File.ReadAllLines(strPathFile, coding)
 
             ' Quotes are removed and lines are split on every comma. A quoted field that contains
             ' a comma therefore yields extra fields, and that row is dropped by the length check
             ' below.
-            A(0) = A(0).Replace("""", "")
-            Dim F() As String = A(0).Split(",")
+            arrFileLines(0) = arrFileLines(0).Replace("""", "")
+            Dim strTitles() As String = arrFileLines(0).Split(",")
             ' Rows and columns are cleared separately. An existing first table is reused whatever
             ' its name, and VVINFO is created only when there is no table.
             dsDataIn.Clear()
@@ -356,27 +355,27 @@ Partial Public Class clsTBizSpxx
                 dsDataIn.Tables.Add("VVINFO")
             End If
             dsDataIn.Tables(0).Columns.Clear()
-            For Each strCol As String In F
+            For Each strCol As String In strTitles
                 ' Repeated header names make Columns.Add throw, and the import returns -1.
-                Dim psck As DataColumn = New DataColumn(strCol)
-                dsDataIn.Tables(0).Columns.Add(psck)
+                Dim colNew As DataColumn = New DataColumn(strCol)
+                dsDataIn.Tables(0).Columns.Add(colNew)
             Next
 
-            If A.Length > 1 Then
-                Dim C As String
+            If arrFileLines.Length > 1 Then
+                Dim strFileCurLine As String
                 Dim i As Int32
-                For i = 1 To A.Length - 1 Step 1
-                    A(i) = A(i).Replace("""", "")
-                    C = A(i)
-                    Dim B() As String = C.Split(",")
+                For i = 1 To arrFileLines.Length - 1 Step 1
+                    arrFileLines(i) = arrFileLines(i).Replace("""", "")
+                    strFileCurLine = arrFileLines(i)
+                    Dim arrCurColData() As String = strFileCurLine.Split(",")
                     ' Rows whose field count differs from the header are skipped and only written
                     ' to the console.
-                    If B.Length = dsDataIn.Tables(0).Columns.Count Then
+                    If arrCurColData.Length = dsDataIn.Tables(0).Columns.Count Then
 
-                        dsDataIn.Tables(0).Rows.Add(B)
+                        dsDataIn.Tables(0).Rows.Add(arrCurColData)
                     Else
 
-                        Console.WriteLine("字符长度不同,采样长度:" & B.Length & ",期望为17")
+                        Console.WriteLine("字符长度不同,采样长度:" & arrCurColData.Length & ",期望为17")
                     End If
                 Next
             End If
@@ -450,7 +449,6 @@ Partial Public Class clsTBizSpxx
         strResult = ""
         Dim drRow As DataRow
         Dim dsVVInfo As New dsVVInfo
-        Dim VVInfoTmp As New dsVVInfo
 
         Dim drTemp() As DataRow
         Dim rLatestRow As dsVVInfo.VVINFORow

@@ -37,14 +37,14 @@ Partial Public Class clsTBizSpxx
         '联系人数据:
         Dim lstReconCsv As New List(Of String)
         Dim strRow As String
-        Dim dsRow As dsVVInfo.VVINFORow
+        Dim rowVVInfo As dsVVInfo.VVINFORow
         Try
             strRow = "姓名,移动电话,固定电话,电子邮件,其它联系,商务地址,公司名称"
             lstReconCsv.Add(strRow)
             '逐行提取明细数据:
-            For Each dsRow In dsVvInfoIn.VVINFO.Rows
+            For Each rowVVInfo In dsVvInfoIn.VVINFO.Rows
                 '含逗号、引号或换行的字段加引号, 字段中的引号写两次
-                strRow = String.Join(",", New String() {dsRow.VV_NAME, dsRow.VV_MOBILE, dsRow.VV_TEL, dsRow.VV_MAIL, dsRow.CONT, dsRow.CO_ADDR, dsRow.CO_NAME}.Select( _
+                strRow = String.Join(",", New String() {rowVVInfo.VV_NAME, rowVVInfo.VV_MOBILE, rowVVInfo.VV_TEL, rowVVInfo.VV_MAIL, rowVVInfo.CONT, rowVVInfo.CO_ADDR, rowVVInfo.CO_NAME}.Select( _
                     Function(strField) If(strField.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0, strField, """" & strField.Replace("""", """""") & """")))
                 lstReconCsv.Add(strRow)
             Next
@@ -84,14 +84,14 @@ Partial Public Class clsTBizSpxx
             End If
             Dim Row As Windows.Forms.DataGridViewRow
             Dim dRow As dsVVInfo.VVINFORow
-            Dim strCoid As String
+            Dim strInfo As String
             Dim msgAsk As MsgBoxResult
             For Each Row In dgvContactIn.SelectedRows
                 dRow = CType(Row.DataBoundItem, DataRowView).Row
                 If iAsk = MsgBoxResult.Yes Then
-                    strCoid = "VV用户ID:" & dRow.VV_ID & ";联系人:" & dRow.VV_NAME & ";商家名称:" & dRow.CO_NAME
+                    strInfo = "VV用户ID:" & dRow.VV_ID & ";联系人:" & dRow.VV_NAME & ";商家名称:" & dRow.CO_NAME
                     If Not IsTesting Then
-                        msgAsk = MsgBox("确定是否删除商品:" & vbNewLine & strCoid & "?", MsgBoxStyle.YesNoCancel, "示范商务平台")
+                        msgAsk = MsgBox("确定是否删除商品:" & vbNewLine & strInfo & "?", MsgBoxStyle.YesNoCancel, "示范商务平台")
                     Else
                         msgAsk = MsgBoxResult.Yes
                     End If
@@ -189,7 +189,7 @@ Partial Public Class clsTBizSpxx
             '本地主机
             Dim sHost As New clsTHost
             Dim strLocalIp As String = sHost.LocalIp
-            bizUserGetDbType(bFrontChecked, bBackFreChecked, bBackNorChecked, bBackVipChecked)
+            bizUserGetAppType(bFrontChecked, bBackFreChecked, bBackNorChecked, bBackVipChecked)
             AppInfo = bizGetApplicationInfo()
             bizSetServiceVVUserInfo(strCo, sUserMod.gVVUserID)
             If Not IsNothing(coList) Then
@@ -264,8 +264,8 @@ Partial Public Class clsTBizSpxx
 
     Public Function bizIsDbConnectReady() As Boolean
         If DbType = EnumDbType.DbTypeAccess Then
-            Dim strLogFileName As String = GetLocalDataFileName()
-            If IO.File.Exists(strLogFileName) Then
+            Dim strDbFileName As String = GetLocalDataFileName()
+            If IO.File.Exists(strDbFileName) Then
                 Return True
             Else
                 Return False
@@ -478,7 +478,7 @@ Partial Public Class clsTBizSpxx
         Return UIResult
     End Function
 
-    Private Function bizUserGetDbType(ByVal bFrontChecked As Boolean, ByVal bBackFreChecked As Boolean, ByVal bBackNorChecked As Boolean, ByVal bBackVipChecked As Boolean) As EnumAppType
+    Private Function bizUserGetAppType(ByVal bFrontChecked As Boolean, ByVal bBackFreChecked As Boolean, ByVal bBackNorChecked As Boolean, ByVal bBackVipChecked As Boolean) As EnumAppType
         Select Case DbType
             Case EnumDbType.DbTypeAccess
                 If bFrontChecked Then
@@ -530,14 +530,14 @@ Partial Public Class clsTBizSpxx
         Return sDataMe
     End Function
 
-    Private Function GetLocalDataObjectLocalMdb(ByVal DataMdbF As clsTMdb) As clsTMdb
+    Private Function GetLocalDataObjectLocalMdb(ByVal DataMdb As clsTMdb) As clsTMdb
         Try
             Dim strFile As String = GetLocalDataFileName()
             newAppInfo.strDbServer = strFile
             newAppInfo.strDbConn = strFile
             System.IO.File.SetAttributes(strFile, IO.FileAttributes.Normal)
-            DataMdbF.ConnToAccess(strFile, "admin", "<ACCESS_DB_PASSWORD>")
-            Return DataMdbF
+            DataMdb.ConnToAccess(strFile, "admin", "<ACCESS_DB_PASSWORD>")
+            Return DataMdb
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return Nothing

@@ -13,15 +13,15 @@ Partial Public Class clsTBizSpxx
     Public Function bizSpPosSaveSpxs(ByVal dsSpxsIn As libSpxx.dsSpxs, ByVal strPayJe As String, ByVal strPayMemo As String, ByVal dSaleDate As Date, ByVal strPrintType As String, ByVal strHyCard As String, ByRef iSalesCount As Int32) As clsTResult.rltSpxxPosSave
         Dim rltReturn As clsTResult.rltSpxxPosSave = Nothing
         Try
-            Dim dsPosSale As dsSpxs.POS销售单Row = dsSpxsIn.POS销售单(0)
+            Dim rowPosSale As dsSpxs.POS销售单Row = dsSpxsIn.POS销售单(0)
             ' This amount is parsed with the default number style, but the paid amount below uses
             ' the Currency style. A currency symbol is accepted there but makes this line throw.
-            dsPosSale.应付金额 = Decimal.Parse(strPayJe)
-            dsPosSale.会员操作ID = ""
-            dsPosSale.备注 = strPayMemo
-            dsPosSale.操作时间 = Now
-            dsPosSale.CO_ID = sUserMod.gVvCoId
-            dsPosSale.VV_ID = sUserMod.gVVUserID
+            rowPosSale.应付金额 = Decimal.Parse(strPayJe)
+            rowPosSale.会员操作ID = ""
+            rowPosSale.备注 = strPayMemo
+            rowPosSale.操作时间 = Now
+            rowPosSale.CO_ID = sUserMod.gVvCoId
+            rowPosSale.VV_ID = sUserMod.gVVUserID
             Dim temps As TimeSpan
             ' TimeSpan.Days truncates, so a sale date less than one whole day back is replaced by
             ' the current time (20 hours back gives Days 0, so Now is used). Any future date also
@@ -29,12 +29,12 @@ Partial Public Class clsTBizSpxx
             ' kept.
             temps = Now - dSaleDate
             If temps.Days < 1 Then
-                dsPosSale.销售日期 = Now
+                rowPosSale.销售日期 = Now
             Else
-                dsPosSale.销售日期 = dSaleDate
+                rowPosSale.销售日期 = dSaleDate
             End If
             '修改实付金额以小数位两位的格式保存的问题 20111217
-            dsPosSale.实付金额 = Decimal.Parse(strPayJe, Globalization.NumberStyles.Currency)
+            rowPosSale.实付金额 = Decimal.Parse(strPayJe, Globalization.NumberStyles.Currency)
             ' The sale is stored before printing. A later -1 from a print failure does not mean
             ' the sale was not saved.
             sSpxxMod.sSpxx.InsertSpxs(dsSpxsIn)
@@ -42,7 +42,6 @@ Partial Public Class clsTBizSpxx
                 rltReturn.bPrintBig = True
                 rltReturn.iReturn = 1
             ElseIf strPrintType = "打印小票" Then
-                Dim strPrintStr As New Text.StringBuilder
                 Dim strPrintDataString As String = bizSpPosGetPrintStr(dsSpxsIn)
                 Dim sPosPrint As New PCLASS_B001.pub.clsTPosPrint
                 ' A print error is caught here and only sets iReturn to -1. Grade, sales count and
@@ -89,7 +88,7 @@ Partial Public Class clsTBizSpxx
     End Function
 #End Region
 
-    Public Function bizSpPosGetSpxxAnyPrice(ByVal dsSpxx1 As libSpxx.dsSpxx, ByVal dsSpxs1 As libSpxx.dsSpxs, ByVal strSpSl As String, ByVal strCzid As String, ByVal iSpCount As Integer, ByVal dSpSum As Decimal, ByVal strJe As String) As clsTResult.rltSpxxPos
+    Public Function bizSpPosGetSpxxAnyPrice(ByVal dsSpxxIn As libSpxx.dsSpxx, ByVal dsSpxsIn As libSpxx.dsSpxs, ByVal strSpSl As String, ByVal strCzid As String, ByVal iSpCount As Integer, ByVal dSpSum As Decimal, ByVal strJe As String) As clsTResult.rltSpxxPos
         Dim rltReturn As New clsTResult.rltSpxxPos
 
         ' The lookup runs only when the setting is not "True"; otherwise a message is shown and 0
@@ -98,7 +97,7 @@ Partial Public Class clsTBizSpxx
 
             Try
 
-                If sSpxxMod.sSpxx.IsNotNull(dsSpxx1) Then
+                If sSpxxMod.sSpxx.IsNotNull(dsSpxxIn) Then
                     Dim dsSpxx As New dsSpxx
                     Dim dSpKczd As Decimal = 0
                     dsSpxx.Merge(sSpxxMod.sSpxx.GetLocalSpxxByAnyPrice(dsSpxx, dSpKczd, sUserMod.gVvUserInfo.VV_ID))
@@ -107,9 +106,9 @@ Partial Public Class clsTBizSpxx
                         rltReturn.strSaleStatus = "销售状态:销售状态"
 
                         If dsSpxx.商品信息.Rows.Count > 0 Then
-                            Dim dsSpxx1Row As dsSpxx.商品信息Row = dsSpxx.商品信息(0)
+                            Dim rowSpxx As dsSpxx.商品信息Row = dsSpxx.商品信息(0)
 
-                            bizSpPosAddNewLocalSpxxRow(dsSpxx1Row, dsSpxs1, strSpSl, strCzid, iSpCount, dSpSum, strJe, rltReturn)
+                            bizSpPosAddNewLocalSpxxRow(rowSpxx, dsSpxsIn, strSpSl, strCzid, iSpCount, dSpSum, strJe, rltReturn)
                         Else
                             rltReturn.iReturn = 0
 
@@ -147,47 +146,47 @@ Partial Public Class clsTBizSpxx
 
     End Function
 
-    Public Function bizSpPosGetGdsp(ByVal dsSpxs1 As libSpxx.dsSpxs, ByVal strXsd As String, ByRef iSpCount As Integer, ByRef dSpSum As Decimal) As Integer
+    Public Function bizSpPosGetGdsp(ByVal dsSpxsIn As libSpxx.dsSpxs, ByVal strXsd As String, ByRef iSpCount As Integer, ByRef dSpSum As Decimal) As Integer
         Try
             ' dsGdd.xml is a relative path, resolved against the current working directory.
             ' Parking and recalling only meet if both run from the same directory.
             If File.Exists("dsGdd.xml") Then
-                Dim twdsSpxs As New dsSpxs
+                Dim dsGdd As New dsSpxs
 
-                twdsSpxs.ReadXml("dsGdd.xml")
+                dsGdd.ReadXml("dsGdd.xml")
 
-                If sSpxxMod.sSpxx.IsNotRowNull(twdsSpxs) Then
-                    Dim imax As Integer = twdsSpxs.POS销售商品.Rows.Count
-                    dsSpxs1.POS销售商品.BeginLoadData()
+                If sSpxxMod.sSpxx.IsNotRowNull(dsGdd) Then
+                    Dim imax As Integer = dsGdd.POS销售商品.Rows.Count
+                    dsSpxsIn.POS销售商品.BeginLoadData()
 
                     ' This walks backwards because matching rows are removed inside the loop. A
                     ' forward loop would skip the row after each removal.
                     For i As Integer = imax - 1 To 0 Step -1
-                        Dim twdsSpxsRow As dsSpxs.POS销售商品Row = twdsSpxs.POS销售商品(i)
+                        Dim rowGdsp As dsSpxs.POS销售商品Row = dsGdd.POS销售商品(i)
 
                         ' Parked items are matched to the order by 销售操作ID. Items of other parked
                         ' orders stay in the file.
-                        If twdsSpxsRow.销售操作ID = strXsd Then
-                            dsSpxs1.POS销售商品.ImportRow(twdsSpxsRow)
-                            iSpCount = iSpCount + twdsSpxsRow.销售数量
-                            dSpSum = dSpSum + twdsSpxsRow.销售总金额
-                            twdsSpxs.POS销售商品.Rows.Remove(twdsSpxsRow)
+                        If rowGdsp.销售操作ID = strXsd Then
+                            dsSpxsIn.POS销售商品.ImportRow(rowGdsp)
+                            iSpCount = iSpCount + rowGdsp.销售数量
+                            dSpSum = dSpSum + rowGdsp.销售总金额
+                            dsGdd.POS销售商品.Rows.Remove(rowGdsp)
 
                         End If
 
                     Next
-                    dsSpxs1.POS销售商品.EndLoadData()
+                    dsSpxsIn.POS销售商品.EndLoadData()
 
                     ' Rows.Find needs a primary key on POS销售单 and throws without one. The
                     ' exception is caught and returns -1 before the file is rewritten.
-                    Dim twdsSpxsdRow As DataRow = twdsSpxs.POS销售单.Rows.Find(strXsd)
-                    If Not IsNothing(twdsSpxsdRow) Then
-                        twdsSpxs.POS销售单.Rows.Remove(twdsSpxsdRow)
+                    Dim rowGdd As DataRow = dsGdd.POS销售单.Rows.Find(strXsd)
+                    If Not IsNothing(rowGdd) Then
+                        dsGdd.POS销售单.Rows.Remove(rowGdd)
                     End If
 
                     ' The file is rewritten without the recalled order, so the same order cannot
                     ' be recalled twice.
-                    twdsSpxs.WriteXml("dsGdd.xml", XmlWriteMode.WriteSchema)
+                    dsGdd.WriteXml("dsGdd.xml", XmlWriteMode.WriteSchema)
 
                     Return 1
 
@@ -214,32 +213,32 @@ Partial Public Class clsTBizSpxx
     ''' parked. Recall later matches items on 销售操作ID against the header's 操作ID, so the items must
     ''' already carry strCzid.
     ''' </summary>
-    Public Function bizSpPosSetGdsp(ByVal dsSpxs1 As libSpxx.dsSpxs, ByVal strCzid As String, ByVal strJe As String, ByVal strMemo As String) As Integer
+    Public Function bizSpPosSetGdsp(ByVal dsSpxsIn As libSpxx.dsSpxs, ByVal strCzid As String, ByVal strJe As String, ByVal strMemo As String) As Integer
         Try
-            Dim twdsSpxs As New dsSpxs
+            Dim dsGdd As New dsSpxs
             If File.Exists("dsGdd.xml") Then
-                twdsSpxs.Clear()
-                twdsSpxs.ReadXml("dsGdd.xml")
+                dsGdd.Clear()
+                dsGdd.ReadXml("dsGdd.xml")
             End If
-            For Each dsSpxsRow As dsSpxs.POS销售商品Row In dsSpxs1.POS销售商品.Rows
-                twdsSpxs.POS销售商品.ImportRow(dsSpxsRow)
+            For Each rowSpxs As dsSpxs.POS销售商品Row In dsSpxsIn.POS销售商品.Rows
+                dsGdd.POS销售商品.ImportRow(rowSpxs)
             Next
 
 
-            Dim twdsSpxsdRow As dsSpxs.POS销售单Row = twdsSpxs.POS销售单.NewPOS销售单Row
-            twdsSpxsdRow.操作ID = strCzid
-            twdsSpxsdRow.操作员 = sUserMod.gVvUserInfo.VV_ID.ToString
-            twdsSpxsdRow.应付金额 = Decimal.Parse(strJe)
-            twdsSpxsdRow.会员操作ID = ""
-            twdsSpxsdRow.备注 = strMemo
-            twdsSpxsdRow.操作时间 = Now
-            twdsSpxsdRow.删除标志 = 0
-            twdsSpxs.POS销售单.Rows.Add(twdsSpxsdRow)
+            Dim rowGdd As dsSpxs.POS销售单Row = dsGdd.POS销售单.NewPOS销售单Row
+            rowGdd.操作ID = strCzid
+            rowGdd.操作员 = sUserMod.gVvUserInfo.VV_ID.ToString
+            rowGdd.应付金额 = Decimal.Parse(strJe)
+            rowGdd.会员操作ID = ""
+            rowGdd.备注 = strMemo
+            rowGdd.操作时间 = Now
+            rowGdd.删除标志 = 0
+            dsGdd.POS销售单.Rows.Add(rowGdd)
 
             ' The whole file is written back. An exception before this point leaves the previous
             ' file unchanged and returns -1.
-            twdsSpxs.WriteXml("dsGdd.xml", XmlWriteMode.WriteSchema)
-            twdsSpxs.Clear()
+            dsGdd.WriteXml("dsGdd.xml", XmlWriteMode.WriteSchema)
+            dsGdd.Clear()
             Return 1
         Catch ex As Exception
             PCLASS_B001.pub.clsTTrace.TraceError(ex)
@@ -270,20 +269,20 @@ Partial Public Class clsTBizSpxx
         End Try
     End Function
 
-    Public Function bizSpPosHyxxUpdateHyjf(ByVal strHyCard As String, ByVal dsSpxs1 As dsSpxs) As Integer
+    Public Function bizSpPosHyxxUpdateHyjf(ByVal strHyCard As String, ByVal dsSpxsIn As dsSpxs) As Integer
         ' An empty card number means a non-member sale. No points are written and the function
         ' returns 0.
         If strHyCard.Length > 0 Then
-            Dim dsHyjf1 As New dsHyjf
-            Dim dsHyjf As dsHyjf.HYJFRow
+            Dim dsHyjfTemp As New dsHyjf
+            Dim rowHyjf As dsHyjf.HYJFRow
             Try
-                dsHyjf = dsHyjf1.HYJF.NewHYJFRow
-                dsHyjf.CZY = sUserMod.gVvUserInfo.VV_ID.ToString
-                dsHyjf.CRDATE = Now
-                dsHyjf.HYID = strHyCard
-                dsHyjf.MEMOINFO = "购物积分"
-                dsHyjf.USEDSCORE = bizSpPosHyxxGetHyjf(dsSpxs1)
-                Return sSpxxMod.sSpxx.InsertHyjf(dsHyjf, True)
+                rowHyjf = dsHyjfTemp.HYJF.NewHYJFRow
+                rowHyjf.CZY = sUserMod.gVvUserInfo.VV_ID.ToString
+                rowHyjf.CRDATE = Now
+                rowHyjf.HYID = strHyCard
+                rowHyjf.MEMOINFO = "购物积分"
+                rowHyjf.USEDSCORE = bizSpPosHyxxGetHyjf(dsSpxsIn)
+                Return sSpxxMod.sSpxx.InsertHyjf(rowHyjf, True)
             Catch ex As Exception
                 PCLASS_B001.pub.clsTTrace.TraceError(ex)
                 Return -1
@@ -295,16 +294,16 @@ Partial Public Class clsTBizSpxx
     End Function
 
 
-    Public Function bizSpPosAddNewXsxx(ByRef dsSpxs1 As dsSpxs, ByVal strCzid As String) As Integer
+    Public Function bizSpPosAddNewXsxx(ByRef dsSpxsIn As dsSpxs, ByVal strCzid As String) As Integer
         Try
-            Dim dsPosSale As dsSpxs.POS销售单Row = dsSpxs1.POS销售单.NewPOS销售单Row
-            dsPosSale.CO_ID = sUserMod.gVvCoId
-            dsPosSale.VV_ID = sUserMod.gVvUserInfo.VV_ID
-            dsPosSale.操作ID = strCzid
-            dsPosSale.操作员 = sUserMod.gVvUserInfo.VV_ID
-            dsPosSale.会员操作ID = ""
-            dsPosSale.操作时间 = Now
-            dsSpxs1.POS销售单.AddPOS销售单Row(dsPosSale)
+            Dim rowPosSale As dsSpxs.POS销售单Row = dsSpxsIn.POS销售单.NewPOS销售单Row
+            rowPosSale.CO_ID = sUserMod.gVvCoId
+            rowPosSale.VV_ID = sUserMod.gVvUserInfo.VV_ID
+            rowPosSale.操作ID = strCzid
+            rowPosSale.操作员 = sUserMod.gVvUserInfo.VV_ID
+            rowPosSale.会员操作ID = ""
+            rowPosSale.操作时间 = Now
+            dsSpxsIn.POS销售单.AddPOS销售单Row(rowPosSale)
             Return 1
         Catch ex As Exception
             PCLASS_B001.pub.clsTTrace.TraceError(ex)
@@ -312,29 +311,29 @@ Partial Public Class clsTBizSpxx
         End Try
     End Function
     ' Function bizSpPosThAddNewXsxx 20090407
-    Public Function bizSpPosThAddNewXsxx(ByRef dsSpxs1 As dsSpxs, ByVal strCzid As String, ByVal strMemo As String, _
+    Public Function bizSpPosThAddNewXsxx(ByRef dsSpxsIn As dsSpxs, ByVal strCzid As String, ByVal strMemo As String, _
                                          ByVal strYfje As String, ByVal strSfje As String, ByRef iSalesCount As Int32) As Integer
         Try
-            Dim dsPosSale As dsSpxs.POS销售单Row = dsSpxs1.POS销售单.NewPOS销售单Row
-            dsPosSale.操作ID = strCzid
-            dsPosSale.会员操作ID = ""
-            dsPosSale.备注 = strMemo
-            dsPosSale.操作时间 = Now
-            dsPosSale.销售日期 = Now
+            Dim rowPosSale As dsSpxs.POS销售单Row = dsSpxsIn.POS销售单.NewPOS销售单Row
+            rowPosSale.操作ID = strCzid
+            rowPosSale.会员操作ID = ""
+            rowPosSale.备注 = strMemo
+            rowPosSale.操作时间 = Now
+            rowPosSale.销售日期 = Now
             ' The amounts are made absolute and then negated, so a refund is always stored
             ' negative whatever sign was typed: "12.50" and "-12.50" both become -12.50.
             Dim dYfje As Decimal = System.Math.Abs(Decimal.Parse(strYfje))
             '修改小数点两位.精度问题 20111217
             Dim dSfje As Decimal = System.Math.Abs(Decimal.Parse(strSfje, Globalization.NumberStyles.Currency))
-            dsPosSale.应付金额 = Decimal.MinusOne * dYfje
-            dsPosSale.实付金额 = Decimal.MinusOne * dSfje
-            dsPosSale.CO_ID = sUserMod.gVvCoId
-            dsPosSale.VV_ID = sUserMod.gVVUserID
-            dsPosSale.操作员 = sUserMod.gVVUserID
+            rowPosSale.应付金额 = -dYfje
+            rowPosSale.实付金额 = -dSfje
+            rowPosSale.CO_ID = sUserMod.gVvCoId
+            rowPosSale.VV_ID = sUserMod.gVVUserID
+            rowPosSale.操作员 = sUserMod.gVVUserID
 
-            dsSpxs1.POS销售单.AddPOS销售单Row(dsPosSale)
+            dsSpxsIn.POS销售单.AddPOS销售单Row(rowPosSale)
 
-            sSpxxMod.sSpxx.InsertSpth(dsSpxs1)
+            sSpxxMod.sSpxx.InsertSpth(dsSpxsIn)
 
             ' Refunds count toward iSalesCount the same way as sales.
             iSalesCount += 1
@@ -346,8 +345,8 @@ Partial Public Class clsTBizSpxx
         End Try
     End Function
 
-    Public Function bizSpPosGetQrySpxs(ByRef dsSpxs1 As DataSet, ByVal strStartTime As String, ByVal strEndTime As String, ByVal bShowAll As Boolean) As clsTResult.rltSpxxPosTj
-        dsSpxs1.Clear()
+    Public Function bizSpPosGetQrySpxs(ByRef dsSpxsIn As DataSet, ByVal strStartTime As String, ByVal strEndTime As String, ByVal bShowAll As Boolean) As clsTResult.rltSpxxPosTj
+        dsSpxsIn.Clear()
 
         Dim rltReturn As New clsTResult.rltSpxxPosTj
 
@@ -355,22 +354,22 @@ Partial Public Class clsTBizSpxx
 
             ' The ByRef dataset is replaced by the one returned from the query, so the caller
             ' receives that object.
-            dsSpxs1 = sSpxxMod.sSpxx.GetQryPosSpxs(dsSpxs1, getSearchSql(strStartTime, strEndTime), bShowAll)
+            dsSpxsIn = sSpxxMod.sSpxx.GetQryPosSpxs(dsSpxsIn, getSearchSql(strStartTime, strEndTime), bShowAll)
 
             ' A total row is appended as the last row. Its name column holds the row count rather
             ' than a name. Rows with quantities 2, 1 and 5 give count 3 and quantity 8.
-            Dim dataNewRow As DataRow = dsSpxs1.Tables("POS销售商品").NewRow
+            Dim dataNewRow As DataRow = dsSpxsIn.Tables("POS销售商品").NewRow
             dataNewRow.Item("商品条码") = "合计："
-            dataNewRow.Item("商品名称") = dsSpxs1.Tables("POS销售商品").Compute("count(商品名称)", "")
-            dataNewRow.Item("商品数量") = dsSpxs1.Tables("POS销售商品").Compute("sum(商品数量)", "")
-            dataNewRow.Item("商品金额") = dsSpxs1.Tables("POS销售商品").Compute("sum(商品金额)", "")
-            dsSpxs1.Tables("POS销售商品").Rows.Add(dataNewRow)
+            dataNewRow.Item("商品名称") = dsSpxsIn.Tables("POS销售商品").Compute("count(商品名称)", "")
+            dataNewRow.Item("商品数量") = dsSpxsIn.Tables("POS销售商品").Compute("sum(商品数量)", "")
+            dataNewRow.Item("商品金额") = dsSpxsIn.Tables("POS销售商品").Compute("sum(商品金额)", "")
+            dsSpxsIn.Tables("POS销售商品").Rows.Add(dataNewRow)
 
             ' The summary strings are read from the last row, which is the total row just added.
             ' This relies on Tables(0) being POS销售商品.
-            If dsSpxs1.Tables(0).Rows.Count > 0 Then
-                rltReturn.strSpCount = "总数量:" & dsSpxs1.Tables(0).Rows.Item(dsSpxs1.Tables(0).Rows.Count - 1)("商品数量").ToString
-                rltReturn.strSpSum = "总金额:" & dsSpxs1.Tables(0).Rows.Item(dsSpxs1.Tables(0).Rows.Count - 1)("商品金额").ToString
+            If dsSpxsIn.Tables(0).Rows.Count > 0 Then
+                rltReturn.strSpCount = "总数量:" & dsSpxsIn.Tables(0).Rows.Item(dsSpxsIn.Tables(0).Rows.Count - 1)("商品数量").ToString
+                rltReturn.strSpSum = "总金额:" & dsSpxsIn.Tables(0).Rows.Item(dsSpxsIn.Tables(0).Rows.Count - 1)("商品金额").ToString
                 rltReturn.iReturn = 1
 
             Else
@@ -557,9 +556,9 @@ Partial Public Class clsTBizSpxx
                         '=== =0:没有插入
                         '=== >0: 插入行数
 
-                        Dim dsPdxxT2 As New dsPdxx
+                        Dim dsPdxxTemp As New dsPdxx
                         Dim newRowPdxx As dsPdxx.PDXXRow
-                        newRowPdxx = dsPdxxT2.PDXX.NewPDXXRow
+                        newRowPdxx = dsPdxxTemp.PDXX.NewPDXXRow
                         newRowPdxx.CZY = sUserMod.gVvUserInfo.VV_ID
                         newRowPdxx.PDSL = strPdsl
                         newRowPdxx.PDDATE = Now

@@ -19,11 +19,11 @@ Partial Public Class clsTBizSpxx
             End If
             ' When IsTesting is set, no message boxes are shown and the confirmation counts as
             ' Yes. Answering No returns 0, the same value as an empty stocktake.
-            Dim bRtn As MsgBoxResult = MsgBoxResult.Yes
+            Dim iAsk As MsgBoxResult = MsgBoxResult.Yes
             If Not IsTesting Then
-                bRtn = MsgBox("更新库存后将完成盘点过程,盘点信息将被清除,确定进行该操作吗?", MsgBoxStyle.ApplicationModal + MsgBoxStyle.YesNo + MsgBoxStyle.ApplicationModal, "惠达商店")
+                iAsk = MsgBox("更新库存后将完成盘点过程,盘点信息将被清除,确定进行该操作吗?", MsgBoxStyle.ApplicationModal + MsgBoxStyle.YesNo + MsgBoxStyle.ApplicationModal, "惠达商店")
             End If
-            If bRtn = MsgBoxResult.Yes Then
+            If iAsk = MsgBoxResult.Yes Then
                 dsKcxx = New DataSet
                 ' The counts come from the local stocktake store, not from dsPdxxIn. dsPdxxIn is
                 ' only used to refuse an empty stocktake.
@@ -154,9 +154,9 @@ Partial Public Class clsTBizSpxx
         ' the caller. If either is empty, the result is returned with no field set.
         If strCard.Length > 0 And strUserName.Length > 0 Then
             Try
-                Dim DsHyxx1 As New dsHyxx
+                Dim dsHyxxNew As New dsHyxx
                 Dim drNew As dsHyxx.HYXXRow
-                drNew = DsHyxx1.HYXX.NewHYXXRow()
+                drNew = dsHyxxNew.HYXX.NewHYXXRow()
                 drNew.CZY = sUserMod.gVvUserInfo.VV_ID.ToString
                 drNew.CZID = sSpxxMod.sSpxx.GetCzID("311")
                 drNew.CARDTYPE = strCardType
@@ -198,36 +198,34 @@ Partial Public Class clsTBizSpxx
 
     Public Function bizHyxxDeleteRow(ByVal rowHyxx As dsHyxx.HYXXRow, _
                                              ByVal rMsgAll As MsgBoxResult, _
-                                             ByRef DsHyxx1 As dsHyxx) As clsTResult.rltHyxxHyxx
+                                             ByRef dsHyxxIn As dsHyxx) As clsTResult.rltHyxxHyxx
         Dim rlt As New clsTResult.rltHyxxHyxx
         Try
-            Dim iResult As Integer
             ' Yes in rMsgAll means each member is confirmed one by one. Any other value deletes
             ' without asking and reports 1 whatever DelLocalHyxx returned.
             If rMsgAll = MsgBoxResult.Yes Then
                 Dim strInfo As String = "会员:" + rowHyxx.ID + ";姓名:" + rowHyxx.NAME
-                Dim msgBoxResult1 As MsgBoxResult
+                Dim iAsk As MsgBoxResult
                 If Not IsTesting Then
-                    msgBoxResult1 = MsgBox("确定是否删除会员:" + vbCrLf + strInfo + "?", MsgBoxStyle.YesNoCancel + MsgBoxStyle.ApplicationModal, "惠达销售系统")
+                    iAsk = MsgBox("确定是否删除会员:" + vbCrLf + strInfo + "?", MsgBoxStyle.YesNoCancel + MsgBoxStyle.ApplicationModal, "惠达销售系统")
                 Else
-                    msgBoxResult1 = MsgBoxResult.Yes
+                    iAsk = MsgBoxResult.Yes
                 End If
-                ' The row is removed from DsHyxx1 whatever DelLocalHyxx returned. If the answer is
+                ' The row is removed from dsHyxxIn whatever DelLocalHyxx returned. If the answer is
                 ' No, nothing is deleted and iReturn is left unset.
-                If msgBoxResult1 = MsgBoxResult.Yes Then
+                If iAsk = MsgBoxResult.Yes Then
                     rlt.iReturn = sSpxxMod.sSpxx.DelLocalHyxx(rowHyxx.CZID)
-                    DsHyxx1.HYXX.Rows.Remove(rowHyxx)
-                ElseIf msgBoxResult1 = MsgBoxResult.Cancel Then
+                    dsHyxxIn.HYXX.Rows.Remove(rowHyxx)
+                ElseIf iAsk = MsgBoxResult.Cancel Then
                     rlt.iReturn = 0
                 End If
             Else
-                iResult = sSpxxMod.sSpxx.DelLocalHyxx(rowHyxx.CZID)
-                iResult.ToString()
-                DsHyxx1.HYXX.Rows.Remove(rowHyxx)
+                sSpxxMod.sSpxx.DelLocalHyxx(rowHyxx.CZID)
+                dsHyxxIn.HYXX.Rows.Remove(rowHyxx)
                 rlt.iReturn = 1
             End If
-            ' Commits every pending change in DsHyxx1, not only the removal.
-            DsHyxx1.AcceptChanges()
+            ' Commits every pending change in dsHyxxIn, not only the removal.
+            dsHyxxIn.AcceptChanges()
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             rlt.iReturn = -1
@@ -253,13 +251,11 @@ Partial Public Class clsTBizSpxx
         If strCard.Length > 0 And strUserName.Length > 0 Then
             Try
                 Dim rowHyxx As dsHyxx.HYXXRow
-                Dim rowHyxxOld As DataRow
-                rowHyxxOld = CurrentDataRow
-                If Not IsNothing(rowHyxxOld) Then
-                    rowHyxx = DirectCast(rowHyxxOld, dsHyxx.HYXXRow)
-                    Dim DsHyxx1 As New dsHyxx
+                If Not IsNothing(CurrentDataRow) Then
+                    rowHyxx = DirectCast(CurrentDataRow, dsHyxx.HYXXRow)
+                    Dim dsHyxxNew As New dsHyxx
                     Dim drNew As dsHyxx.HYXXRow
-                    drNew = DsHyxx1.HYXX.NewHYXXRow()
+                    drNew = dsHyxxNew.HYXX.NewHYXXRow()
                     drNew.CZY = sUserMod.gVvUserInfo.VV_ID.ToString
                     ' CZID, score, grade and the usage counters come from the existing row, so an
                     ' edit never resets them.
@@ -336,7 +332,7 @@ Partial Public Class clsTBizSpxx
     End Function
 
     Public Function bizHyxxUseJfxx( _
-                ByVal DsHyjf1 As dsHyjf, _
+                ByVal dsHyjfIn As dsHyjf, _
                 ByVal strHyCardId As String, _
                 ByVal strUseJf As String, _
                 ByVal strOldUseJf As String, _
@@ -354,7 +350,7 @@ Partial Public Class clsTBizSpxx
         End If
         Try
             Dim drNew As dsHyjf.HYJFRow
-            drNew = DsHyjf1.HYJF.NewHYJFRow()
+            drNew = dsHyjfIn.HYJF.NewHYJFRow()
             drNew.CZY = sUserMod.gVvUserInfo.VV_ID.ToString
             drNew.CRDATE = Now()
             drNew.HYID = strHyCardId
@@ -384,39 +380,39 @@ Partial Public Class clsTBizSpxx
     End Function
 
     Private Function bizFriendGetCoList(ByRef tvVVInfo As Windows.Forms.TreeView) As Integer
-        Dim dsVVInfo1 As dsVVInfo
-        Dim rowVVInfo1 As dsVVInfo.VVINFORow
+        Dim dsVVInfo As dsVVInfo
+        Dim rowVVInfo As dsVVInfo.VVINFORow
         Try
-            dsVVInfo1 = New dsVVInfo
+            dsVVInfo = New dsVVInfo
             ' This filter is the complement of the one in bizFriendGetFriendList. Under SQL
             ' three-valued logic, a row whose flags are NULL matches neither filter.
-            dsVVInfo1 = sSpxxMod.sSpxx.GetVVInfo(dsVVInfo1, "and (IS_SUPPLIER=1 or IS_PRODUCER=1)")
+            dsVVInfo = sSpxxMod.sSpxx.GetVVInfo(dsVVInfo, "and (IS_SUPPLIER=1 or IS_PRODUCER=1)")
             ' The root node keys "VV_SUPPLIER" and "VV_FRIEND" must already exist in the tree. If
             ' they do not, a NullReferenceException follows and -1 is returned.
             tvVVInfo.Nodes("VV_SUPPLIER").Nodes.Clear()
-            For Each rowVVInfo1 In dsVVInfo1.VVINFO.Rows
+            For Each rowVVInfo In dsVVInfo.VVINFO.Rows
                 ' Child nodes are keyed by company name here and by account id in the friend list.
-                tvVVInfo.Nodes("VV_SUPPLIER").Nodes.Add(rowVVInfo1.CO_NAME, rowVVInfo1.CO_NAME)
+                tvVVInfo.Nodes("VV_SUPPLIER").Nodes.Add(rowVVInfo.CO_NAME, rowVVInfo.CO_NAME)
             Next
             tvVVInfo.Nodes("VV_SUPPLIER").ExpandAll()
-            Return dsVVInfo1.VVINFO.Rows.Count
+            Return dsVVInfo.VVINFO.Rows.Count
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return -1
         End Try
     End Function
     Private Function bizFriendGetFriendList(ByRef tvVVInfo As Windows.Forms.TreeView) As Integer
-        Dim dsVVInfo1 As dsVVInfo
-        Dim rowVVInfo1 As dsVVInfo.VVINFORow
+        Dim dsVVInfo As dsVVInfo
+        Dim rowVVInfo As dsVVInfo.VVINFORow
         Try
-            dsVVInfo1 = New dsVVInfo
-            dsVVInfo1 = sSpxxMod.sSpxx.GetVVInfo(dsVVInfo1, "and (not(IS_SUPPLIER=1 or IS_PRODUCER=1))")
+            dsVVInfo = New dsVVInfo
+            dsVVInfo = sSpxxMod.sSpxx.GetVVInfo(dsVVInfo, "and (not(IS_SUPPLIER=1 or IS_PRODUCER=1))")
             tvVVInfo.Nodes("VV_FRIEND").Nodes.Clear()
-            For Each rowVVInfo1 In dsVVInfo1.VVINFO.Rows
-                tvVVInfo.Nodes("VV_FRIEND").Nodes.Add(rowVVInfo1.VV_ID.ToString, rowVVInfo1.VV_NAME)
+            For Each rowVVInfo In dsVVInfo.VVINFO.Rows
+                tvVVInfo.Nodes("VV_FRIEND").Nodes.Add(rowVVInfo.VV_ID.ToString, rowVVInfo.VV_NAME)
             Next
             tvVVInfo.Nodes("VV_FRIEND").ExpandAll()
-            Return dsVVInfo1.VVINFO.Rows.Count
+            Return dsVVInfo.VVINFO.Rows.Count
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return -1
