@@ -10,11 +10,11 @@ Imports System.Windows.Forms
 Module modPub
 
     Public Sub Main()
-        Dim conStrdisk As String = GetConfigValue("DISK")
-        If String.IsNullOrEmpty(conStrdisk) Then
-            conStrdisk = "DiskA"
+        Dim strDisk As String = GetConfigValue("DISK")
+        If String.IsNullOrEmpty(strDisk) Then
+            strDisk = "DiskA"
         End If
-        Dim strexefile As String = Application.StartupPath & "\\" & conStrdisk & "\\WRICH.exe"
+        Dim strexefile As String = Application.StartupPath & "\\" & strDisk & "\\WRICH.exe"
         strexefile = strexefile.ToLower
         ' The path was lowered first, so this matches whatever case the setting uses.
         If System.IO.File.Exists(strexefile) And strexefile.Contains("disk") Then

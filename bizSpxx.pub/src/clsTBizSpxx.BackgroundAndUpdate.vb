@@ -365,7 +365,7 @@ Partial Public Class clsTBizSpxx
         Try
             arrVer = strVerIn.Split("."c)
             For i = 0 To arrVer.Length - 1
-                arrVer(i) = arrVer(i).PadLeft(3, Char.Parse("0"))
+                arrVer(i) = arrVer(i).PadLeft(3, "0"c)
             Next
             strReturn = arrVer(0) & arrVer(1) & arrVer(2) & arrVer(3)
         Catch ex As Exception
@@ -511,7 +511,6 @@ Partial Public Class clsTBizSpxx
             strAppPath = strAppPath.ToLower()
             strOldPath = strAppPath
             PCLASS_B001.pub.clsTTrace.TraceInformation("当前的路径为:" & strAppPath)
-            Dim arrArgs As String()
             If IO.Path.GetFileName(strAppPath) = "diska" Then
                 strOldDisk = "DiskA"
                 strNewDisk = "DiskB"
@@ -525,13 +524,7 @@ Partial Public Class clsTBizSpxx
             If Not Directory.Exists(strUpdatePath) Then Directory.CreateDirectory(strUpdatePath)
             If Not String.IsNullOrEmpty(strCabFile) Then
                 PCLASS_B001.pub.clsTTrace.TraceInformation("正在解压新版本到:" & strUpdatePath)
-                arrArgs = New String(4) {}
-                arrArgs(0) = """"
-                arrArgs(1) = strCabFile
-                arrArgs(2) = """ -f:* """
-                arrArgs(3) = strUpdatePath
-                arrArgs(4) = """"
-                strArguments = String.Concat(arrArgs)
+                strArguments = """" & strCabFile & """ -f:* """ & strUpdatePath & """"
                 objProcess = New Process()
                 objProcess.StartInfo.FileName = "expand.exe"
                 objProcess.StartInfo.Arguments = strArguments

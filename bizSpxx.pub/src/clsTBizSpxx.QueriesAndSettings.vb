@@ -177,18 +177,18 @@ Partial Public Class clsTBizSpxx
         Try
             dsSpxsDetail = Me.sSpxxMod.sSpxx.GetQrySpxs(dsSpxsDetail, getSearchSpxsSql(strStartDate, strEndDate, strSearch, strSplb), True)
             If Me.sSpxxMod.sSpxx.IsNotRowNull(dsSpxsDetail) Then
-                Dim rowTotal2 As DataRow = dsSpxsDetail.Tables("POS销售商品").NewRow
-                rowTotal2("商品名称") = ""
-                rowTotal2("商品单位") = ""
-                rowTotal2("操作ID") = "合计："
-                rowTotal2("操作员") = ""
-                rowTotal2("商品条码") = dsSpxsDetail.Tables("POS销售商品").Compute("count(商品条码)", "")
-                rowTotal2("销售单价") = dsSpxsDetail.Tables("POS销售商品").Compute("avg(销售单价)", "")
-                rowTotal2("销售数量") = dsSpxsDetail.Tables("POS销售商品").Compute("sum(销售数量)", "")
-                rowTotal2("打折率") = dsSpxsDetail.Tables("POS销售商品").Compute("avg(打折率)", "")
-                rowTotal2("销售总金额") = dsSpxsDetail.Tables("POS销售商品").Compute("sum(销售总金额)", "")
-                rowTotal2("折后单价") = dsSpxsDetail.Tables("POS销售商品").Compute("avg(折后单价)", "")
-                dsSpxsDetail.Tables("POS销售商品").Rows.Add(rowTotal2)
+                Dim rowTotal As DataRow = dsSpxsDetail.Tables("POS销售商品").NewRow
+                rowTotal("商品名称") = ""
+                rowTotal("商品单位") = ""
+                rowTotal("操作ID") = "合计："
+                rowTotal("操作员") = ""
+                rowTotal("商品条码") = dsSpxsDetail.Tables("POS销售商品").Compute("count(商品条码)", "")
+                rowTotal("销售单价") = dsSpxsDetail.Tables("POS销售商品").Compute("avg(销售单价)", "")
+                rowTotal("销售数量") = dsSpxsDetail.Tables("POS销售商品").Compute("sum(销售数量)", "")
+                rowTotal("打折率") = dsSpxsDetail.Tables("POS销售商品").Compute("avg(打折率)", "")
+                rowTotal("销售总金额") = dsSpxsDetail.Tables("POS销售商品").Compute("sum(销售总金额)", "")
+                rowTotal("折后单价") = dsSpxsDetail.Tables("POS销售商品").Compute("avg(折后单价)", "")
+                dsSpxsDetail.Tables("POS销售商品").Rows.Add(rowTotal)
                 Return dsSpxsDetail.Tables(0).Rows.Count
             Else
                 Return 0
@@ -258,17 +258,17 @@ Partial Public Class clsTBizSpxx
             Return -1
         End Try
     End Function
-    Public Function bizCfgGetConfigValueByRadioButton(ByRef ckbIn As RadioButton, ByVal erIn As libSpxx.clsTCsb.EffectRange) As Integer
+    Public Function bizCfgGetConfigValueByRadioButton(ByRef rbtIn As RadioButton, ByVal erIn As libSpxx.clsTCsb.EffectRange) As Integer
         Try
-            Dim strParaCode As String = ckbIn.Name & ".Checked"
+            Dim strParaCode As String = rbtIn.Name & ".Checked"
             If sSpxxMod.sCsb.GetGlobalParaMemo(strParaCode, erIn) = "True" Then
-                ckbIn.Checked = True
+                rbtIn.Checked = True
                 Return 1
             ElseIf sSpxxMod.sCsb.GetGlobalParaMemo(strParaCode, erIn) = "False" Then
-                ckbIn.Checked = False
+                rbtIn.Checked = False
                 Return 1
             Else
-                ckbIn.Checked = True
+                rbtIn.Checked = True
                 Return 0
             End If
         Catch ex As Exception
@@ -314,10 +314,10 @@ Partial Public Class clsTBizSpxx
             Return -1
         End Try
     End Function
-    Public Function bizCfgSetConfigValueByRadioButton(ByVal ckbIn As RadioButton, ByVal erIn As libSpxx.clsTCsb.EffectRange) As Integer
+    Public Function bizCfgSetConfigValueByRadioButton(ByVal rbtIn As RadioButton, ByVal erIn As libSpxx.clsTCsb.EffectRange) As Integer
         Try
-            Dim strParaCode As String = ckbIn.Name & ".Checked"
-            sSpxxMod.sCsb.InsertGlobalParaMemo(strParaCode, ckbIn.Checked.ToString, erIn)
+            Dim strParaCode As String = rbtIn.Name & ".Checked"
+            sSpxxMod.sCsb.InsertGlobalParaMemo(strParaCode, rbtIn.Checked.ToString, erIn)
             Return 1
         Catch ex As Exception
             PCLASS_B001.pub.clsTTrace.TraceError(ex)

@@ -438,30 +438,30 @@ Partial Public Class clsTBizSpxx
     ''' Query errors propagate; only the total row is guarded. The returned count includes the total
     ''' row.
     ''' </summary>
-    Public Function bizGetCxSpcgDay(ByRef dsSpcg1 As DataSet, ByVal strStartDate As String, ByVal strEndDate As String, ByVal strSplb As String, ByVal strSearch As String) As Integer
+    Public Function bizGetCxSpcgDay(ByRef dsSpcgIn As DataSet, ByVal strStartDate As String, ByVal strEndDate As String, ByVal strSplb As String, ByVal strSearch As String) As Integer
         Dim rowAdded As DataRow
 
         ' Clearing drops earlier results. The set is then replaced by the query's result, which
         ' the caller receives through ByRef.
-        dsSpcg1.Clear()
-        dsSpcg1 = sSpxxMod.sSpxx.GetQrySpcg(dsSpcg1, getSearchSql(strStartDate, strEndDate, strSplb, strSearch))
-        If sSpxxMod.sSpxx.IsNotRowNull(dsSpcg1) Then
+        dsSpcgIn.Clear()
+        dsSpcgIn = sSpxxMod.sSpxx.GetQrySpcg(dsSpcgIn, getSearchSql(strStartDate, strEndDate, strSplb, strSearch))
+        If sSpxxMod.sSpxx.IsNotRowNull(dsSpcgIn) Then
             Try
                 'add total row
-                rowAdded = dsSpcg1.Tables("商品采购").NewRow
+                rowAdded = dsSpcgIn.Tables("商品采购").NewRow
                 ' The aggregates run before the total row is added, so the totals never include
                 ' that row.
                 rowAdded("商品名称") = ""
                 rowAdded("操作ID") = "合计："
                 rowAdded("操作员") = ""
                 ' This counts rows that have a barcode. It is placed in the barcode column.
-                rowAdded("商品条码") = dsSpcg1.Tables("商品采购").Compute("count(商品条码)", "")
-                rowAdded("参考进价") = dsSpcg1.Tables("商品采购").Compute("avg(参考进价)", "")
-                rowAdded("数量") = dsSpcg1.Tables("商品采购").Compute("sum(数量)", "")
-                rowAdded("上次进价") = dsSpcg1.Tables("商品采购").Compute("avg(上次进价)", "")
-                rowAdded("进货金额") = dsSpcg1.Tables("商品采购").Compute("sum(进货金额)", "")
-                dsSpcg1.Tables("商品采购").Rows.Add(rowAdded)
-                Return dsSpcg1.Tables(0).Rows.Count
+                rowAdded("商品条码") = dsSpcgIn.Tables("商品采购").Compute("count(商品条码)", "")
+                rowAdded("参考进价") = dsSpcgIn.Tables("商品采购").Compute("avg(参考进价)", "")
+                rowAdded("数量") = dsSpcgIn.Tables("商品采购").Compute("sum(数量)", "")
+                rowAdded("上次进价") = dsSpcgIn.Tables("商品采购").Compute("avg(上次进价)", "")
+                rowAdded("进货金额") = dsSpcgIn.Tables("商品采购").Compute("sum(进货金额)", "")
+                dsSpcgIn.Tables("商品采购").Rows.Add(rowAdded)
+                Return dsSpcgIn.Tables(0).Rows.Count
             Catch ex As Exception
                 TraceError(ex)
                 If IsTesting = False Then MsgBox("出错了,错误码:20001:" & ex.Message)

@@ -116,10 +116,10 @@ Partial Public Class clsTBizSpxx
     Public Function bizUserRegByValues(ByVal strName As String, ByVal strMobile As String, ByVal strEmail As String, _
                                         ByVal strContact As String, ByVal strProductVersion As String) As clsTResult.rltUserReg
         Dim result As New clsTResult.rltUserReg
-        Dim ds1 As New dsVVUser
+        Dim dsNewUser As New dsVVUser
         Dim dr As dsVVUser.VVUSERSRow
         Dim strPasswordNormal As String = ""
-        dr = ds1.VVUSERS.NewRow
+        dr = dsNewUser.VVUSERS.NewRow
         Try
             dr.CZ_ID = Me.sSpxxMod.sSpxx.GetCzID("REG")
             dr.VV_NAME = strName
@@ -157,7 +157,7 @@ Partial Public Class clsTBizSpxx
             dr.LogVer = Me.AppInfo.sAppNameType & strProductVersion
             host = Nothing
             dr.LogTime = Now.ToString
-            ds1.VVUSERS.Rows.Add(dr)
+            dsNewUser.VVUSERS.Rows.Add(dr)
         Catch ex As Exception
             Call clsTTrace.TraceError(ex)
             result.strReturn = "帐户申请未成功."
@@ -274,7 +274,7 @@ Partial Public Class clsTBizSpxx
     Public Function bizUserShowUserInfo(ByVal cbxYear As ComboBox, ByVal cbxMonth As ComboBox, ByVal cbxDay As ComboBox, ByVal cbxOld As ComboBox, _
                                         ByVal cbxCountry As ComboBox, ByVal cbxProvince As ComboBox, ByVal cbxCity As ComboBox, _
                                         ByRef dsProtect As DataSet, ByRef dsCnCityIn As dsCnCity, ByRef dsDictBusiIn As dsDictBusi, _
-                                        ByRef dsVVUserInfo1 As dsVVUserInfo) As Integer
+                                        ByRef dsVVUserInfoIn As dsVVUserInfo) As Integer
         Dim j As Integer
         Dim drUserInfo As dsVVUserInfo.VVUSERINFORow
         Dim drCoInfo As dsVVUserInfo.VVCOINFORow
@@ -309,19 +309,19 @@ Partial Public Class clsTBizSpxx
             '取得业务分类
             dsDictBusiIn = Me.sSpxxMod.sSpxx.GetDictBusi(dsDictBusiIn)
             '用户信息取得
-            dsVVUserInfo1.VVUSERS.Clear()
-            dsVVUserInfo1.VVUSERINFO.Clear()
-            dsVVUserInfo1.VVCOINFO.Clear()
-            Me.sUserMod.sVVUser.GetVVUserInfoByVVId(dsVVUserInfo1, Me.sUserMod.gVvUserInfo.VV_ID)
-            If dsVVUserInfo1.VVUSERINFO.Count = 0 Then
-                drUserInfo = dsVVUserInfo1.VVUSERINFO.NewVVUSERINFORow
+            dsVVUserInfoIn.VVUSERS.Clear()
+            dsVVUserInfoIn.VVUSERINFO.Clear()
+            dsVVUserInfoIn.VVCOINFO.Clear()
+            Me.sUserMod.sVVUser.GetVVUserInfoByVVId(dsVVUserInfoIn, Me.sUserMod.gVvUserInfo.VV_ID)
+            If dsVVUserInfoIn.VVUSERINFO.Count = 0 Then
+                drUserInfo = dsVVUserInfoIn.VVUSERINFO.NewVVUSERINFORow
                 drUserInfo.VV_ID = Me.sUserMod.gVvUserInfo.VV_ID
-                dsVVUserInfo1.VVUSERINFO.AddVVUSERINFORow(drUserInfo)
+                dsVVUserInfoIn.VVUSERINFO.AddVVUSERINFORow(drUserInfo)
             End If
-            If dsVVUserInfo1.VVCOINFO.Count = 0 Then
-                drCoInfo = dsVVUserInfo1.VVCOINFO.NewVVCOINFORow
+            If dsVVUserInfoIn.VVCOINFO.Count = 0 Then
+                drCoInfo = dsVVUserInfoIn.VVCOINFO.NewVVCOINFORow
                 drCoInfo.VV_ID = Me.sUserMod.gVvUserInfo.VV_ID
-                dsVVUserInfo1.VVCOINFO.AddVVCOINFORow(drCoInfo)
+                dsVVUserInfoIn.VVCOINFO.AddVVCOINFORow(drCoInfo)
             End If
             Return 1
         Catch ex As Exception
@@ -334,7 +334,7 @@ Partial Public Class clsTBizSpxx
         Dim drive As DriveInfo
         Dim drives() As DriveInfo
         '取系统信息
-        strInfo = strInfo & vbCrLf & StrDup(100, Char.Parse("-")) & vbCrLf
+        strInfo = strInfo & vbCrLf & StrDup(100, "-"c) & vbCrLf
         strInfo = strInfo & "Application Infomation:" & vbCrLf & "AppNameChn:" & Me.AppInfo.strAppName & vbCrLf _
                     & "VerType:" & Me.AppInfo.strVerType & vbCrLf & "AppType:" & Me.AppInfo.sAppName _
                     & Me.AppInfo.sVerType & vbCrLf & "ProductVer:" & Me.AppInfo.strProductVer & vbCrLf _
@@ -364,7 +364,6 @@ Partial Public Class clsTBizSpxx
     Public Function bizHelpSendLogMail() As clsTResult.rltMailSend
         Dim strFileResult As String
         Dim rlt As New clsTResult.rltMailSend
-        Dim rltAppInfo As clsTResult.rltAppInfo
         Dim sFileTmp As String = ""
         rlt.strReturn = ""
         Try
@@ -375,9 +374,7 @@ Partial Public Class clsTBizSpxx
             If File.Exists(clsTTrace.mTraceFile) Then
                 File.Copy(clsTTrace.mTraceFile, sFileTmp)
             End If
-            rltAppInfo = Me.AppInfo
-
-            If rltAppInfo.sDefaultMailTo.Length > 0 Then
+            If Me.AppInfo.sDefaultMailTo.Length > 0 Then
                 strFileResult = "VV" & Me.sUserMod.gVVUserID & "用户发送的定位日志"
                 strFileResult &= "(TraceLog)"
                 rlt.strReturn = Me.sMail.SendMail(Me.AppInfo.sDefaultMailTo, strFileResult, strFileResult & Me.bizHelpGetAppInfo(), New String() {sFileTmp})
