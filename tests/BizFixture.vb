@@ -32,9 +32,9 @@ Public Module BizFixture
         End Get
     End Property
 
-    '按数据库类型(EnumDbType的值1, 2, 3)取业务层
-    Public Function Biz(ByVal iKind As Integer) As clsTBizSpxx
-        Select Case CType(iKind, EnumDbType)
+    '按数据库类型取业务层
+    Public Function Biz(ByVal dbType As EnumDbType) As clsTBizSpxx
+        Select Case dbType
             Case EnumDbType.DbTypeAccess
                 Return BizAccess
             Case EnumDbType.DbTypeSqlServer
@@ -45,8 +45,8 @@ Public Module BizFixture
     End Function
 
     '业务层的本地数据库: Access的ydsale.mdb, 或SQL Server类型的MariaDB库ssm
-    Public Function LocalDb(Optional ByVal iKind As Integer = EnumDbType.DbTypeAccess) As clsTDb
-        If iKind = EnumDbType.DbTypeSqlServer Then
+    Public Function LocalDb(Optional ByVal dbType As EnumDbType = EnumDbType.DbTypeAccess) As clsTDb
+        If dbType = EnumDbType.DbTypeSqlServer Then
             Dim sql As New clsTSql
             sql.ConnToSQLServer(MariaDbConnString("ssm"))
             Return sql

@@ -1,16 +1,16 @@
 Imports bizSpxx.pub
 Imports PCLASS_B001.pub
 
-'J01 start the business layer for each database kind; J02 create, check and repair the database
+'start the business layer for each database kind; create, check and repair the database
 <Collection("biz")>
 Public Class BizStartTests
 
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    <InlineData(3)>
-    Public Sub J01_StartsOnEachDatabaseKind(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    <InlineData(EnumDbType.DbTypeWserver)>
+    Public Sub StartsOnEachDatabaseKind(ByVal dbType As EnumDbType)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         Assert.True(sBiz.bizIsDbConnectReady())
         Assert.True(sBiz.bizInitLocalCsbAndDb() Is sBiz.sSpxxMod.sCsb)
         '数据库已由bizDbDataCreateDb建好, 它写入的设置可以读回
@@ -19,7 +19,7 @@ Public Class BizStartTests
     End Sub
 
     <Fact>
-    Public Sub J02_CreatesChecksAndRepairsTheDatabase()
+    Public Sub CreatesChecksAndRepairsTheDatabase()
         Dim sBiz As clsTBizSpxx = BizAccess
         Assert.Equal(0, sBiz.bizDbDataCreateDb())
         Assert.Equal(1, sBiz.bizDbDataCheckDbIsRight())

@@ -5,7 +5,7 @@ Imports PCLASS_B001.pub
 Imports libSpxx
 Imports libUser
 
-'J14 DMail, J24 contacts, J25 contacts CSV, J27 support mails, queued mails and SMS
+'DMail, contacts, contacts CSV, support mails, queued mails and SMS
 <Collection("biz")>
 Public Class JobsContactTests
 
@@ -17,10 +17,10 @@ Public Class JobsContactTests
     End Function
 
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub J14_DMailSendsListsDownloadsAndDeletes(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    Public Sub DMailSendsListsDownloadsAndDeletes(ByVal dbType As EnumDbType)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         Dim strFrom As String = NewVVUser(10), strTo As String = NewVVUser(10)
         Assert.Equal(DialogResult.OK, SignIn(sBiz, strFrom))
         '两个商品, 只勾选第一个; 发两次
@@ -63,16 +63,16 @@ Public Class JobsContactTests
     End Sub
 
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub J24_ContactsTreeSearchAddFilterDelete(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    Public Sub ContactsTreeSearchAddFilterDelete(ByVal dbType As EnumDbType)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         Dim db As clsTSql = VVServer()
         Dim strCo As String = NewVVUser(0, "co@shop.example", "13800000001"), strFriend As String = NewVVUser(), strRemote As String = NewVVUser()
-        Dim strCoName As String = "J24co" & strCo
+        Dim strCoName As String = "co" & strCo
         db.ExecuteSql("insert into VVCOINFO (VV_ID, CO_NAME, CO_BUSI, IS_SUPPLIER) values (@p0, @p1, 'w', 1)", strCo, strCoName)
         db.ExecuteSql("insert into VVUSERINFO (VV_ID, VV_PROTECT) values (@p0, 0)", strCo)
-        db.ExecuteSql("insert into VVCOINFO (VV_ID, CO_NAME) values (@p0, @p1)", strFriend, "J24shop" & strFriend)
+        db.ExecuteSql("insert into VVCOINFO (VV_ID, CO_NAME) values (@p0, @p1)", strFriend, "shop" & strFriend)
         SignedIn(sBiz)
 
         '从搜索结果的表格加入, 从服务器加入 (再加被拒绝), 手工加入 (同名被拒绝)
@@ -117,7 +117,7 @@ Public Class JobsContactTests
     End Sub
 
     <Fact>
-    Public Sub J25_ContactsExportTemplateAndImportWithMapping()
+    Public Sub ContactsExportTemplateAndImportWithMapping()
         Dim sBiz As clsTBizSpxx = BizAccess
         SignedIn(sBiz)
         Dim strTag As String = New clsTComm().GetCZID("CSV")
@@ -153,7 +153,7 @@ Public Class JobsContactTests
     End Function
 
     <Fact>
-    Public Sub J27_SupportMailsAndQueuedMailsAndSms()
+    Public Sub SupportMailsAndQueuedMailsAndSms()
         Dim sBiz As clsTBizSpxx = BizAccess
         Dim db As clsTSql = VVServer()
         Define("MAILSRV", New PCLASS_C001.pub.clsTCryptStr().EncryptString("x;user;pass;False"), "MAILTO", "help@shop.example")
@@ -168,9 +168,9 @@ Public Class JobsContactTests
             File.SetLastWriteTime(strOld(i), Today.AddDays(iDays(i)).AddHours(12))
         Next
         '今天的ErrorLog早于TraceLog写入, 也随历史日志发送
-        clsTTrace.TraceError(New ApplicationException("J27"))
-        clsTTrace.TraceInformation("J27")
-        Dim strMine As String = Path.Combine(NewDir("j27"), "mine.txt")
+        clsTTrace.TraceError(New ApplicationException("support mail"))
+        clsTTrace.TraceInformation("support mail")
+        Dim strMine As String = Path.Combine(NewDir("mine"), "mine.txt")
         File.WriteAllText(strMine, "mine")
 
         Using smtp As New SmtpServer
@@ -198,7 +198,7 @@ Public Class JobsContactTests
             Next
         End Using
         '发送后附件的文件已关闭: 错误日志可以续写, 用户的文件可以再写
-        Dim strMark As String = "J27-" & Guid.NewGuid().ToString()
+        Dim strMark As String = "mark-" & Guid.NewGuid().ToString()
         clsTTrace.TraceError(New ApplicationException(strMark))
         Assert.Contains(strMark, File.ReadAllText(clsTTrace.mTraceFile.Replace("TraceLog_", "ErrorLog_")))
         File.WriteAllText(strMine, "again")

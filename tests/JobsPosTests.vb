@@ -3,7 +3,7 @@ Imports bizSpxx.pub
 Imports PCLASS_B001.pub
 Imports libSpxx
 
-'J15 purchasing, J16 POS sale, checkout and refund, J17 parked sales, J18 customer display
+'purchasing, POS sale, checkout and refund, parked sales, customer display
 <Collection("biz")>
 Public Class JobsPosTests
 
@@ -20,10 +20,10 @@ Public Class JobsPosTests
     End Function
 
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub J15_PurchaseLinesBookAndReverseStock(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    Public Sub PurchaseLinesBookAndReverseStock(ByVal dbType As EnumDbType)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         SignedIn(sBiz)
         Dim strSplb As String = "类" & NewCode()
         Dim strSptm As String = ""
@@ -61,20 +61,20 @@ Public Class JobsPosTests
         Assert.Equal(1, rltCg.iReturn)
         Assert.Equal(24D, CDec(rltCg.strSumPrice))
         Assert.Equal(4D, Stock(sBiz, strCzid))
-        Assert.Equal(24D, CDec(LocalDb(iKind).ExecuteScalar("select 应付金额 from 进货单 where 操作ID=@p0", strJhd)))
+        Assert.Equal(24D, CDec(LocalDb(dbType).ExecuteScalar("select 应付金额 from 进货单 where 操作ID=@p0", strJhd)))
 
         '删除该行冲回库存
         Assert.Equal(1, sBiz.bizCgjhDeleteSpcgRow(dsVwSpcg.VW_SPXX_SPCG(0), dsVwSpcg))
         Assert.Equal(0, dsVwSpcg.VW_SPXX_SPCG.Count)
         Assert.Equal(0D, Stock(sBiz, strCzid))
-        Assert.Equal(0, CInt(LocalDb(iKind).ExecuteScalar("select count(*) from 商品采购 where 商品操作ID=@p0", strCzid)))
+        Assert.Equal(0, CInt(LocalDb(dbType).ExecuteScalar("select count(*) from 商品采购 where 商品操作ID=@p0", strCzid)))
     End Sub
 
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub J16_SaleCheckoutAndRefund(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    Public Sub SaleCheckoutAndRefund(ByVal dbType As EnumDbType)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         Dim strVVId As String = SignedIn(sBiz, 5)
         Dim strSptmA As String = "", strSptmB As String = ""
         Dim strA As String = NewProduct(sBiz, "饮料", "12.50", strSptmA)
@@ -83,7 +83,7 @@ Public Class JobsPosTests
         Dim strSptmC As String = NewCode()
         VVServer().ExecuteSql("insert into SPXX (操作ID, 所属类别, 商品条码, 商品名称, 预设售价) values (@p0, '饮料', @p1, '雪碧', 3)", New clsTComm().GetCZID("311"), strSptmC)
         '小票写到设置的文件, 没有设置(MariaDB上)时写到文件LPT1
-        Dim strPrn As String = If(iKind = 1, Path.Combine(Path.GetTempPath(), "prn" & NewCode()), "")
+        Dim strPrn As String = If(dbType = EnumDbType.DbTypeAccess, Path.Combine(Path.GetTempPath(), "prn" & NewCode()), "")
         If File.Exists("LPT1") Then File.Delete("LPT1")
         sBiz.bizCfgSetConfigValueByComboBox(New ComboBox With {.Name = "cbxPrint", .Text = strPrn}, clsTCsb.EffectRange.Common)
         Dim rowHy As dsHyxx.HYXXRow = New dsHyxx().HYXX.NewHYXXRow
@@ -128,7 +128,7 @@ Public Class JobsPosTests
         Dim strReceipt As String = File.ReadAllText(If(strPrn = "", "LPT1", strPrn), Text.Encoding.GetEncoding(936))
         Assert.Contains("销售单号:" & strXsd.Replace("XSD", ""), strReceipt)
         Assert.Contains("实收总额:48.00", strReceipt)
-        Dim db As clsTDb = LocalDb(iKind)
+        Dim db As clsTDb = LocalDb(dbType)
         Assert.Equal(48D, CDec(db.ExecuteScalar("select 应付金额 from POS销售单 where 操作ID=@p0", strXsd)))
         Assert.Equal(48D, CDec(db.ExecuteScalar("select sum(销售总金额) from POS销售商品 where 销售操作ID=@p0", strXsd)))
         Assert.Equal(-2D, Stock(sBiz, strA))
@@ -145,7 +145,7 @@ Public Class JobsPosTests
     End Sub
 
     <Fact>
-    Public Sub J17_ParkTwoSalesAndRecallOne()
+    Public Sub ParkTwoSalesAndRecallOne()
         Dim sBiz As clsTBizSpxx = BizAccess
         SignedIn(sBiz)
         If File.Exists("dsGdd.xml") Then File.Delete("dsGdd.xml")
@@ -175,7 +175,7 @@ Public Class JobsPosTests
     End Sub
 
     <Fact>
-    Public Sub J18_CustomerDisplayShowsOnlineZeroThenAmount()
+    Public Sub CustomerDisplayShowsOnlineZeroThenAmount()
         Dim sBiz As clsTBizSpxx = BizAccess
         SignedIn(sBiz)
         Dim strSptm As String = ""

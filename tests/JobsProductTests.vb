@@ -3,7 +3,7 @@ Imports bizSpxx.pub
 Imports PCLASS_B001.pub
 Imports libSpxx
 
-'J10 maintain products, J11 find products, J12 download from the online catalogue, J13 templates and import
+'maintain products, find products, download from the online catalogue, templates and import
 <Collection("biz")>
 Public Class JobsProductTests
     '类别等名称加上随机的后缀
@@ -18,12 +18,12 @@ Public Class JobsProductTests
     End Function
 
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub J10_AddsEditsDeletesAndRepricesProducts(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    Public Sub AddsEditsDeletesAndRepricesProducts(ByVal dbType As EnumDbType)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         SignedIn(sBiz)
-        Dim strLb As String = NewName("J10")
+        Dim strLb As String = NewName("lb")
         Dim strTm1 As String = NewCode(), strTm2 As String = NewCode()
         Dim rowIns As dsSpxx.商品信息Row = Nothing
         Assert.Equal(1, sBiz.bizSpxxAddSpxxToLocal(Nothing, rowIns, strTm1, "可口可乐", strLb, "KKKL", "500ml", "瓶", "3.5", "", "", False, "").iReturn)
@@ -60,12 +60,12 @@ Public Class JobsProductTests
     End Sub
 
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub J11_FindsProductsAndCountsCategories(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    Public Sub FindsProductsAndCountsCategories(ByVal dbType As EnumDbType)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         SignedIn(sBiz)
-        Dim strLb As String = NewName("J11")
+        Dim strLb As String = NewName("lb")
         Dim strJm As String = NewName("Q")
         Dim strTm As String = NewCode()
         Dim rowIns As dsSpxx.商品信息Row = Nothing
@@ -118,13 +118,13 @@ Public Class JobsProductTests
     End Function
 
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub J12_DownloadsFromTheOnlineCatalogue(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    Public Sub DownloadsFromTheOnlineCatalogue(ByVal dbType As EnumDbType)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         Dim strVV As String = SignedIn(sBiz, 100)
-        Dim strLb As String = NewName("J12")
-        Dim strTm As String = NewRemoteSpxx(NewName("J12"), "网上商品0")
+        Dim strLb As String = NewName("lb")
+        Dim strTm As String = NewRemoteSpxx(NewName("lb"), "网上商品0")
         For i As Integer = 1 To 3
             NewRemoteSpxx(strLb, "网上商品" & i)
         Next
@@ -148,10 +148,10 @@ Public Class JobsProductTests
 
     'VV币不够时只下载约30%: 10个商品的限额为3, 第4个之后停止
     <Fact>
-    Public Sub J12_ShortOfGoldsDownloadsOnlyAPart()
+    Public Sub ShortOfGoldsDownloadsOnlyAPart()
         Dim sBiz As clsTBizSpxx = BizAccess
         SignedIn(sBiz, 5)
-        Dim strLb As String = NewName("J12")
+        Dim strLb As String = NewName("lb")
         For i As Integer = 1 To 10
             NewRemoteSpxx(strLb, "网上商品" & i)
         Next
@@ -171,10 +171,10 @@ Public Class JobsProductTests
     End Function
 
     <Fact>
-    Public Sub J13_ExportsTemplatesAndImportsCsvAndXls()
+    Public Sub ExportsTemplatesAndImportsCsvAndXls()
         Dim sBiz As clsTBizSpxx = BizAccess
         SignedIn(sBiz)
-        Dim strLb As String = NewName("J13")
+        Dim strLb As String = NewName("lb")
         Dim strTms() As String = {NewCode(), NewCode(), NewCode(), NewCode(), NewCode(), NewCode()}
 
         'CSV模板, 填上两个商品后导入

@@ -3,7 +3,7 @@ Imports bizSpxx.pub
 Imports PCLASS_B001.pub
 Imports libSpxx
 
-'J19 销售查询和统计, J20 采购、库存、利润查询, J21 盘点, J22 手机盘点, J23 会员和积分
+'销售查询和统计, 采购、库存、利润查询, 盘点, 手机盘点, 会员和积分
 <Collection("biz")>
 Public Class JobsQueryTests
 
@@ -44,13 +44,13 @@ Public Class JobsQueryTests
         Return CDec(ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 1)(strCol))
     End Function
 
-    'J19: 日期范围内(含结束日整天)的销售及合计行, 只看自己的; 按商品、按VV号统计; 明细按单号、按条码
+    '日期范围内(含结束日整天)的销售及合计行, 只看自己的; 按商品、按VV号统计; 明细按单号、按条码
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub J19_SalesQueriesAndStatistics(ByVal iKind As Integer)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    Public Sub SalesQueriesAndStatistics(ByVal dbType As EnumDbType)
         Const D1 As String = "2011-03-05", D2 As String = "2011-03-06"
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         Dim strU As String = ID("")
         Dim strP1 As String = NewSp(sBiz, "A" & strU, strU), strP2 As String = NewSp(sBiz, "B" & strU, strU)
         Dim strVVId As String = SignedIn(sBiz)
@@ -78,13 +78,13 @@ Public Class JobsQueryTests
         Assert.Equal({3D, 50D}, {sBiz.bizGetCxSpxsGetDetailSpxs(dsTj(2), D1, D2, "A" & strU, strU), Total(dsTj(2), "销售总金额")})
     End Sub
 
-    'J20: 采购明细和合计, 进货单及其明细, 库存和库存变动, 每日库存, 利润
+    '采购明细和合计, 进货单及其明细, 库存和库存变动, 每日库存, 利润
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub J20_PurchaseStockAndProfitQueries(ByVal iKind As Integer)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    Public Sub PurchaseStockAndProfitQueries(ByVal dbType As EnumDbType)
         Const D1 As String = "2011-04-05", D2 As String = "2011-04-06"
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         Dim sSpxx As clsTSpxx = sBiz.sSpxxMod.sSpxx
         Dim strU As String = ID("")
         Dim strQ1 As String = NewSp(sBiz, "C" & strU, strU), strQ2 As String = NewSp(sBiz, "D" & strU, strU)
@@ -119,9 +119,9 @@ Public Class JobsQueryTests
         Assert.Equal({20D, 12D, 8D, 1D}, {rltLr.dXsje, rltLr.dXscb, rltLr.dXslr, rltLr.dCgJhDCount})
     End Sub
 
-    'J20: 日期的预设; 其它选项不改日期
+    '日期的预设; 其它选项不改日期
     <Fact>
-    Public Sub J20_DatePresets()
+    Public Sub DatePresets()
         Dim cbx As New ComboBox
         Dim dtpStart As New DateTimePicker, dtpEnd As New DateTimePicker
         Dim dtFirst As New Date(Today.Year, Today.Month, 1)
@@ -133,12 +133,12 @@ Public Class JobsQueryTests
         Next
     End Sub
 
-    'J21: 盘点数量保存, 盈亏, 未盘点的商品, 按盘点结果调整库存并清空盘点
+    '盘点数量保存, 盈亏, 未盘点的商品, 按盘点结果调整库存并清空盘点
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub J21_Stocktake(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    Public Sub Stocktake(ByVal dbType As EnumDbType)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         SignedIn(sBiz)
         Dim sSpxx As clsTSpxx = sBiz.sSpxxMod.sSpxx
         Dim strU As String = ID("")
@@ -159,20 +159,20 @@ Public Class JobsQueryTests
 
         '一行的库存调整失败(库存变动拒绝该商品): 盘点保留, 再次更新时补上
         Assert.Equal(1, sBiz.bizPdxxAddSppdRow(New dsSpxx, dsPd, "F" & strU, "4").iReturn)
-        Dim db As clsTDb = LocalDb(iKind)
-        db.ExecuteSql(If(iKind = 1, "create trigger J21 before insert on 库存变动 when new.商品操作ID='" & strR2 & "' begin select raise(abort, 'J21'); end",
-                                    "create trigger J21 before insert on 库存变动 for each row if new.商品操作ID='" & strR2 & "' then signal sqlstate '45000'; end if"))
+        Dim db As clsTDb = LocalDb(dbType)
+        db.ExecuteSql(If(dbType = EnumDbType.DbTypeAccess, "create trigger t_reject before insert on 库存变动 when new.商品操作ID='" & strR2 & "' begin select raise(abort, 'reject'); end",
+                                    "create trigger t_reject before insert on 库存变动 for each row if new.商品操作ID='" & strR2 & "' then signal sqlstate '45000'; end if"))
         Assert.True(sBiz.bizPdxxUpdateKcxxByPdResult(dsPd) > 0)
-        db.ExecuteSql("drop trigger J21")
+        db.ExecuteSql("drop trigger t_reject")
         Assert.Equal({8D, 5D}, {sSpxx.GetCurKcslBySpczid(strR1), sSpxx.GetCurKcslBySpczid(strR2)})
         Assert.True(sBiz.bizPdxxUpdateKcxxByPdResult(dsPd) > 0)
         Assert.Equal({8D, 4D}, {sSpxx.GetCurKcslBySpczid(strR1), sSpxx.GetCurKcslBySpczid(strR2)})
         Assert.Equal(0, sSpxx.GetLocalPdxx(New DataSet).Tables("PDXX").Rows.Count)
     End Sub
 
-    'J22: 手机盘点数据发到VV服务器, 读回, 选中的行从表格移到本地盘点并从服务器删除
+    '手机盘点数据发到VV服务器, 读回, 选中的行从表格移到本地盘点并从服务器删除
     <Fact>
-    Public Sub J22_MobileStocktake()
+    Public Sub MobileStocktake()
         Dim sBiz As clsTBizSpxx = BizAccess
         Dim strVVId As String = SignedIn(sBiz)
         Dim strU As String = ID("")
@@ -192,12 +192,12 @@ Public Class JobsQueryTests
         Assert.Equal(7.0, CDbl(sBiz.sSpxxMod.sSpxx.GetLocalPdxx(New DataSet).Tables(0).Select("商品条码='G" & strU & "'")(0)("实盘数量")))
     End Sub
 
-    'J23: 新行的默认值, 增加, 修改, 查询, 积分兑换(不足时拒绝), 删除
+    '新行的默认值, 增加, 修改, 查询, 积分兑换(不足时拒绝), 删除
     <Theory>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub J23_MembersAndPoints(ByVal iKind As Integer)
-        Dim sBiz As clsTBizSpxx = Biz(iKind)
+    <InlineData(EnumDbType.DbTypeAccess)>
+    <InlineData(EnumDbType.DbTypeSqlServer)>
+    Public Sub MembersAndPoints(ByVal dbType As EnumDbType)
+        Dim sBiz As clsTBizSpxx = Biz(dbType)
         SignedIn(sBiz)
         Dim strCard As String = ID("HY")
         Assert.Equal(1, sBiz.bizHyxxAddNewRow(strCard, "张三", "", "", "", "", Today, Today.AddYears(1), True, "").iReturn)
@@ -217,7 +217,7 @@ Public Class JobsQueryTests
         Assert.Equal(1, sBiz.bizHyxxQryRow(strCard, ds))
         Assert.Equal({strCzid, "李四"}, {ds.HYXX(0).CZID, ds.HYXX(0).NAME})
         '修改后保存失败(MariaDB上地址超过255个字): 原来的会员还在
-        If iKind = 2 Then
+        If dbType = EnumDbType.DbTypeSqlServer Then
             Assert.Equal(-1, sBiz.bizHyxxModiRow(ds.HYXX(0), strCard, "王五", "", "", "", "", Today, Today.AddYears(2), True, New String("址"c, 300)).iReturn)
             Assert.Equal(1, sBiz.bizHyxxQryRow(strCard, ds))
             Assert.Equal("李四", ds.HYXX(0).NAME)

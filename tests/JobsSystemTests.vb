@@ -3,7 +3,7 @@ Imports bizSpxx.pub
 Imports libSpxx
 Imports PCLASS_B001.pub
 
-'J03 data check and clean-up, J04 backup, J26 settings, J31 tabs, J32 ads, J33 background sync
+'data check and clean-up, backup, settings, tabs, ads, background sync
 <Collection("biz")>
 Public Class JobsSystemTests
 
@@ -13,7 +13,7 @@ Public Class JobsSystemTests
     End Sub
 
     <Fact>
-    Public Sub J03_ChecksAndCleansProductData()
+    Public Sub ChecksAndCleansProductData()
         Dim sBiz As clsTBizSpxx = BizAccess
         SignedIn(sBiz)
         sBiz.bizDbDataDealData()
@@ -39,7 +39,7 @@ Public Class JobsSystemTests
     End Sub
 
     <Fact>
-    Public Sub J04_BacksUpAndReinitialisesTheDatabase()
+    Public Sub BacksUpAndReinitialisesTheDatabase()
         Dim sBiz As clsTBizSpxx = BizAccess
         SignedIn(sBiz)
         Assert.Equal(EnumAppType.Client, sBiz.AppType)
@@ -66,7 +66,7 @@ Public Class JobsSystemTests
     End Sub
 
     <Fact>
-    Public Sub J26_SettingsRoundTripPerControl()
+    Public Sub SettingsRoundTripPerControl()
         Dim sBiz As clsTBizSpxx = BizAccess
         SignedIn(sBiz)
         Dim sCsb As clsTCsb = sBiz.sSpxxMod.sCsb
@@ -124,7 +124,7 @@ Public Class JobsSystemTests
     End Function
 
     <Fact>
-    Public Sub J31_ChildFormsInTheMainWindowTabs()
+    Public Sub ChildFormsInTheMainWindowTabs()
         Dim sBiz As clsTBizSpxx = BizAccess
         Using frmMain As New Form
             Dim tc As New TabControl With {.Dock = DockStyle.Fill}
@@ -151,7 +151,7 @@ Public Class JobsSystemTests
     End Sub
 
     <Fact>
-    Public Sub J32_AdsInRegisteredBrowsers()
+    Public Sub AdsInRegisteredBrowsers()
         Dim strAd As String = "http://shopnet.example/ads/" & NewCode()
         VVServer().ExecuteSql("insert into ADSDEFINE (ADTYPE, URL, SORTNO) values ('HOR', @p0, 1), ('VER', @p1, 1)", strAd & "h.html", strAd & "v.html")
         Dim sBiz As clsTBizSpxx = BizAccess
@@ -179,16 +179,16 @@ Public Class JobsSystemTests
     End Sub
 
     <Fact>
-    Public Sub J33_BackgroundSyncAtEachCount()
+    Public Sub BackgroundSyncAtEachCount()
         Dim strStamp As String = NewCode()
-        Dim strMailTo As String = "j33to" & strStamp & "@shopnet.example"
+        Dim strMailTo As String = "syncto" & strStamp & "@shopnet.example"
         Dim sCrypt As New PCLASS_C001.pub.clsTCryptStr
-        Define("MAILSRV", sCrypt.EncryptString("x;j33from" & strStamp & ";pass;False"), "MAILTO", strMailTo, "SENDTRACE", "1", "SENDERROR", "1")
+        Define("MAILSRV", sCrypt.EncryptString("x;syncfrom" & strStamp & ";pass;False"), "MAILTO", strMailTo, "SENDTRACE", "1", "SENDERROR", "1")
         Try
             Dim sBiz As clsTBizSpxx = BizAccess
             Dim strVV As String = SignedIn(sBiz)
             Dim vv As clsTSql = VVServer()
-            Dim strSptm As String = "J33" & strStamp
+            Dim strSptm As String = "SYN" & strStamp
             AddSpxx(New clsTComm().GetCZID("311"), "零称类", strSptm, "同步商品", strVV)
             Assert.Equal(1, sBiz.bizSpPosAddUserSaleSkill())
             vv.ExecuteSql("update VVUSERS set VV_MAIL=@p1 where VV_ID=@p0", strVV, strMailTo)
@@ -202,7 +202,7 @@ Public Class JobsSystemTests
                 Assert.Equal(sBiz.AppInfo.sAppNameType & "1.0.0.0", row("LogVer"))
                 Assert.Equal(strVV, row("WORKGROUP"))
                 Assert.Equal(0, sBiz.bizBackDealData(iCount))   '2: 日志邮件, 排队的SQL
-                Assert.Equal(2, smtp.Mails().Count(Function(m) m.Contains(strMailTo) AndAlso m.Contains("j33from" & strStamp & "@")))
+                Assert.Equal(2, smtp.Mails().Count(Function(m) m.Contains(strMailTo) AndAlso m.Contains("syncfrom" & strStamp & "@")))
                 Assert.Equal(1, CInt(vv.ExecuteScalar("select GRADE from VVUSERS where VV_ID=@p0", strVV)))
                 Assert.Equal(0, sBiz.bizBackDealData(iCount))   '3: 商品名称加密
                 Assert.Equal(sCrypt.EncryptString("同步商品"), LocalDb().ExecuteScalar("select 商品名称 from 商品信息 where 商品条码=@p0", strSptm))

@@ -1,9 +1,9 @@
 Imports bizSpxx.pub
 Imports PCLASS_B001.pub
 
-'J34 self-update: a CAB (gcab) from python3 -m http.server, expanded by stubs/expand.exe (cabextract)
-'in a start layout whose program is tests/UpdateDriver; J35 help and Office archives from the FTP
-'folder (python3-pyftpdlib on port 21), unpacked with clsTRar. Run under flock /tmp/team/net.lock.
+'self-update: a CAB (gcab) from python3 -m http.server, expanded by stubs/expand.exe (cabextract)
+'in a start layout whose program is tests/UpdateDriver; help and Office archives from the FTP
+'folder (python3-pyftpdlib on port 21), unpacked with clsTRar.
 <Collection("biz")>
 Public Class JobsUpdateTests
     Private Const CAB_URL As String = "http://www.vendor.example:8734/wrich.cab"
@@ -41,7 +41,7 @@ Public Class JobsUpdateTests
     End Function
 
     <Fact>
-    Public Sub J34_UpdatesIntoTheOtherDiskWhichTheLauncherStarts()
+    Public Sub UpdatesIntoTheOtherDiskWhichTheLauncherStarts()
         Dim strNew As String = NewDir("new")
         File.Copy(Path.Combine(BinDir, "WRICH.exe"), Path.Combine(strNew, "wrich.exe"))
         File.WriteAllText(Path.Combine(strNew, "wrich.OSD"), "osd")
@@ -57,7 +57,7 @@ Public Class JobsUpdateTests
 
     '解压失败时expand.exe输出"无法打开", DISK不变
     <Fact>
-    Public Sub J34_BrokenCabKeepsTheDisk()
+    Public Sub BrokenCabKeepsTheDisk()
         Dim strCab As String = Path.Combine(NewDir("bad"), "wrich.cab")
         File.WriteAllText(strCab, "not a cabinet")
         Dim strOutput As String = ""
@@ -67,7 +67,7 @@ Public Class JobsUpdateTests
     End Sub
 
     <Fact>
-    Public Sub J34_OnlyANewerVersionIsFetched()
+    Public Sub OnlyANewerVersionIsFetched()
         Dim sBiz As clsTBizSpxx = BizAccess
         Assert.True(sBiz.bizDownGetAppVersion("1.10.0.0") > sBiz.bizDownGetAppVersion("1.9.0.0"))
         sBiz.IsDbReady = sBiz.sUserMod.sVVUser.isDbConnected()
@@ -80,14 +80,14 @@ Public Class JobsUpdateTests
     End Sub
 
     <Fact>
-    Public Sub J35_FetchesAndUnpacksHelpAndOfficeArchives()
+    Public Sub FetchesAndUnpacksHelpAndOfficeArchives()
         Dim strServed As String = NewDir("ftp")
         Dim strDown As String = Path.Combine(strServed, "ftpuser", "web", "down")
         Directory.CreateDirectory(strDown)
         For Each arr As String() In mRars
             File.WriteAllBytes(Path.Combine(strDown, arr(0) & ".rar"), Convert.FromBase64String(arr(3)))
         Next
-        Dim strHere As String = NewDir("j35")
+        Dim strHere As String = NewDir("here")
         Dim sBiz As clsTBizSpxx = BizAccess
         Dim ftp As Process = StartServer("-m pyftpdlib -i 127.0.0.1 -p 21 -u ftpuser -P ""<FTP_PASSWORD>"" -d " & strServed, 21)
         Dim strOldDir As String = Environment.CurrentDirectory

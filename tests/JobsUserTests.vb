@@ -3,7 +3,7 @@ Imports bizSpxx.pub
 Imports PCLASS_B001.pub
 Imports libUser
 
-'J05-J09, J28-J30 through clsTBizSpxx (Access kind), the VV server's replacement and SmtpServer
+'sign-in, registration, password change, user details, reset codes, licence, prepaid cards and talk through clsTBizSpxx (Access kind), the VV server's replacement and SmtpServer
 <Collection("biz")>
 Public Class JobsUserTests
     Private ReadOnly sBiz As clsTBizSpxx = BizAccess
@@ -26,7 +26,7 @@ Public Class JobsUserTests
     End Function
 
     <Fact>
-    Public Sub J05_SignsInOnTheServerOrFromTheCacheAndKeepsTheDefaults()
+    Public Sub SignsInOnTheServerOrFromTheCacheAndKeepsTheDefaults()
         Dim strVV As String = SignedIn(sBiz, 7)
         sBiz.AppType = EnumAppType.SpxxNLoginFron
         Dim cbxCo As New ComboBox, cbxUser As New ComboBox
@@ -46,7 +46,7 @@ Public Class JobsUserTests
     End Sub
 
     <Fact>
-    Public Sub J05_WrongPasswordsAreCountedAndTheFifthAborts()
+    Public Sub WrongPasswordsAreCountedAndTheFifthAborts()
         Dim strVV As String = SignedIn(sBiz)
         Try
             For Each bReady As Boolean In {True, False}
@@ -64,7 +64,7 @@ Public Class JobsUserTests
     End Sub
 
     <Fact>
-    Public Sub J05_AdminSignInNeedsTheAdminGroup()
+    Public Sub AdminSignInNeedsTheAdminGroup()
         Dim strAdmin As String = NewVVUser(), strUser As String = NewVVUser()
         VVServer().ExecuteSql("update VVUSERS set USERGROUP='admin' where VV_ID=@p0", strAdmin)
         Dim iRetry As Integer = 0
@@ -83,7 +83,7 @@ Public Class JobsUserTests
     End Sub
 
     <Fact>
-    Public Sub J05_WithEnableRightOnlyUsersWithTheRightPass()
+    Public Sub WithEnableRightOnlyUsersWithTheRightPass()
         Dim strAdmin As String = NewVVUser(), strUser As String = NewVVUser()
         Dim db As clsTDb = LocalDb()
         Try
@@ -105,7 +105,7 @@ Public Class JobsUserTests
     End Sub
 
     <Fact>
-    Public Sub J06_RegisteredAccountHasItsGoldsSignsInAndIsMailed()
+    Public Sub RegisteredAccountHasItsGoldsSignsInAndIsMailed()
         Using smtp As New SmtpServer
             InitMail()
             Dim strMail As String = New clsTComm().GetCZID("reg") & "@shopnet.example"
@@ -119,7 +119,7 @@ Public Class JobsUserTests
     End Sub
 
     <Fact>
-    Public Sub J07_PasswordChangeNeedsTheOldOneAndTheNewOneSignsIn()
+    Public Sub PasswordChangeNeedsTheOldOneAndTheNewOneSignsIn()
         Dim strVV As String = SignedIn(sBiz)
         Assert.Equal(0, sBiz.bizUserChangePassword("111111", "654321", "654321"))
         Assert.Equal(1, sBiz.bizUserChangePassword("123456", "654321", "654321"))
@@ -128,7 +128,7 @@ Public Class JobsUserTests
     End Sub
 
     <Fact>
-    Public Sub J08_UserDetailsFillTheListsAndLoadOrCreateTheRows()
+    Public Sub UserDetailsFillTheListsAndLoadOrCreateTheRows()
         Dim strVV As String = NewVVUser()
         VVServer().ExecuteSql("insert into VVUSERINFO (VV_ID, VV_PROTECT) values (@p0, -1)", strVV)
         SignIn(sBiz, strVV)
@@ -149,7 +149,7 @@ Public Class JobsUserTests
     End Sub
 
     <Fact>
-    Public Sub J09_ResetCodeGoesByMailOrSmsOnlyToKnownUsers()
+    Public Sub ResetCodeGoesByMailOrSmsOnlyToKnownUsers()
         Dim strMail As String = New clsTComm().GetCZID("pwd") & "@shopnet.example"
         Dim strMobile As String = "138" & New Random().Next(10000000, 99999999)
         Dim strVV As String = NewVVUser(0, strMail, strMobile)
@@ -167,7 +167,7 @@ Public Class JobsUserTests
     End Sub
 
     <Fact>
-    Public Sub J28_LicenceStaysUnregisteredAndPayingNeedsTheGolds()
+    Public Sub LicenceStaysUnregisteredAndPayingNeedsTheGolds()
         Dim strVV As String = SignedIn(sBiz, 30)
         Dim strZcmName As String = sBiz.sUserMod.sVVUser.GetZCMName(sBiz.AppInfo.sAppName, sBiz.AppInfo.sVerType)
         Assert.Contains("试用期过", sBiz.bizSoftRegCheckPosReg().strFormText)
@@ -195,7 +195,7 @@ Public Class JobsUserTests
     End Sub
 
     <Fact>
-    Public Sub J29_PrepaidCardRaisesTheGoldsOnceAndSpendsOf30DaysAreListed()
+    Public Sub PrepaidCardRaisesTheGoldsOnceAndSpendsOf30DaysAreListed()
         Dim strVV As String = SignedIn(sBiz, 30)
         Dim strCard As String = Guid.NewGuid.ToString("N")
         VVServer().ExecuteSql("insert into CARDINFO (CARDNO, CARDPWD, CardValue) values (@p0, @p1, 50)", strCard, New clsTSafe().EnCrypt("card-pwd"))
@@ -214,7 +214,7 @@ Public Class JobsUserTests
     End Sub
 
     <Fact>
-    Public Sub J30_TalkMessageIsSentAndShownInBothHistories()
+    Public Sub TalkMessageIsSentAndShownInBothHistories()
         Dim strFrom As String = NewVVUser(), strTo As String = NewVVUser()
         SignIn(sBiz, strFrom)
         Assert.Equal(0, sBiz.bizTalkSendMsg("", strTo))

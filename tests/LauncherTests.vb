@@ -1,16 +1,16 @@
 Imports PCLASS_B001.pub
 
-'J36: SSSM.exe starts <DISK>\wrich.exe with the argument SSSM; clsTConfig writes the wrich.config it reads
+'SSSM.exe starts <DISK>\wrich.exe with the argument SSSM; clsTConfig writes the wrich.config it reads
 Public Class LauncherTests
 
     <Fact>
-    Public Sub J36_StartsWrichFromDiskA()
+    Public Sub StartsWrichFromDiskA()
         Dim strRoot As String = NewLayout()
         Assert.Contains("WRICH started: SSSM", RunSssm(strRoot))
     End Sub
 
     <Fact>
-    Public Sub J36_DiskWithoutWrichStartsNothing()
+    Public Sub DiskWithoutWrichStartsNothing()
         Dim strRoot As String = NewLayout()
         Directory.CreateDirectory(Path.Combine(strRoot, "diskb"))
         File.WriteAllText(Path.Combine(strRoot, "wrich.config"), File.ReadAllText(Path.Combine(strRoot, "wrich.config")).Replace("DiskA", "DiskB"))

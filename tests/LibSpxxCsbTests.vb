@@ -2,7 +2,7 @@ Imports PCLASS_B001.pub
 Imports libSpxx
 
 'clsTCsb settings (scopes and their aliases, no database) and the customer display clsTLED (in the
-'collection "biz": J18 sets the same COM1 in wrich.config)
+'collection "biz": the customer display test of JobsPosTests sets the same COM1 in wrich.config)
 <Collection("biz")>
 Public Class LibSpxxCsbTests
 

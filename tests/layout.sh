@@ -1,5 +1,5 @@
 #!/bin/bash
-# Builds the start layout (DESIGN.md): ROOT/SSSM.exe, ROOT/wrich.config (DISK=DiskA, the FTP account),
+# Builds the start layout: ROOT/SSSM.exe, ROOT/wrich.config (DISK=DiskA, the FTP account),
 # ROOT/ydsale.mdb (empty: SQLite opens it as an empty database), ROOT/diska/wrich.exe (the
 # stand-in stubs/WRICH) and the built libraries in ROOT/diska; ROOT/diska/example.exe and
 # ROOT/expand.exe (stubs/expand) when BINDIR has them.
