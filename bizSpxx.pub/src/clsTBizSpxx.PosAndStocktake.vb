@@ -22,13 +22,13 @@ Partial Public Class clsTBizSpxx
             rowPosSale.操作时间 = Now
             rowPosSale.CO_ID = sUserMod.gVvCoId
             rowPosSale.VV_ID = sUserMod.gVVUserID
-            Dim temps As TimeSpan
+            Dim tsSinceSale As TimeSpan
             ' TimeSpan.Days truncates, so a sale date less than one whole day back is replaced by
             ' the current time (20 hours back gives Days 0, so Now is used). Any future date also
             ' gives Days below 1 and becomes Now. Only dates a full day or more in the past are
             ' kept.
-            temps = Now - dSaleDate
-            If temps.Days < 1 Then
+            tsSinceSale = Now - dSaleDate
+            If tsSinceSale.Days < 1 Then
                 rowPosSale.销售日期 = Now
             Else
                 rowPosSale.销售日期 = dSaleDate

@@ -409,10 +409,10 @@ Partial Public Class clsTBizSpxx
             sSpxxMod.sSpxx.UpdateTableSchema()
             Dim sLsb As New dsSpxx
             Dim tLsb As 商品信息Row = sLsb.商品信息.New商品信息Row
-            Dim iwhere As Integer
+            Dim iNewRows As Integer
             Dim strWhere As String = bizSpxxGetQrySqlByTreeView(tvIn)
             If strWhere.Length = 0 Then Return -1
-            iwhere = 0
+            iNewRows = 0
             lblHelp.Text = "正在获取网络信息..."
             Dim iCountAll As Integer = sSpxxMod.sGSpxx.GetRemoteSpxxCount(strWhere)
             If iCountAll < 1 Then Return -1
@@ -431,16 +431,16 @@ Partial Public Class clsTBizSpxx
             tspbIn.Value = 0
             Dim arySql As New Collections.ArrayList
             For Each tSpxxW As VW_SPXXRow In sGSpxx.VW_SPXX.Rows
-                lblHelp.Text = "正在下载商品NO." & iwhere.ToString & ":" & tSpxxW.商品条码 & "," & tSpxxW.商品名称
-                ' Rows whose 操作ID already exists locally are skipped; iwhere counts only newly
+                lblHelp.Text = "正在下载商品NO." & iNewRows.ToString & ":" & tSpxxW.商品条码 & "," & tSpxxW.商品名称
+                ' Rows whose 操作ID already exists locally are skipped; iNewRows counts only newly
                 ' inserted rows.
                 If sSpxxMod.sSpxx.IsExistLocalSpxxFindByCzid(sLsb, tSpxxW.操作ID) = False Then
                     tLsb = sSpxxMod.sSpxx.GetRemoteVwSpxxRowToLocal(tSpxxW, sLsb)
                     arySql.Add(sSpxxMod.sSpxx.GetInsertSpxxSql(tLsb))
-                    iwhere += 1
-                    ' The batch is executed when iwhere is 1, 101, 201 and so on. The first new
+                    iNewRows += 1
+                    ' The batch is executed when iNewRows is 1, 101, 201 and so on. The first new
                     ' row goes alone, then batches of 100 follow.
-                    If iwhere Mod 100 = 1 Then
+                    If iNewRows Mod 100 = 1 Then
                         sSpxxMod.sSpxx.ExecuteSqls(arySql)
                         arySql.Clear()
                     End If
@@ -460,12 +460,12 @@ Partial Public Class clsTBizSpxx
 
             ' Runs once after all inserts.
             sSpxxMod.sSpxx.UpdateSpxxDefault()
-            If iwhere > 0 Then
-                sUserMod.sVVUser.AddSpends_DownSpxxAny(sUserMod.gVvUserInfo.VV_ID.ToString, iwhere)
+            If iNewRows > 0 Then
+                sUserMod.sVVUser.AddSpends_DownSpxxAny(sUserMod.gVvUserInfo.VV_ID.ToString, iNewRows)
                 lblHelp.Text = "获取本地商品分类合计"
                 bizSpxxGetLocalSplbSumToCheckListBox(clbIn)
                 lblHelp.Text = "完成下载"
-                MsgBox("已完成数据下载！商品品种增加" & iwhere.ToString & "条", MsgBoxStyle.OkOnly, "易达网销售系统")
+                MsgBox("已完成数据下载！商品品种增加" & iNewRows.ToString & "条", MsgBoxStyle.OkOnly, "易达网销售系统")
             Else
                 lblHelp.Text = "完成下载"
                 MsgBox("已完成数据下载！商品品种没有增加", MsgBoxStyle.OkOnly, "易达网销售系统")
@@ -565,7 +565,6 @@ Partial Public Class clsTBizSpxx
     ''' error.
     ''' </summary>
     Public Function bizSpxxDeleteSpxxRows(ByVal dgSpxxIn As DataGridView, ByRef dsSpxxIn As dsSpxx) As Integer
-        Dim hasDeleted As Boolean = False
         Dim icount As Integer = 0
         Try
             Dim iSpxxCountIn As Integer = dgSpxxIn.SelectedRows.Count
@@ -592,7 +591,6 @@ Partial Public Class clsTBizSpxx
                         sSpxxMod.sSpxx.DeleteLocalSpxxByCzid(tSpxxIn.操作ID)
                         ' Removed from the caller's dataset too, so the grid no longer shows it.
                         dsSpxxIn.商品信息.Rows.Remove(tSpxxIn)
-                        hasDeleted = True
                         icount += 1
                     ElseIf iMsg = MsgBoxResult.Cancel Then
                         bizSpxxDeleteSpxxRows = 0 : Exit Try
@@ -602,7 +600,6 @@ Partial Public Class clsTBizSpxx
                 Else
                     sSpxxMod.sSpxx.DeleteLocalSpxxByCzid(tSpxxIn.操作ID)
                     dsSpxxIn.商品信息.Rows.Remove(tSpxxIn)
-                    hasDeleted = True
                     icount += 1
                 End If
             Next
